@@ -1,0 +1,4 @@
+Imports System.Windows.Forms
+
+Partial Public Class FormHelpers
+    End Class

@@ -1,0 +1,45 @@
+Partial Class FormLocalGradingServer
+    Inherits Form
+
+    Private ReadOnly RootLayout As New TableLayoutPanel()
+    Private ReadOnly PanelHeader As New Panel()
+    Private ReadOnly LabelTitle As New Label()
+    Private ReadOnly LabelSubtitle As New Label()
+    Private ReadOnly PictureBoxGradingMode As New PictureBox()
+
+    Private ReadOnly PanelConnection As New Panel()
+    Private ReadOnly ConnectionLayout As New TableLayoutPanel()
+    Private ReadOnly LabelServerStatusCaption As New Label()
+    Private ReadOnly LabelServerStatusValue As New Label()
+    Private ReadOnly LabelNetworkCaption As New Label()
+    Private ReadOnly LabelNetworkValue As New Label()
+    Private ReadOnly LabelLocalIpCaption As New Label()
+    Private ReadOnly LabelLocalIpValue As New Label()
+    Private ReadOnly LabelPortCaption As New Label()
+    Private ReadOnly NumericServerPort As New NumericUpDown()
+    Private ReadOnly LabelAddressCaption As New Label()
+    Private ReadOnly LabelServerAddressValue As New Label()
+    Private ReadOnly ButtonCopyAddress As New Button()
+
+    Private ReadOnly PanelPairing As New Panel()
+    Private ReadOnly PairingLayout As New TableLayoutPanel()
+    Private ReadOnly LabelPairingTitle As New Label()
+    Private ReadOnly CheckBoxRequirePin As New CheckBox()
+    Private ReadOnly LabelPairingPinCaption As New Label()
+    Private ReadOnly LabelPairingPinValue As New Label()
+    Private ReadOnly LabelPinExpiryValue As New Label()
+    Private ReadOnly LabelConnectedDeviceCaption As New Label()
+    Private ReadOnly LabelConnectedDeviceValue As New Label()
+
+    Private ReadOnly PanelButtons As New FlowLayoutPanel()
+    Private ReadOnly ButtonStartServer As New Button()
+    Private ReadOnly ButtonStopServer As New Button()
+    Private ReadOnly ButtonDisconnectDevice As New Button()
+    Private ReadOnly ButtonNewPin As New Button()
+    Private ReadOnly ButtonClose As New Button()
+
+    Private ReadOnly PanelLog As New Panel()
+    Private ReadOnly LabelLogTitle As New Label()
+    Private ReadOnly ListBoxServerLog As New ListBox()
+    Private ReadOnly LabelSecurityNote As New Label()
+End Class

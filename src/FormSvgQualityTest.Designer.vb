@@ -1,0 +1,28 @@
+Partial Class FormSvgQualityTest
+    Inherits System.Windows.Forms.Form
+
+    Private ReadOnly PanelTopToolbar As New Panel()
+    Private ReadOnly LabelZoomTitle As New Label()
+    Private ReadOnly TrackBarZoom As New TrackBar()
+    Private ReadOnly LabelZoomValue As New Label()
+    Private ReadOnly ButtonReloadPreview As New Button()
+    Private ReadOnly ButtonExportPdf As New Button()
+    Private ReadOnly LabelStatus As New Label()
+    Private ReadOnly LabelBubbleColorTitle As New Label()
+    Private ReadOnly ButtonBubbleColor As New Button()
+    Private ReadOnly LabelBubbleThicknessTitle As New Label()
+    Private ReadOnly NumericBubbleThickness As New NumericUpDown()
+    Private ReadOnly LabelTextColorTitle As New Label()
+    Private ReadOnly ButtonTextColor As New Button()
+    Private ReadOnly LabelTextWeightTitle As New Label()
+    Private ReadOnly ComboBoxTextWeight As New ComboBox()
+    Private ReadOnly LabelBubbleDiameterTitle As New Label()
+    Private ReadOnly NumericBubbleDiameter As New NumericUpDown()
+    Private ReadOnly LabelBubbleGapTitle As New Label()
+    Private ReadOnly NumericBubbleGap As New NumericUpDown()
+    Private ReadOnly LabelBubbleColumnsTitle As New Label()
+    Private ReadOnly NumericBubbleColumns As New NumericUpDown()
+    Private ReadOnly LabelBubbleRowsTitle As New Label()
+    Private ReadOnly NumericBubbleRows As New NumericUpDown()
+    Private ReadOnly WebView2Preview As New Microsoft.Web.WebView2.WinForms.WebView2()
+End Class

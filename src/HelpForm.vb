@@ -1,0 +1,5 @@
+Imports System.Windows.Forms
+
+Partial Public Class HelpForm
+
+End Class

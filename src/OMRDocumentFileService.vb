@@ -1,0 +1,3 @@
+Option Strict On
+Option Explicit On
+Option Infer Off

@@ -1,0 +1,5 @@
+Option Strict On
+Option Explicit On
+Option Infer Off
+
+Imports System.Drawing.Printing

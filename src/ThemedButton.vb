@@ -1,0 +1,4 @@
+Imports System.Windows.Forms
+
+Partial Class ThemedButton
+End Class
