@@ -11,7 +11,6 @@ Partial Public NotInheritable Class FormOMRPrintPreview
     Private Const A4WidthInches As Double = 8.267716535433072
     Private Const A4HeightInches As Double = 11.692913385826772
 
-    Private ReadOnly Property IsGradingSessionPrintMode As Boolean
 
     Private Function BuildBatchPrintHtml(students As IList(Of StudentRecord)) As String
         ' These early returns come before the student check, so question-paper-only and static

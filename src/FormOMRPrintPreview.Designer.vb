@@ -2,8 +2,6 @@ Partial Public NotInheritable Class FormOMRPrintPreview
     Inherits Form
 
     Private _gradingSessionPrintPlan As OMRGradingSessionPrintPlan
-    Private Const A4WidthInches As Double = 8.267716535433072R
-    Private Const A4HeightInches As Double = 11.692913385826772R
     Private Const MillimetersPerInch As Double = 25.4R
     Private Const HundredthsOfInchPerInch As Double = 100.0R
 
@@ -686,5 +684,4 @@ Partial Public NotInheritable Class FormOMRPrintPreview
 
     Private ReadOnly LabelStatus As Label
 
-    Private ReadOnly Property IsGradingSessionPrintMode As Boolean
 End Class

@@ -1,19 +1,9 @@
 Partial Public Class FormQuestionBankManager
     Inherits Form
 
-    Private ReadOnly ListViewQuestions As ListView
-    Private ReadOnly ComboBoxDifficulty As ComboBox
-    Private ReadOnly ComboBoxStatus As ComboBox
-    Private ReadOnly CheckBoxQuestionDate As CheckBox
-    Private ReadOnly DateTimeQuestionDate As DateTimePicker
-    Private ReadOnly ButtonAddOption As Button
-    Private ReadOnly ButtonAddPart As Button
-    Private ReadOnly ButtonRemovePart As Button
-    Private ReadOnly TextBoxAnswerMapTagPreview As TextBox
     Private _answersRoot As TableLayoutPanel
     Private _optionsSectionHeader As Control
     Private _partsSectionHeader As Control
-    Private ReadOnly LabelStatus As Label
 
 #Region "UI build - list panel"
 

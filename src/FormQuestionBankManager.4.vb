@@ -1,13 +1,6 @@
 Partial Public Class FormQuestionBankManager
     Inherits Form
 
-    Private ReadOnly CheckBoxValidFrom As CheckBox
-    Private ReadOnly DateTimeValidFrom As DateTimePicker
-    Private ReadOnly CheckBoxValidUntil As CheckBox
-    Private ReadOnly TextBoxAcademicYear As TextBox
-    Private ReadOnly TextBoxTermName As TextBox
-    Private ReadOnly TextBoxPeriodName As TextBox
-    Private ReadOnly DataGridViewAllowedPeriods As DataGridView
 
     Private Shared Function TranslateQuestionTypeName(typeCode As String, fallbackName As String) As String
         ' A null or blank type code returns the fallback name, or "" when the fallback is null.

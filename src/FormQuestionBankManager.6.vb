@@ -4,8 +4,6 @@ Imports System.Globalization
 Partial Public Class FormQuestionBankManager
     Inherits Form
 
-    Private ReadOnly ComboBoxSearchSubject As ComboBox
-    Private ReadOnly ComboBoxSearchType As ComboBox
 
 
 

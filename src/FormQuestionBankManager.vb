@@ -3,10 +3,6 @@ Imports System.Globalization
 Partial Public Class FormQuestionBankManager
     Inherits Form
 
-    Private ReadOnly ComboBoxSubject As ComboBox
-    Private ReadOnly ComboBoxQuestionType As ComboBox
-    Private ReadOnly DataGridViewOptions As DataGridView
-    Private ReadOnly DataGridViewParts As DataGridView
 
     ''' <summary>
     ''' Works out the answer value to put in the editor for a saved item and fits the options grid

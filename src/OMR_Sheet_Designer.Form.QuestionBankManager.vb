@@ -5,7 +5,6 @@ Partial Public Class FormQuestionBankManager
 
 #Region "Layout — controls"
 
-    Private ReadOnly ButtonRemoveAllowedPeriod As Button
 #End Region
 
 #Region "Layout — UI construction (runs once)"

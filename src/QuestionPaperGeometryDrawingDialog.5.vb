@@ -2,7 +2,6 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
     Inherits Form
 
     Private ReadOnly FloatingLineToolbox As FlowLayoutPanel
-    Private Const GeometrySnapDistance As Double = 56.0R
 
     Private Function TryMergeLineAtBothEndpoints(activeLine As GeometryShape) As Boolean
         If activeLine Is Nothing OrElse activeLine.Tool <> GeometryTool.Line Then

@@ -26,9 +26,6 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
 		Public Property ShowCircleAngleAnnotation As Boolean
 		' The text content bound to a GeometryTool.Text shape. Only used for text shapes.
 		Public Property TextContent As String = String.Empty
-		Private _HiddenAngleLabels As New List(Of Boolean)
-		Private _HiddenCircleAngleLabels As New List(Of Boolean)
-		Private _ControlPoints As New List(Of PointF)
 	End Class
 
 	Private ReadOnly UndoButton As Button

@@ -73,13 +73,13 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
 
         Public Property SmoothControlPointIndex As Integer
 
-        Public ReadOnly Property HiddenAngleLabels As List(Of Boolean)
+        Public ReadOnly Property HiddenAngleLabels As New List(Of Boolean)
 
-        Public ReadOnly Property HiddenCircleAngleLabels As List(Of Boolean)
+        Public ReadOnly Property HiddenCircleAngleLabels As New List(Of Boolean)
 
         Public Property HiddenClosedStartAngle As Boolean
 
-        Public ReadOnly Property ControlPoints As List(Of PointF)
+        Public ReadOnly Property ControlPoints As New List(Of PointF)
     End Class
 
     ''' <summary>

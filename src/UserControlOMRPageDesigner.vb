@@ -9,7 +9,6 @@ Partial Public Class UserControlOMRPageDesigner
     Private Const BubbleHighlightNamePrefix As String = "BubbleHighlight_"
     Private Const BubbleHighlightIdPrefix As String = "bubblehighlight_"
     Private Const BubbleHighlightDefaultDiameterMm As Double = 3.0R
-    Private Const BubbleHighlightMinimumDiameterMm As Double = 0.8R
     Private Const BubbleHighlightMaximumDiameterMm As Double = 30.0R
     Private Const BubbleHighlightWheelStepMm As Double = 0.2R
     Private Const BubbleHighlightBorderWidthMm As Double = 0.12R
@@ -87,7 +86,6 @@ Partial Public Class UserControlOMRPageDesigner
     Private Const RuntimeMeasurementRulerDefaultThicknessMillimeters As Double = 12.0R
     Private Const RuntimeMeasurementRulerMinimumLengthMillimeters As Double = 30.0R
     Private Const RuntimeMeasurementRulerMinimumThicknessMillimeters As Double = 6.0R
-    Private Const RuntimeMeasurementRulerMaximumThicknessMillimeters As Double = 40.0R
 
     Private _runtimeMeasurementRulerMode As Integer
     Private _runtimeMeasurementRulerLengthMillimeters As Double

@@ -1,0 +1,8 @@
+Public Class AiStudentRow
+End Class
+
+Public Class AiTrueFalseRow
+End Class
+
+Public Class AiStructuredQuestionRow
+End Class
