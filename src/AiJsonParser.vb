@@ -46,7 +46,7 @@ Public NotInheritable Class AiJsonParser
                 .GradeName = ReadOptionalString(root, "grade"),
                 .ClassSection = ReadOptionalString(root, "classSection")
             }
-            If expectedKind = AiImportKind.StudentNames Then
+            If expectedKind = AiImportKind.Students Then
                 ParseStudents(root, payload.Students)
             ElseIf expectedKind = AiImportKind.TrueFalse Then
                 ParseTrueFalse(root, payload.TrueFalseQuestions)
@@ -64,7 +64,7 @@ Public NotInheritable Class AiJsonParser
             ' output.Count + 1 is the 1-based position of the item, because every earlier item was
             ' added before this one.
             If item.ValueKind <> JsonValueKind.Object OrElse Not item.TryGetProperty("name", Nothing) OrElse item.GetProperty("name").ValueKind <> JsonValueKind.String Then Throw New FormatException($"Student {output.Count + 1} must contain a string 'name'.")
-            output.Add(New AiStudentRow(item.GetProperty("name").GetString()))
+            output.Add(New AiStudentRow() With {.Name = item.GetProperty("name").GetString()})
         Next
     End Sub
     Private Shared Sub ParseTrueFalse(root As JsonElement, output As List(Of AiTrueFalseRow))
@@ -74,7 +74,7 @@ Public NotInheritable Class AiJsonParser
             If item.ValueKind <> JsonValueKind.Object OrElse Not item.TryGetProperty("text", Nothing) OrElse item.GetProperty("text").ValueKind <> JsonValueKind.String Then Throw New FormatException($"Question {output.Count + 1} must contain a string 'text'.")
             ' A missing correctAnswer, the string "true", or any value other than JSON true all
             ' give False.
-            output.Add(New AiTrueFalseRow(item.GetProperty("text").GetString(), item.TryGetProperty("correctAnswer", Nothing) AndAlso item.GetProperty("correctAnswer").ValueKind = JsonValueKind.True))
+            output.Add(New AiTrueFalseRow() With {.QuestionText = item.GetProperty("text").GetString(), .CorrectAnswer = item.TryGetProperty("correctAnswer", Nothing) AndAlso item.GetProperty("correctAnswer").ValueKind = JsonValueKind.True})
         Next
     End Sub
     Private Shared Sub ParseStructured(root As JsonElement, expectedKind As AiImportKind, output As List(Of AiStructuredQuestionRow))
@@ -82,8 +82,8 @@ Public NotInheritable Class AiJsonParser
         If items.GetArrayLength() > MaxJsonRows Then Throw New FormatException($"Limit exceeded: {MaxJsonRows} records per import.")
         For Each item In items.EnumerateArray()
             If item.ValueKind <> JsonValueKind.Object Then Throw New FormatException("A question must be a JSON object.")
-            Dim row As New AiStructuredQuestionRow(expectedKind, "")
-            row.Text = ReadOptionalString(item, "text")
+            Dim row As New AiStructuredQuestionRow()
+            row.QuestionText = ReadOptionalString(item, "text")
             ' FillBlank rows never read correctAnswer, so its presence and type are not checked.
             If expectedKind <> AiImportKind.FillBlank Then row.CorrectAnswer = ReadOptionalString(item, "correctAnswer")
             ' Every other structured kind, FillBlank included, must carry a "pairs" array, which
@@ -93,18 +93,18 @@ Public NotInheritable Class AiJsonParser
                 If options.GetArrayLength() > AiContentConstraints.MaxOptions Then Throw New FormatException($"'options' must be an array of no more than {AiContentConstraints.MaxOptions} options.")
                 For Each [option] In options.EnumerateArray()
                     If [option].ValueKind <> JsonValueKind.Object Then Throw New FormatException("Each option must be an object.")
-                    row.Options.Add(New OptionItem(ReadOptionalString([option], "code"), ReadOptionalString([option], "text")))
+                    row.Options.Add(New AiChoiceOption() With {.Code = ReadOptionalString([option], "code"), .Text = ReadOptionalString([option], "text")})
                 Next
             Else
                 Dim pairs = GetArray(item, "pairs")
                 If pairs.GetArrayLength() > AiContentConstraints.MaxOptions Then Throw New FormatException($"'pairs' must be an array of no more than {AiContentConstraints.MaxOptions} pairs.")
                 For Each pair In pairs.EnumerateArray()
                     If pair.ValueKind <> JsonValueKind.Object Then Throw New FormatException("Each pair must be an object.")
-                    row.Pairs.Add(New QuestionPair(ReadOptionalString(pair, "left"), ReadOptionalString(pair, "right")))
+                    row.Pairs.Add(New AiMatchingPair() With {.Left = ReadOptionalString(pair, "left"), .Right = ReadOptionalString(pair, "right")})
                 Next
             End If
             ' One failing row rejects the whole file, not just that row.
-            If Not row.IsValid Then Throw New FormatException("Unsupported structured question type.")
+            If expectedKind = AiImportKind.Students OrElse expectedKind = AiImportKind.TrueFalse Then Throw New FormatException("Unsupported structured question type.")
             output.Add(row)
         Next
     End Sub

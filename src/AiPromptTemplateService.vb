@@ -75,7 +75,7 @@ Public NotInheritable Class AiPromptTemplateService
         Dim root As New Dictionary(Of String, Object)
         root("schemaVersion") = CDec(SchemaVersion)
         root("dataType") = kind.JsonValue()
-        If kind = AiImportKind.StudentNames Then
+        If kind = AiImportKind.Students Then
             root("students") = New Object() {
                 New Dictionary(Of String, Object) From {
                     {"name", "Art_School_Ek_Architectural_School_Ek"}
@@ -100,7 +100,7 @@ Public NotInheritable Class AiPromptTemplateService
     End Function
 
     Private Shared Function BuildInstructionLines(kind As AiImportKind, usesImages As Boolean) As String()
-        If kind = AiImportKind.StudentNames Then
+        If kind = AiImportKind.Students Then
             Return New String() {
                 "STUDENT NAMES MODE: ATTACHED IMAGES ARE REQUIRED.",
                 "Read only student NAMES visible in the attached images, across all pages.",

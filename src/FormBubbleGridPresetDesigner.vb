@@ -1438,7 +1438,7 @@ Public NotInheritable Class FormBubbleGridPresetDesigner
         Dim item As New OMRBubbleGridLayoutItem With {
             .RowCount = OMRBubblePresetLayout.GetTotalQuestionRows(preset),
             .ColumnCount = Math.Max(1, preset.ColumnCount),
-            .SplitMode = If(questionColumnCount > 1, OMRBubbleGridSplitMode.EveryNRows, OMRBubbleGridSplitMode.None),
+            .SplitMode = If(questionColumnCount > 1, OMRBubbleGridSplitMode.ByRowsPerSection, OMRBubbleGridSplitMode.None),
             .SplitValue = rowsPerQuestionColumn,
             .SectionDirection = If(preset.AnswerOrientation = OMRBubbleAnswerOrientation.Horizontal, OMRBubbleGridSectionDirection.Vertical, OMRBubbleGridSectionDirection.Horizontal),
             .SectionGapMm = Math.Max(0.0R, preset.QuestionColumnGapMm),

@@ -592,7 +592,7 @@ Public Class FormLocalGradingServer
         Dim tempPath As String = path & ".tmp"
         Try
             File.WriteAllText(tempPath, If(requirePin, "RequirePin=True", "RequirePin=False"))
-            File.Move(tempPath, path, True)
+            If File.Exists(path) Then File.Replace(tempPath, path, Nothing) Else File.Move(tempPath, path)
         Finally
             ' Removes the leftover temporary file when the write or the move failed. After a
             ' successful Move the temp path no longer exists.

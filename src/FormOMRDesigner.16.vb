@@ -1,7 +1,74 @@
 Imports OMRSheetDesigner.Localization
+Imports System.Runtime.InteropServices
 
 Partial Public Class FormOMRDesigner
     Inherits Form
+
+    Private Const OMRNM_ID_FILE_NEW As Integer = 28929
+    Private Const OMRNM_ID_FILE_OPEN As Integer = 28930
+    Private Const OMRNM_ID_FILE_SAVE As Integer = 28931
+    Private Const OMRNM_ID_FILE_SAVE_AS As Integer = 28932
+    Private Const OMRNM_ID_EDIT_UNDO As Integer = 29185
+    Private Const OMRNM_ID_EDIT_REDO As Integer = 29186
+    Private Const OMRNM_ID_EDIT_CUT As Integer = 29187
+    Private Const OMRNM_ID_EDIT_COPY As Integer = 29188
+    Private Const OMRNM_ID_EDIT_PASTE As Integer = 29189
+    Private Const OMRNM_ID_EDIT_DUPLICATE As Integer = 29190
+    Private Const OMRNM_ID_EDIT_DELETE As Integer = 29191
+    Private Const OMRNM_ID_ARRANGE_FRONT As Integer = 29441
+    Private Const OMRNM_ID_ARRANGE_BACK As Integer = 29442
+    Private Const OMRNM_ID_VIEW_FULL_SCREEN As Integer = 29697
+    Private Const OMRNM_MF_STRING As UInteger = &H0UI
+    Private Const OMRNM_MF_BYCOMMAND As UInteger = &H0UI
+    Private Const OMRNM_MF_GRAYED As UInteger = &H1UI
+    Private Const OMRNM_MF_POPUP As UInteger = &H10UI
+    Private Const OMRNM_MF_SEPARATOR As UInteger = &H800UI
+    Private Const OMRNM_WM_COMMAND As Integer = &H111
+    Private Const OMRNM_WM_INITMENUPOPUP As Integer = &H117
+    Private OMRNM_RootMenu As IntPtr = IntPtr.Zero
+    Private OMRNM_MenuInstalled As Boolean
+    Private OMRNM_MenuAttached As Boolean
+    Private OMRNM_MessageWindow As NativeMainMenuMessageWindow
+
+    <DllImport("user32.dll", EntryPoint:="CreateMenu", SetLastError:=True)>
+    Private Shared Function OMRNM_CreateMenu() As IntPtr
+    End Function
+
+    <DllImport("user32.dll", EntryPoint:="CreatePopupMenu", SetLastError:=True)>
+    Private Shared Function OMRNM_CreatePopupMenu() As IntPtr
+    End Function
+
+    <DllImport("user32.dll", EntryPoint:="DestroyMenu", SetLastError:=True)>
+    Private Shared Function OMRNM_DestroyMenu(hMenu As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    <DllImport("user32.dll", EntryPoint:="AppendMenuW", CharSet:=CharSet.Unicode, SetLastError:=True)>
+    Private Shared Function OMRNM_AppendMenu(hMenu As IntPtr, uFlags As UInteger, uIDNewItem As UIntPtr, lpNewItem As String) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    <DllImport("user32.dll", EntryPoint:="SetMenu", SetLastError:=True)>
+    Private Shared Function OMRNM_SetMenu(hWnd As IntPtr, hMenu As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    <DllImport("user32.dll", EntryPoint:="DrawMenuBar", SetLastError:=True)>
+    Private Shared Function OMRNM_DrawMenuBar(hWnd As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    <DllImport("user32.dll", EntryPoint:="EnableMenuItem")>
+    Private Shared Function OMRNM_EnableMenuItem(hMenu As IntPtr, uIDEnableItem As UInteger, uEnable As UInteger) As Integer
+    End Function
+
+    <DllImport("user32.dll", EntryPoint:="CheckMenuItem")>
+    Private Shared Function OMRNM_CheckMenuItem(hMenu As IntPtr, uIDCheckItem As UInteger, uCheck As UInteger) As Integer
+    End Function
+
+    Private Sub OMRNM_DestroyCreatedMenus()
+        ' Destroying the root menu also destroys the popup menus appended to it.
+        If OMRNM_RootMenu <> IntPtr.Zero Then
+            OMRNM_DestroyMenu(OMRNM_RootMenu)
+            OMRNM_RootMenu = IntPtr.Zero
+        End If
+    End Sub
 
     Private Sub RuntimePageDesigner_TableEditRequested(sender As Object, e As OMRDesignerTableEditRequestedEventArgs)
         ' A missing snapshot or object id leaves the table untouched and shows no dialog.
@@ -416,6 +483,64 @@ Partial Public Class FormOMRDesigner
     End Sub
 
     Private Sub OMRNM_InstallNativeMainMenu()
+        If OMRNM_MenuInstalled OrElse IsDisposed OrElse Not IsHandleCreated Then
+            Return
+        End If
+
+        Try
+            OMRNM_RootMenu = OMRNM_CreateMenu()
+            If OMRNM_RootMenu = IntPtr.Zero Then
+                Return
+            End If
+
+            Dim fileMenu As IntPtr = OMRNM_CreatePopupMenu()
+            OMRNM_AppendCommand(fileMenu, OMRNM_ID_FILE_NEW, OMRLanguageBridge.T("NativeMenu.FileNew", "&New Template"))
+            OMRNM_AppendCommand(fileMenu, OMRNM_ID_FILE_OPEN, OMRLanguageBridge.T("NativeMenu.FileOpen", "&Open Template..."))
+            OMRNM_AppendSeparator(fileMenu)
+            OMRNM_AppendCommand(fileMenu, OMRNM_ID_FILE_SAVE, OMRLanguageBridge.T("NativeMenu.FileSave", "&Save"))
+            OMRNM_AppendCommand(fileMenu, OMRNM_ID_FILE_SAVE_AS, OMRLanguageBridge.T("NativeMenu.FileSaveAs", "Save &As..."))
+            OMRNM_AppendPopup(OMRNM_RootMenu, fileMenu, OMRLanguageBridge.T("NativeMenu.File", "&File"))
+
+            Dim editMenu As IntPtr = OMRNM_CreatePopupMenu()
+            OMRNM_AppendCommand(editMenu, OMRNM_ID_EDIT_UNDO, OMRLanguageBridge.T("NativeMenu.EditUndo", "&Undo"))
+            OMRNM_AppendCommand(editMenu, OMRNM_ID_EDIT_REDO, OMRLanguageBridge.T("NativeMenu.EditRedo", "&Redo"))
+            OMRNM_AppendSeparator(editMenu)
+            OMRNM_AppendCommand(editMenu, OMRNM_ID_EDIT_CUT, OMRLanguageBridge.T("NativeMenu.EditCut", "Cu&t"))
+            OMRNM_AppendCommand(editMenu, OMRNM_ID_EDIT_COPY, OMRLanguageBridge.T("NativeMenu.EditCopy", "&Copy"))
+            OMRNM_AppendCommand(editMenu, OMRNM_ID_EDIT_PASTE, OMRLanguageBridge.T("NativeMenu.EditPaste", "&Paste"))
+            OMRNM_AppendCommand(editMenu, OMRNM_ID_EDIT_DUPLICATE, OMRLanguageBridge.T("NativeMenu.EditDuplicate", "D&uplicate"))
+            OMRNM_AppendCommand(editMenu, OMRNM_ID_EDIT_DELETE, OMRLanguageBridge.T("NativeMenu.EditDelete", "&Delete"))
+            OMRNM_AppendPopup(OMRNM_RootMenu, editMenu, OMRLanguageBridge.T("NativeMenu.Edit", "&Edit"))
+
+            Dim arrangeMenu As IntPtr = OMRNM_CreatePopupMenu()
+            OMRNM_AppendCommand(arrangeMenu, OMRNM_ID_ARRANGE_FRONT, OMRLanguageBridge.T("NativeMenu.ArrangeFront", "Bring to &Front"))
+            OMRNM_AppendCommand(arrangeMenu, OMRNM_ID_ARRANGE_BACK, OMRLanguageBridge.T("NativeMenu.ArrangeBack", "Send to &Back"))
+            OMRNM_AppendPopup(OMRNM_RootMenu, arrangeMenu, OMRLanguageBridge.T("NativeMenu.Arrange", "&Arrange"))
+
+            Dim viewMenu As IntPtr = OMRNM_CreatePopupMenu()
+            OMRNM_AppendCommand(viewMenu, OMRNM_ID_VIEW_FULL_SCREEN, OMRLanguageBridge.T("NativeMenu.ViewFullScreen", "&Full Screen Workspace"))
+            OMRNM_AppendPopup(OMRNM_RootMenu, viewMenu, OMRLanguageBridge.T("NativeMenu.View", "&View"))
+        Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+            ' Without the user32 menu functions (Windows Forms on Mono) there is no native menu
+            ' bar; the toolbar buttons stay the way to these commands.
+            Debug.WriteLine("Native main menu unavailable: " & ex.Message)
+            OMRNM_RootMenu = IntPtr.Zero
+            Return
+        End Try
+
+        ' The message window sees WM_INITMENUPOPUP and WM_COMMAND before the form does.
+        OMRNM_MessageWindow = New NativeMainMenuMessageWindow(Me)
+        OMRNM_MessageWindow.AssignHandle(Handle)
+        OMRNM_MenuInstalled = True
+        OMRNM_MenuAttached = False
+
+        If PanelTop IsNot Nothing Then
+            RemoveHandler PanelTop.VisibleChanged, AddressOf OMRNM_PanelTop_VisibleChanged
+            AddHandler PanelTop.VisibleChanged, AddressOf OMRNM_PanelTop_VisibleChanged
+        End If
+
+        OMRNM_UpdateNativeMenuStates()
+        OMRNM_SynchronizeNativeMenuVisibility()
     End Sub
 
     Private Sub OMRNM_PanelTop_VisibleChanged(sender As Object, e As EventArgs)
@@ -617,7 +742,7 @@ Partial Public Class FormOMRDesigner
         End If
 
         If OMRNM_MessageWindow IsNot Nothing Then
-            OMRNM_MessageWindow.DetachFromWindow()
+            OMRNM_MessageWindow.ReleaseHandle()
             OMRNM_MessageWindow = Nothing
         End If
 

@@ -61,7 +61,7 @@ Partial Public Class FormOMRDesigner
                 _currentTemplateProject = createdTemplate
                 ' An empty path marks the document as never saved, so the next Save goes through
                 ' Save As.
-                _currentTemplateFilePath = String.Empty
+                OMRTP_CurrentTemplateFilePath = String.Empty
 
                 ' A question paper always starts from a FullA4 blank document, whatever SheetType
                 ' the dialog chose.
@@ -585,7 +585,7 @@ Partial Public Class FormOMRDesigner
     Private Sub OMRTP_WireClickCommand(objectName As String, handler As EventHandler)
         ' A control takes precedence. A ToolStripItem with the same name is wired only when no
         ' control matches.
-        Dim targetControl As Control = OMRTP_FindControlByName(Me, objectName)
+        Dim targetControl As Control = FindControlRecursive(Me, objectName)
 
         If targetControl IsNot Nothing Then
             RemoveHandler targetControl.Click, handler
@@ -593,7 +593,7 @@ Partial Public Class FormOMRDesigner
             Return
         End If
 
-        Dim targetItem As ToolStripItem = OMRTP_FindToolStripItemByName(Me, objectName)
+        Dim targetItem As ToolStripItem = FindPdfExportToolStripItemByName(Me, objectName)
 
         If targetItem IsNot Nothing Then
             RemoveHandler targetItem.Click, handler

@@ -41,7 +41,6 @@ Partial Public Class FormOMRDesigner
             OMRTP_IsApplyingDocumentTransition = True
             Try
                 _currentTemplateProject = recoveredProject
-                _currentTemplateFilePath = String.Empty
                 OMRTP_CurrentTemplateFilePath = String.Empty
                 ApplyActiveTemplateToDesigner()
                 If recoveredProject.DocumentType = OMRTemplateDocumentType.QuestionPaper Then
@@ -112,7 +111,7 @@ Partial Public Class FormOMRDesigner
     Private Shared Function OMRASR_CloneProject(sourceProject As OMRTemplateProject) As OMRTemplateProject
         If sourceProject Is Nothing Then Throw New IO.InvalidDataException("The recovery project metadata is unavailable.")
 
-        Dim clone = Text.Json.JsonSerializer.Deserialize(Of OMRTemplateProject)(Text.Json.JsonSerializer.Serialize(sourceProject))
+        Dim clone = System.Text.Json.JsonSerializer.Deserialize(Of OMRTemplateProject)(System.Text.Json.JsonSerializer.Serialize(sourceProject))
         If clone Is Nothing Then Throw New IO.InvalidDataException("The recovery project metadata could not be cloned.")
         clone.EnsureProjectIdentity()
         Return clone

@@ -648,7 +648,7 @@ Partial Public Class FormOMRDesigner
 
                 Dim optionalUtf8NoBom As New UTF8Encoding(False)
                 File.WriteAllText(optionalTempFile, optionalJsonText, optionalUtf8NoBom)
-                File.Move(optionalTempFile, optionalSaveDialog.FileName, True)
+                If File.Exists(optionalSaveDialog.FileName) Then File.Replace(optionalTempFile, optionalSaveDialog.FileName, Nothing) Else File.Move(optionalTempFile, optionalSaveDialog.FileName)
                 ' Cleared after a successful move, so the cleanup in Finally runs only when the
                 ' write or move failed.
                 optionalTempFile = String.Empty

@@ -126,7 +126,7 @@ Partial Public Class FormOMRDesigner
 
 #Region "OMR template save as"
 
-    Private _currentTemplateFilePath As String
+    Private OMRTP_CurrentTemplateFilePath As String
     Private OMRSAVEAS_CommandInstalled As Boolean
 
     Private Sub OMRSAVEAS_Form_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
@@ -176,7 +176,7 @@ Partial Public Class FormOMRDesigner
         Dim currentFilePath As String = String.Empty
         ' Both paths go through GetFullPath so relative and absolute forms of the same file
         ' compare equal. OrdinalIgnoreCase matches Windows path comparison.
-        If Not String.IsNullOrWhiteSpace(_currentTemplateFilePath) Then currentFilePath = Path.GetFullPath(_currentTemplateFilePath)
+        If Not String.IsNullOrWhiteSpace(OMRTP_CurrentTemplateFilePath) Then currentFilePath = Path.GetFullPath(OMRTP_CurrentTemplateFilePath)
         Dim newFullPath As String = Path.GetFullPath(newFilePath)
 
         ' AndAlso binds tighter than OrElse, so this reads as (same file) OrElse (target missing)
@@ -187,7 +187,7 @@ Partial Public Class FormOMRDesigner
             ' These values are captured so a failed save can point the project back at its
             ' previous name and file.
             Dim originalName As String = _currentTemplateProject.TemplateName
-            Dim originalFilePath As String = _currentTemplateFilePath
+            Dim originalFilePath As String = OMRTP_CurrentTemplateFilePath
             Dim originalModifiedAt As DateTime = _currentTemplateProject.ModifiedAtLocal
             Try
                 Dim pageDesigner As UserControlOMRPageDesigner = UserControlomrPageDesigner1
@@ -201,7 +201,7 @@ Partial Public Class FormOMRDesigner
                 ' The file path and title are updated only after the write succeeds, so a failure
                 ' leaves the form bound to the old file.
                 OMRSAVEAS_SaveTemplateSafely(_currentTemplateProject, newFullPath)
-                _currentTemplateFilePath = newFullPath
+                OMRTP_CurrentTemplateFilePath = newFullPath
                 OMRSAVEAS_UpdateWindowTitle()
                 MessageBox.Show(Me, OMRMessageBoxText.F("M051", "Template saved successfully as:\n{0}", New Object() {newName}), OMRMessageBoxText.T("M043", "Save As"), MessageBoxButtons.OK, MessageBoxIcon.Information)
             Catch ex As Exception
@@ -209,7 +209,7 @@ Partial Public Class FormOMRDesigner
                 ' ObjectsJson.
                 _currentTemplateProject.TemplateName = originalName
                 _currentTemplateProject.ModifiedAtLocal = originalModifiedAt
-                _currentTemplateFilePath = originalFilePath
+                OMRTP_CurrentTemplateFilePath = originalFilePath
                 MessageBox.Show(Me, OMRMessageBoxText.F("M052", "Failed to save the template with the new name.\n\n{0}", New Object() {ex.Message}), OMRMessageBoxText.T("M043", "Save As"), MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
@@ -236,7 +236,7 @@ Partial Public Class FormOMRDesigner
             OMRTemplateStorage.SaveTemplate(templateProject, temporaryPath)
             ' With overwrite set to True an existing template is replaced in one step. Readers see
             ' either the old file or the complete new one.
-            File.Move(temporaryPath, fullPath, True)
+            If File.Exists(fullPath) Then File.Replace(temporaryPath, fullPath, Nothing) Else File.Move(temporaryPath, fullPath)
         Finally
             ' After a successful move the temp file is gone, so this deletes only leftovers from a
             ' failed write. Delete errors are swallowed so the original exception reaches the
@@ -359,7 +359,7 @@ Partial Public Class FormOMRDesigner
             Return
         End If
 
-        If String.IsNullOrWhiteSpace(_currentTemplateFilePath) Then
+        If String.IsNullOrWhiteSpace(OMRTP_CurrentTemplateFilePath) Then
             MessageBox.Show(Me, OMRMessageBoxText.T("M054", "The active template does not have a valid file path."), OMRMessageBoxText.T("M041", "Save Template"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
@@ -376,7 +376,7 @@ Partial Public Class FormOMRDesigner
             Dim layoutJson As String = pageDesigner.PageSurface.ExportLayoutToJson()
             If String.IsNullOrWhiteSpace(layoutJson) Then Throw New InvalidDataException("The current OMR layout is empty.")
             _currentTemplateProject.ObjectsJson = layoutJson
-            OMRSAVE_SaveCurrentTemplateSafely(_currentTemplateProject, _currentTemplateFilePath)
+            OMRSAVE_SaveCurrentTemplateSafely(_currentTemplateProject, OMRTP_CurrentTemplateFilePath)
             MessageBox.Show(Me, OMRMessageBoxText.T("M040", "Template saved successfully."), OMRMessageBoxText.T("M041", "Save Template"), MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
             MessageBox.Show(Me, OMRMessageBoxText.F("M056", "Failed to save the template.\n\n{0}", New Object() {ex.Message}), OMRMessageBoxText.T("M041", "Save Template"), MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -397,7 +397,7 @@ Partial Public Class FormOMRDesigner
         Dim temporaryPath As String = Path.Combine(directoryPath, Path.GetFileName(fullPath) & ".tmp." & Guid.NewGuid().ToString("N"))
         Try
             OMRTemplateStorage.SaveTemplate(templateProject, temporaryPath)
-            File.Move(temporaryPath, fullPath, True)
+            If File.Exists(fullPath) Then File.Replace(temporaryPath, fullPath, Nothing) Else File.Move(temporaryPath, fullPath)
         Finally
             If File.Exists(temporaryPath) Then
                 Try

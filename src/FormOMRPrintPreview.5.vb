@@ -134,8 +134,8 @@ Partial Public NotInheritable Class FormOMRPrintPreview
 
     Private Async Sub ButtonAutoRepairMarks_Click(sender As Object, e As EventArgs)
         ' Repair is blocked while printing, before the preview is ready, in grading sessions, and
-        ' when there is no content.
-        If _isPrinting OrElse Not _previewReady OrElse IsGradingSessionPrintMode OrElse _printContentMode = PrintContentMode.None Then Return
+        ' when only the question paper is shown.
+        If _isPrinting OrElse Not _previewReady OrElse IsGradingSessionPrintMode OrElse _printContentMode = PrintContentMode.QuestionPaperOnly Then Return
         If MessageBox.Show(Me, OMRMessageBoxText.T("M068", "Add missing corner markers and automatically position all four within the selected printer's printable A4 area?\nTheir saved positions will be updated; page scale stays at 100%."), OMRMessageBoxText.T("M069", "Auto-fix OMR Registration Marks"), MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
 
         ' Repair runs first so the placement check below measures the updated marks.

@@ -5,10 +5,10 @@ Partial Public NotInheritable Class FormOMRPrintPreview
 
     ''' <summary>
     ''' Returns True when printing may proceed. Only the exact 100% geometry mode is checked, and
-    ''' grading sheets are exempt.
+    ''' the question paper alone is exempt.
     ''' </summary>
     Private Async Function ValidateExactPrinterSafeBeforePrintAsync() As Task(Of Boolean)
-        If _printContentMode = PrintContentType.GradingSheets Then Return True
+        If _printContentMode = PrintContentMode.QuestionPaperOnly Then Return True
         If ComboBoxGeometryMode.SelectedIndex <> 0 Then Return True
 
         Dim placement As ExactPrinterSafePlacementInfo = Await CalculateExactPrinterSafePlacementAsync()
@@ -53,7 +53,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
     End Function
 
     Private Async Function ApplySelectedPrintGeometryAsync() As Task
-        If _printContentMode = PrintContentType.GradingSheets Then Exit Function
+        If _printContentMode = PrintContentMode.QuestionPaperOnly Then Exit Function
         If Not _previewReady OrElse WebViewPrintPreview.CoreWebView2 Is Nothing Then Exit Function
 
         Select Case ComboBoxGeometryMode.SelectedIndex
@@ -78,7 +78,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
     End Function
 
     Private Async Function ApplyDirectPrintOriginCompensationAsync() As Task
-        If _printContentMode = PrintContentType.GradingSheets Then Exit Function
+        If _printContentMode = PrintContentMode.QuestionPaperOnly Then Exit Function
         If Not _previewReady OrElse WebViewPrintPreview.CoreWebView2 Is Nothing Then Exit Function
 
         Select Case ComboBoxGeometryMode.SelectedIndex

@@ -38,9 +38,9 @@ Partial Public NotInheritable Class FormOMRPrintPreview
                 Return
             End If
 
-            ' A batch document is built only for more than one student outside current-page mode.
+            ' A batch document is built only for more than one student outside question-paper mode.
             ' A single student prints the page already shown.
-            If _printContentMode <> PrintContentMode.CurrentPage AndAlso _printHtmlFactory IsNot Nothing AndAlso _printStudents.Count > 1 Then
+            If _printContentMode <> PrintContentMode.QuestionPaperOnly AndAlso _printHtmlFactory IsNot Nothing AndAlso _printStudents.Count > 1 Then
                 LabelStatus.Text = FormatPrintText("StatusPreparing", "Preparing {0} {1}...", _printStudents.Count.ToString(CultureInfo.InvariantCulture), GetPrintUnitLabel(_printStudents.Count))
                 Await NavigatePrintDocumentAsync(BuildBatchPrintHtml(_printStudents))
                 _displayingBatchDocument = True
@@ -104,7 +104,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
         Dim printUnitCount As Integer = GetCurrentPrintUnitCount()
 
         Try
-            If _printContentMode <> PrintContentMode.CurrentPage AndAlso _printHtmlFactory IsNot Nothing AndAlso _printStudents.Count > 1 Then
+            If _printContentMode <> PrintContentMode.QuestionPaperOnly AndAlso _printHtmlFactory IsNot Nothing AndAlso _printStudents.Count > 1 Then
                 LabelStatus.Text = FormatPrintText("StatusPreparing", "Preparing {0} {1}...", _printStudents.Count.ToString(CultureInfo.InvariantCulture), GetPrintUnitLabel(_printStudents.Count))
                 Await NavigatePrintDocumentAsync(BuildBatchPrintHtml(_printStudents))
                 _displayingBatchDocument = True

@@ -70,6 +70,18 @@ Partial Public NotInheritable Class FormOMRPrintPreview
 
 End Class
 
+''' <summary>
+''' The stages the splash shows, 0 to 4. MyApplication passes 1 and 2 around the database
+''' preparation; the main window reports the last two.
+''' </summary>
+Friend Enum OMRStartupSplashStage
+    Starting = 0
+    PreparingDatabase = 1
+    DatabaseReady = 2
+    FormShown = 3
+    StartupLayoutComplete = 4
+End Enum
+
 Friend NotInheritable Class OMRStartupSplashCoordinator
     Private Sub New()
     End Sub

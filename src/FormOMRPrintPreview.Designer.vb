@@ -247,8 +247,8 @@ Partial Public NotInheritable Class FormOMRPrintPreview
     Private Sub UpdateStudentSelectionControlState()
         Dim hasStudentSelection As Boolean = _printHtmlFactory IsNot Nothing AndAlso _studentDatabaseAvailable AndAlso _activeStudents.Count > 0 AndAlso Not _isPrinting
 
-        PanelStudentPrintBar.Visible = _printContentMode <> PrintContentMode.QuestionPaperDocument
-        PanelStudentPrintBar.Enabled = _printContentMode <> PrintContentMode.QuestionPaperDocument AndAlso _printHtmlFactory IsNot Nothing AndAlso Not _isPrinting
+        PanelStudentPrintBar.Visible = _printContentMode <> PrintContentMode.QuestionPaperOnly
+        PanelStudentPrintBar.Enabled = _printContentMode <> PrintContentMode.QuestionPaperOnly AndAlso _printHtmlFactory IsNot Nothing AndAlso Not _isPrinting
 
         ComboBoxPrintScope.Enabled = hasStudentSelection
 
@@ -266,7 +266,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
         ButtonNextStudent.Enabled = ComboBoxStudent.Enabled AndAlso _candidateStudents.Count > 1
         LabelStudent.Text = If(ComboBoxPrintScope.SelectedIndex = 0, PrintText("LabelStudent", "Student"), PrintText("LabelPreview", "Preview"))
 
-        If _printContentMode = PrintContentMode.QuestionPaperDocument Then
+        If _printContentMode = PrintContentMode.QuestionPaperOnly Then
             ButtonPrint.Text = PrintText("ButtonPrint", "Print")
         Else
             ButtonPrint.Text = If(_printStudents.Count > 1,
@@ -276,7 +276,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
     End Sub
 
     Private Sub UpdateStudentSelectionSummary()
-        If _printContentMode = PrintContentMode.QuestionPaperDocument Then
+        If _printContentMode = PrintContentMode.QuestionPaperOnly Then
             LabelStudentSelectionSummary.Text = PrintText("SummaryQuestionPaper", "Question paper document")
             LabelStudentPosition.Text = PrintText("PositionNotApplicable", "N/A")
             Exit Sub
@@ -448,7 +448,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
 
         Dim printerName As String = ComboBoxPrinter.SelectedItem.ToString()
 
-        If _printContentMode = PrintContentMode.QuestionPaperDocument Then
+        If _printContentMode = PrintContentMode.QuestionPaperOnly Then
             LabelStatus.Text = FormatPrintText(
                 "StatusQuestionPaper",
                 "Question paper • {0} • standard A4 100% • OMR geometry is not applied.",

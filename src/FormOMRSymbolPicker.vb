@@ -4,6 +4,10 @@ Imports System.Runtime.InteropServices
 Partial Public NotInheritable Class FormOMRSymbolPicker
     Inherits Form
 
+    <DllImport("user32.dll", CharSet:=CharSet.Unicode)>
+    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As String) As IntPtr
+    End Function
+
     Private Shared Function TR(ByVal key As String, ByVal englishFallback As String) As String
         Return OMRLanguageBridge.T("FormOMRSymbolPicker." & key, englishFallback)
     End Function
@@ -117,7 +121,7 @@ Partial Public NotInheritable Class FormOMRSymbolPicker
         }
         _search.Dock = DockStyle.Fill
         _search.Margin = New Padding(9, 12, 9, 12)
-        _search.PlaceholderText = TR("SearchPlaceholder", "Search a symbol or category...")
+        SendMessage(_search.Handle, &H1501, New IntPtr(1), TR("SearchPlaceholder", "Search a symbol or category..."))
         searchLayout.Controls.Add(instructionLabel, 0, 0)
         searchLayout.Controls.Add(_search, 1, 0)
         rootLayout.Controls.Add(searchLayout, 0, 0)

@@ -253,7 +253,7 @@ Partial Public NotInheritable Class FormOMRTextBlockEditor
             DirectionChooser.SelectedIndex = If(_existing.TextDirection = OMRTextDirection.RightToLeft, 0, 1)
             If _existing.TextAlignment = OMRTextAlignment.Center Then
                 AlignChooser.SelectedIndex = 1
-            ElseIf _existing.TextAlignment = OMRTextAlignment.Right Then
+            ElseIf (_existing.TextAlignment = OMRTextAlignment.Start) = (DirectionChooser.SelectedIndex = 0) Then
                 AlignChooser.SelectedIndex = 0
             Else
                 AlignChooser.SelectedIndex = 2
@@ -608,9 +608,9 @@ Partial Public NotInheritable Class FormOMRTextBlockEditor
             Case 1
                 alignment = OMRTextAlignment.Center
             Case 2
-                alignment = If(isRightToLeft, OMRTextAlignment.Left, OMRTextAlignment.Right)
+                alignment = If(isRightToLeft, OMRTextAlignment.End, OMRTextAlignment.Start)
             Case Else
-                alignment = If(isRightToLeft, OMRTextAlignment.Right, OMRTextAlignment.Left)
+                alignment = If(isRightToLeft, OMRTextAlignment.Start, OMRTextAlignment.End)
         End Select
         Dim richSpans As New List(Of OMRTextBlockSpan)
         Dim sourceText As String = Editor.Text

@@ -45,7 +45,7 @@ Partial Public Class FormProgramPreferences
                 HttpCompletionOption.ResponseContentRead,
                 cancellation.Token)
                 response.EnsureSuccessStatusCode()
-                responseText = Await response.Content.ReadAsStringAsync(cancellation.Token)
+                responseText = Await response.Content.ReadAsStringAsync()
             End Using
 
             ' The whole body has already been read by this point. Throwing JsonException sends an

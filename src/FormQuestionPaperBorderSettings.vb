@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class FormQuestionPaperBorderSettings
         Dim sourceSettings As QuestionPaperPageBorderSettings = If(initialSettings, New QuestionPaperPageBorderSettings()).CloneSettings()
         ' This applies the same normalisation as BuildSettingsFromControls, so the loaded values
         ' match what the dialog would produce itself.
-        sourceSettings.NormalizeForSafeA4(normalizeMargins:=False)
+        sourceSettings.NormalizeForSafeA4(migrateLegacyDefaultPattern:=False)
         SelectedColorValue = sourceSettings.BorderColor
 
         Dim labelHeading As New Label() With {.AutoSize = True, .Location = New Point(18, 14), .Font = New Font("Segoe UI", 11.0F, FontStyle.Bold), .Text = Loc("PageBorder", "Page Border")}
@@ -223,8 +223,8 @@ Partial Friend NotInheritable Class FormQuestionPaperBorderSettings
         NumericMarginLeft.Enabled = True
         ' The gap only applies to multi-line styles. None, Single, Dotted and Dashed disable it.
         Select Case style
-            Case QuestionPaperPageBorderStyle.Double,
-                 QuestionPaperPageBorderStyle.Triple,
+            Case QuestionPaperPageBorderStyle.DoubleLine,
+                 QuestionPaperPageBorderStyle.TripleLine,
                  QuestionPaperPageBorderStyle.ThinThick,
                  QuestionPaperPageBorderStyle.ThickThin,
                  QuestionPaperPageBorderStyle.ThinThickThin,
@@ -276,7 +276,7 @@ Partial Friend NotInheritable Class FormQuestionPaperBorderSettings
             .BottomMarginMm = CDbl(NumericMarginBottom.Value),
             .LeftMarginMm = CDbl(NumericMarginLeft.Value)
         }
-        settings.NormalizeForSafeA4(normalizeMargins:=False)
+        settings.NormalizeForSafeA4(migrateLegacyDefaultPattern:=False)
         Return settings
     End Function
 

@@ -369,7 +369,11 @@ Public NotInheritable Class LocalGradingServerService
     End Sub
 
     Private Sub GenerateNewPinLocked()
-        _currentPin = RandomNumberGenerator.GetInt32(0, 1000000).ToString("D6")
+        Dim pinBytes(3) As Byte
+        Using generator As RandomNumberGenerator = RandomNumberGenerator.Create()
+            generator.GetBytes(pinBytes)
+        End Using
+        _currentPin = (BitConverter.ToUInt32(pinBytes, 0) Mod 1000000UI).ToString("D6")
         If PinHasExpiry Then
             _pinExpiresUtc = DateTime.UtcNow.AddMinutes(PinLifetimeMinutes)
         Else
@@ -379,7 +383,9 @@ Public NotInheritable Class LocalGradingServerService
 
     Private Shared Function GenerateSessionToken() As String
         Dim tokenBytes(31) As Byte
-        RandomNumberGenerator.Fill(tokenBytes)
+        Using generator As RandomNumberGenerator = RandomNumberGenerator.Create()
+            generator.GetBytes(tokenBytes)
+        End Using
         Return Convert.ToBase64String(tokenBytes).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
     End Function
 
@@ -394,7 +400,11 @@ Public NotInheritable Class LocalGradingServerService
             Return False
         End If
 
-        Return CryptographicOperations.FixedTimeEquals(leftBytes, rightBytes)
+        Dim difference As Integer = 0
+        For byteIndex As Integer = 0 To leftBytes.Length - 1
+            difference = difference Or (leftBytes(byteIndex) Xor rightBytes(byteIndex))
+        Next
+        Return difference = 0
     End Function
 
     Private Function GetPairLockoutSeconds(remoteKey As String) As Integer
@@ -597,7 +607,7 @@ Public NotInheritable Class LocalGradingServerService
                 client = Await listener.AcceptTcpClientAsync()
                 Dim acceptedClient As TcpClient = client
                 client = Nothing
-                Task.Run(Async Function() Await HandleClientAsync(acceptedClient, cancellationToken))
+                Task.Run(Function() HandleClientAsync(acceptedClient, cancellationToken))
             Catch ex As ObjectDisposedException
                 Exit While
             Catch ex As SocketException
@@ -629,7 +639,7 @@ Public NotInheritable Class LocalGradingServerService
             End If
 
             Try
-                Dim request As UdpReceiveResult = Await discoveryListener.ReceiveAsync().WaitAsync(cancellationToken)
+                Dim request As UdpReceiveResult = Await discoveryListener.ReceiveAsync()
                 Dim messageText As String = Encoding.UTF8.GetString(request.Buffer).Trim()
                 If Not String.Equals(messageText, DiscoveryRequestText, StringComparison.OrdinalIgnoreCase) Then
                     Continue While
@@ -717,7 +727,7 @@ Public NotInheritable Class LocalGradingServerService
         remoteAddress As IPAddress,
         cancellationToken As CancellationToken
     ) As Task
-        Dim path As String = request.Target.Split("?"c, StringSplitOptions.None)(0)
+        Dim path As String = request.Target.Split(New Char() {"?"c}, StringSplitOptions.None)(0)
 
         If String.Equals(request.Method, "OPTIONS", StringComparison.OrdinalIgnoreCase) Then
             Await WriteCorsPreflightResponseAsync(stream, cancellationToken)
@@ -1104,7 +1114,7 @@ Public NotInheritable Class LocalGradingServerService
                 Throw New IO.InvalidDataException("Invalid HTTP request.")
             End If
 
-            Dim requestLineParts As String() = headerLines(0).Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+            Dim requestLineParts As String() = headerLines(0).Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
             If requestLineParts.Length < 2 Then
                 Throw New IO.InvalidDataException("Invalid HTTP request line.")
             End If

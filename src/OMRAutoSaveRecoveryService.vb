@@ -98,7 +98,7 @@ Public NotInheritable Class OMRAutoSaveRecoveryService
             File.WriteAllText(markerTempPath,
                               DateTime.Now.ToString("O"),
                               New UTF8Encoding(False))
-            File.Move(markerTempPath, markerPath, True)
+            If File.Exists(markerPath) Then File.Replace(markerTempPath, markerPath, Nothing) Else File.Move(markerTempPath, markerPath)
         Finally
             If File.Exists(markerTempPath) Then
                 Try
@@ -387,7 +387,7 @@ Public NotInheritable Class OMRAutoSaveRecoveryService
 
         Try
             File.WriteAllText(tempPath, text, New UTF8Encoding(False))
-            File.Move(tempPath, filePath, True)
+            If File.Exists(filePath) Then File.Replace(tempPath, filePath, Nothing) Else File.Move(tempPath, filePath)
         Finally
             If File.Exists(tempPath) Then
                 Try
@@ -404,7 +404,7 @@ Public NotInheritable Class OMRAutoSaveRecoveryService
 
         Try
             File.Copy(sourcePath, tempPath, True)
-            File.Move(tempPath, destinationPath, True)
+            If File.Exists(destinationPath) Then File.Replace(tempPath, destinationPath, Nothing) Else File.Move(tempPath, destinationPath)
         Finally
             If File.Exists(tempPath) Then
                 Try

@@ -212,7 +212,7 @@ Friend NotInheritable Class OMRDesignerColorPaletteStore
             })
 
             File.WriteAllText(temporaryPath, jsonText)
-            File.Move(temporaryPath, filePath, True)
+            If File.Exists(filePath) Then File.Replace(temporaryPath, filePath, Nothing) Else File.Move(temporaryPath, filePath)
         Catch ex As IOException
         Catch ex As UnauthorizedAccessException
         End Try

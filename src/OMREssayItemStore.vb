@@ -64,7 +64,7 @@ Public NotInheritable Class OMREssayItemStore
         ' Fields are joined with character 30 so text and answer cannot shift into each other. The
         ' subject is left out because uniqueness per subject comes from the table constraint.
         Dim canonical As String = item.Text.Trim() & ChrW(30) & (If(item.ModelAnswer, String.Empty)).Trim() & ChrW(30) & item.MaxScore.ToString(CultureInfo.InvariantCulture)
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(canonical)))
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(canonical))).Replace("-", "")
     End Function
 
     Public Shared Function SaveBatch(items As IEnumerable(Of EssayItem)) As BatchResult

@@ -123,7 +123,7 @@ Public NotInheritable Class OMRGradingSessionPrintPlan
             ' The hash of the raw file bytes is kept so VerifySourceFilesUnchanged can detect
             ' later edits.
             Dim snapshot = New ModelSnapshot() With {.ModelName = If(map.MapName, String.Empty), .FilePath = sourcePath,
-                                                          .FileSha256 = Convert.ToHexString(SHA256.HashData(File.ReadAllBytes(sourcePath))),
+                                                          .FileSha256 = BitConverter.ToString(SHA256.Create().ComputeHash(File.ReadAllBytes(sourcePath))).Replace("-", String.Empty),
                                                           .Surface = surface}
             plan._modelSnapshots.Add(snapshot)
 
@@ -176,7 +176,7 @@ Public NotInheritable Class OMRGradingSessionPrintPlan
         For Each snapshot In _modelSnapshots
 
             If Not File.Exists(snapshot.FilePath) OrElse Not String.Equals(snapshot.FileSha256,
-                                                                            Convert.ToHexString(SHA256.HashData(File.ReadAllBytes(snapshot.FilePath))),
+                                                                            BitConverter.ToString(SHA256.Create().ComputeHash(File.ReadAllBytes(snapshot.FilePath))).Replace("-", String.Empty),
                                                                             StringComparison.Ordinal) Then _
                 Throw New InvalidDataException("File '" & snapshot.ModelName & "' changed after the print preview was prepared. Select the grading session again.")
         Next

@@ -259,9 +259,9 @@ Friend NotInheritable Class OMRLicenseLeaseClient
         If String.IsNullOrWhiteSpace(accountEmail) Then Throw New LeaseApiException(
             "account_identity_unavailable")
         ' The email is trimmed and lowercased before hashing, so case or whitespace variants give
-        ' the same hash. ToHexString yields uppercase hex, which the pending-record check expects.
-        Dim accountHash As String = Convert.ToHexString(SHA256.HashData(
-            Encoding.UTF8.GetBytes(accountEmail.Trim().ToLowerInvariant())))
+        ' the same hash. Sha256Hex yields uppercase hex, which the pending-record check expects.
+        Dim accountHash As String = Sha256Hex(
+            Encoding.UTF8.GetBytes(accountEmail.Trim().ToLowerInvariant()))
         ' A SemaphoreSlim is used because registration spans awaits, which SyncLock cannot hold.
         ' Concurrent registrations run one after another.
         Await DeviceRegistrationGate.WaitAsync(cancellation)
@@ -327,7 +327,7 @@ Friend NotInheritable Class OMRLicenseLeaseClient
                     cancellation)
                     ' The body is read before the status check, so the server's error code can be
                     ' reported. A body that is not JSON always yields invalid_server_response.
-                    Dim body As String = Await response.Content.ReadAsStringAsync(cancellation)
+                    Dim body As String = Await response.Content.ReadAsStringAsync()
                     Dim document As JsonDocument = Nothing
                     Try
                         document = JsonDocument.Parse(body)
@@ -466,7 +466,7 @@ Friend NotInheritable Class OMRLicenseLeaseClient
             Using response As HttpResponseMessage = Await Http.SendAsync(
                 request, HttpCompletionOption.ResponseHeadersRead,
                 cancellation)
-                Dim body As String = Await response.Content.ReadAsStringAsync(cancellation)
+                Dim body As String = Await response.Content.ReadAsStringAsync()
                 Dim document As JsonDocument = Nothing
                 Try
                     document = JsonDocument.Parse(body)
@@ -522,13 +522,14 @@ Friend NotInheritable Class OMRLicenseLeaseClient
             If signature.Length <> 384 Then Throw New IO.InvalidDataException(
                 "Invalid RSA signature size.")
             Using rsaKey As RSA = RSA.Create()
-                rsaKey.ImportFromPem(PublicKeyPem.AsSpan())
+                Dim subjectPublicKeyInfo As Byte() = Convert.FromBase64String(String.Concat(
+                    PublicKeyPem.Split(ChrW(10)).Where(Function(line) Not line.StartsWith("-----", StringComparison.Ordinal))))
+                rsaKey.ImportParameters(ReadRsaSubjectPublicKeyInfo(subjectPublicKeyInfo))
                 ' The key is checked as well as the ticket's declared fingerprint. The embedded
                 ' key must be 3072-bit, and the SHA-256 of its SubjectPublicKeyInfo must equal the
                 ' pinned value.
                 If rsaKey.KeySize <> 3072 OrElse
-                   Convert.ToHexString(SHA256.HashData(
-                       rsaKey.ExportSubjectPublicKeyInfo())) <> PinnedFingerprint Then Throw New IO.InvalidDataException(
+                   Sha256Hex(subjectPublicKeyInfo) <> PinnedFingerprint Then Throw New IO.InvalidDataException(
                     "Embedded public key mismatch.")
                 ' The signature covers the fixed prefix plus the payload text exactly as received.
                 ' The payload is verified before it is decoded or parsed.
@@ -555,12 +556,12 @@ Friend NotInheritable Class OMRLicenseLeaseClient
                 ' The expected device hash is lowercase hex of SHA-256 over the prefix plus the
                 ' lowercase UUID. The comparison is case-sensitive, and the length check keeps
                 ' FixedTimeEquals comparing equal-length inputs.
-                Dim expectedDevice As String = Convert.ToHexString(
-                    SHA256.HashData(Encoding.UTF8.GetBytes("OMRSheetDesigner-device-v1:" & uuid))).
+                Dim expectedDevice As String = Sha256Hex(
+                    Encoding.UTF8.GetBytes("OMRSheetDesigner-device-v1:" & uuid)).
                     ToLowerInvariant()
                 Dim actualDevice As String = StringField(lease, "device_hash")
                 If actualDevice.Length <> 64 OrElse
-                   Not CryptographicOperations.FixedTimeEquals(
+                   Not FixedTimeEquals(
                        Encoding.ASCII.GetBytes(expectedDevice),
                        Encoding.ASCII.GetBytes(actualDevice)) Then Throw New IO.InvalidDataException(
                     "License belongs to another device.")
@@ -764,11 +765,78 @@ Friend NotInheritable Class OMRLicenseLeaseClient
             Guid.NewGuid().ToString("N") & ".tmp"
         Try
             IO.File.WriteAllBytes(temporary, protectedBytes)
-            IO.File.Move(temporary, fileName, True)
+            If IO.File.Exists(fileName) Then IO.File.Replace(temporary, fileName, Nothing) Else IO.File.Move(temporary, fileName)
         Finally
             If IO.File.Exists(temporary) Then IO.File.Delete(temporary)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Uppercase hex of the SHA-256 of data.
+    ''' </summary>
+    Private Shared Function Sha256Hex(data As Byte()) As String
+        Using hasher As SHA256 = SHA256.Create()
+            Return BitConverter.ToString(hasher.ComputeHash(data)).Replace("-", String.Empty)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Compares every byte whatever the first difference, so the time taken does not tell where
+    ''' the inputs differ.
+    ''' </summary>
+    Private Shared Function FixedTimeEquals(left As Byte(), right As Byte()) As Boolean
+        If left.Length <> right.Length Then Return False
+        Dim difference As Integer = 0
+        For index As Integer = 0 To left.Length - 1
+            difference = difference Or (CInt(left(index)) Xor CInt(right(index)))
+        Next
+        Return difference = 0
+    End Function
+
+    ''' <summary>
+    ''' Reads modulus and exponent from a DER SubjectPublicKeyInfo: SEQUENCE { SEQUENCE { algorithm },
+    ''' BIT STRING { SEQUENCE { INTEGER modulus, INTEGER exponent } } }.
+    ''' </summary>
+    Private Shared Function ReadRsaSubjectPublicKeyInfo(der As Byte()) As RSAParameters
+        Dim position As Integer = 0
+        ReadDerHeader(der, position, &H30)
+        position += ReadDerHeader(der, position, &H30)
+        ReadDerHeader(der, position, &H3)
+        position += 1
+        ReadDerHeader(der, position, &H30)
+        Dim modulus As Byte() = ReadDerUnsignedInteger(der, position)
+        Return New RSAParameters With {.Modulus = modulus, .Exponent = ReadDerUnsignedInteger(der, position)}
+    End Function
+
+    Private Shared Function ReadDerHeader(der As Byte(), ByRef position As Integer, expectedTag As Byte) As Integer
+        If position + 2 > der.Length OrElse der(position) <> expectedTag Then Throw New IO.InvalidDataException(
+            "Invalid public-key encoding.")
+        Dim length As Integer = der(position + 1)
+        position += 2
+        If length > &H80 Then
+            Dim lengthBytes As Integer = length - &H80
+            length = 0
+            For index As Integer = 1 To lengthBytes
+                length = (length << 8) Or der(position)
+                position += 1
+            Next
+        End If
+        Return length
+    End Function
+
+    Private Shared Function ReadDerUnsignedInteger(der As Byte(), ByRef position As Integer) As Byte()
+        Dim length As Integer = ReadDerHeader(der, position, &H2)
+        Dim start As Integer = position
+        position += length
+        ' The sign byte that DER puts before a high first byte is not part of the value.
+        While length > 1 AndAlso der(start) = 0
+            start += 1
+            length -= 1
+        End While
+        Dim value(length - 1) As Byte
+        Array.Copy(der, start, value, 0, length)
+        Return value
+    End Function
 
     Private Shared Function ReadProtected(fileName As String) As String
         Return Encoding.UTF8.GetString(ProtectedData.Unprotect(

@@ -107,7 +107,8 @@ Friend NotInheritable Class OMRLicenseOperationMonitor
         SyncLock _writeLock
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(LogFilePath))
             If IO.File.Exists(LogFilePath) AndAlso New IO.FileInfo(LogFilePath).Length >= MaxLogBytes Then
-                IO.File.Move(LogFilePath, LogFilePath & ".old", True)
+                If IO.File.Exists(LogFilePath & ".old") Then IO.File.Delete(LogFilePath & ".old")
+                IO.File.Move(LogFilePath, LogFilePath & ".old")
             End If
             IO.File.AppendAllText(LogFilePath, lines & Environment.NewLine, New UTF8Encoding(False))
         End SyncLock

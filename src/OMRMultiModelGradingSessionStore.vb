@@ -207,7 +207,7 @@ Public NotInheritable Class OMRMultiModelGradingSessionStore
         Dim tempPath = Path.Combine(folderPath, ".omr-session-" & Guid.NewGuid().ToString("N") & ".tmp")
         Try
             File.WriteAllText(tempPath, JsonSerializer.Serialize(session, _jsonOptions), New UTF8Encoding(False))
-            File.Move(tempPath, filePath, True)
+            If File.Exists(filePath) Then File.Replace(tempPath, filePath, Nothing) Else File.Move(tempPath, filePath)
         Finally
             ' The temporary file is still present only if writing or moving failed. Deleting it
             ' here does not suppress the exception.
@@ -317,7 +317,7 @@ Public NotInheritable Class OMRMultiModelGradingSessionStore
     Public Shared Function Fingerprint(snapshotJson As String) As String
         ' The result is 64 uppercase hex digits over the exact text, so whitespace or property
         ' order changes it.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(snapshotJson)))
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(snapshotJson))).Replace("-", String.Empty)
     End Function
 
     Public Shared Function InspectSnapshot(snapshotJson As String, ByRef rowCount As Integer, ByRef maxScore As Double, ByRef message As String) As Boolean

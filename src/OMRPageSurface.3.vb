@@ -485,7 +485,7 @@ Partial Public NotInheritable Class OMRPageSurface
 
     Private Shared Function BuildPersistentTableTextDirectionAttribute(direction As OMRTextDirection, cellText As String) As String
         Dim effectiveDirection As OMRTextDirection = direction
-        If effectiveDirection = OMRTextDirection.Auto Then
+        If effectiveDirection = OMRTextDirection.Automatic Then
             effectiveDirection = ResolvePersistentTableCellTextDirection(cellText)
         End If
 

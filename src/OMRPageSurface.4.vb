@@ -252,7 +252,7 @@ Partial Public NotInheritable Class OMRPageSurface
         Dim normalized = If(content, String.Empty).Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
         Dim count = 0
 
-        For Each line In normalized.Split(vbLf)
+        For Each line In normalized.Split(CChar(vbLf))
             count += GetUnicodeTextElements(line).Count
         Next
 
@@ -282,7 +282,7 @@ Partial Public NotInheritable Class OMRPageSurface
     ''' <param name="content">Resolved text content.</param>
     ''' <returns>Runtime text lines.</returns>
     Private Shared Function GetPersistentTextDisplayLines(item As OMRTextLayoutItem, content As String) As String()
-        Dim plainLines = (If(content, String.Empty)).Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(vbLf)
+        Dim plainLines = (If(content, String.Empty)).Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(CChar(vbLf))
 
         ' Only text blocks are wrapped; other items keep their hard line breaks only.
         If item Is Nothing OrElse Not item.IsTextBlock Then

@@ -119,7 +119,7 @@ Partial Public NotInheritable Class OMRPageSurface
             ' Only the drawing slot is reversed for right-to-left. The bubble number stays in
             ' option order, so option 1 keeps label "A" and data-option 1 and is drawn at the far
             ' right. For example, with 4 options, offset 0 lands in slot 3.
-            Dim optionNumber As Integer = If(block.OptionDirection = OMRDirection.LeftToRight,
+            Dim optionNumber As Integer = If(block.OptionDirection = OMRHorizontalDirection.LeftToRight,
                                              optionOffset,
                                              optionCount - 1 - optionOffset)
             Dim bubbleNumber As Integer = optionOffset + 1

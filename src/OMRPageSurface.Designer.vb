@@ -254,7 +254,7 @@ Partial Public NotInheritable Class OMRPageSurface
 
     Private Shared Function ResolveTextDirection(textItem As OMRTextLayoutItem, displayContent As String) As OMRTextDirection
         If textItem Is Nothing Then Return OMRTextDirection.LeftToRight
-        If textItem.TextDirection <> OMRTextDirection.Auto Then Return textItem.TextDirection
+        If textItem.TextDirection <> OMRTextDirection.Automatic Then Return textItem.TextDirection
 
         Dim value As String = If(displayContent, String.Empty)
         For index = 0 To value.Length - 1
@@ -518,7 +518,7 @@ Partial Public NotInheritable Class OMRPageSurface
         For xmlQuestionIndex = 0 To block.QuestionCount - 1
             Dim xmlCellRowIndex As Integer
             Dim xmlCellColumnIndex As Integer
-            If block.FlowDirection = OMRFlowDirection.ByRow Then
+            If block.FlowDirection = OMRQuestionFlowDirection.DownThenAcross Then
                 xmlCellColumnIndex = xmlQuestionIndex \ block.RowCount
                 xmlCellRowIndex = xmlQuestionIndex Mod block.RowCount
             Else
@@ -526,8 +526,8 @@ Partial Public NotInheritable Class OMRPageSurface
                 xmlCellColumnIndex = xmlQuestionIndex Mod block.ColumnCount
             End If
             If xmlCellRowIndex >= block.RowCount OrElse xmlCellColumnIndex >= block.ColumnCount Then Continue For
-            Dim xmlVisualRowIndex As Integer = If(block.RowDirection = OMRRowDirection.TopToBottom, xmlCellRowIndex, block.RowCount - 1 - xmlCellRowIndex)
-            Dim xmlVisualColumnIndex As Integer = If(block.ColumnDirection = OMRColumnDirection.LeftToRight, xmlCellColumnIndex, block.ColumnCount - 1 - xmlCellColumnIndex)
+            Dim xmlVisualRowIndex As Integer = If(block.RowDirection = OMRVerticalDirection.TopToBottom, xmlCellRowIndex, block.RowCount - 1 - xmlCellRowIndex)
+            Dim xmlVisualColumnIndex As Integer = If(block.ColumnDirection = OMRHorizontalDirection.LeftToRight, xmlCellColumnIndex, block.ColumnCount - 1 - xmlCellColumnIndex)
             Dim xmlCellLeftMm As Double = xmlContentLeftMm + xmlVisualColumnIndex * (xmlCellWidthMm + block.ColumnGapMm)
             Dim xmlCellTopMm As Double = xmlCurrentTopMm + xmlVisualRowIndex * (xmlCellHeightMm + block.RowGapMm)
             AppendQuestionSvg(html, block, block.StartQuestionNumber + xmlQuestionIndex, xmlVisualColumnIndex, xmlCellLeftMm, xmlCellTopMm, xmlCellWidthMm, xmlCellHeightMm)

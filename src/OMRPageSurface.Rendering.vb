@@ -178,7 +178,7 @@ Partial Public NotInheritable Class OMRPageSurface
                 ' Column orientation transposes the grid. Rows advance along X by
                 ' VerticalCenterSpacingMm, and answers run down Y by
                 ' HorizontalCenterSpacingMm.
-                If bubbleGrid.AnswerOrientation = OMRBubbleAnswerOrientation.Column Then
+                If bubbleGrid.AnswerOrientation = OMRBubbleAnswerOrientation.Vertical Then
                     labelLeftMm = matrixLeftMm + sectionRowOffset * bubbleGrid.VerticalCenterSpacingMm
                     labelTopMm = matrixTopMm
                     labelWidthMm = bubbleGrid.BubbleDiameterMm
@@ -208,7 +208,7 @@ Partial Public NotInheritable Class OMRPageSurface
                 For columnIndex = 0 To bubbleGrid.ColumnCount - 1
                     Dim centerXMm As Double
                     Dim centerYMm As Double
-                    If bubbleGrid.AnswerOrientation = OMRBubbleAnswerOrientation.Column Then
+                    If bubbleGrid.AnswerOrientation = OMRBubbleAnswerOrientation.Vertical Then
                         centerXMm = matrixLeftMm + bubbleRadiusMm + sectionRowOffset * bubbleGrid.VerticalCenterSpacingMm
                         centerYMm = matrixTopMm + bubbleRadiusMm + columnIndex * bubbleGrid.HorizontalCenterSpacingMm
                     Else

@@ -448,6 +448,27 @@ Partial Public NotInheritable Class OMRPageSurface
     End Function
 
     ''' <summary>
+    ''' Replaces every Nothing collection of the layout, for example one read from JSON as null,
+    ''' with an empty list. Items already in a list are kept as they are.
+    ''' </summary>
+    Private Shared Sub NormalizeLayoutCollections(layout As OMRTemplateLayoutDefinition)
+        If layout Is Nothing Then Return
+        If layout.ObjectGroups Is Nothing Then layout.ObjectGroups = New List(Of OMRDesignGroupLayoutItem)()
+        If layout.ObjectGroupAssignments Is Nothing Then layout.ObjectGroupAssignments = New List(Of OMRObjectGroupAssignment)()
+        If layout.QuestionBlocks Is Nothing Then layout.QuestionBlocks = New List(Of OMRQuestionBlockLayoutItem)()
+        If layout.Lines Is Nothing Then layout.Lines = New List(Of OMRLineLayoutItem)()
+        If layout.Frames Is Nothing Then layout.Frames = New List(Of OMRFrameLayoutItem)()
+        If layout.Shapes Is Nothing Then layout.Shapes = New List(Of OMRShapeLayoutItem)()
+        If layout.Tables Is Nothing Then layout.Tables = New List(Of OMRTableLayoutItem)()
+        If layout.BubbleGrids Is Nothing Then layout.BubbleGrids = New List(Of OMRBubbleGridLayoutItem)()
+        If layout.RegistrationMarks Is Nothing Then layout.RegistrationMarks = New List(Of OMRRegistrationMarkLayoutItem)()
+        If layout.MachineCodes Is Nothing Then layout.MachineCodes = New List(Of OMRMachineCodeLayoutItem)()
+        If layout.Images Is Nothing Then layout.Images = New List(Of OMRImageLayoutItem)()
+        If layout.Texts Is Nothing Then layout.Texts = New List(Of OMRTextLayoutItem)()
+        If layout.Questions Is Nothing Then layout.Questions = New List(Of OMRQuestionLayoutItem)()
+    End Sub
+
+    ''' <summary>
     ''' Creates a portable one-block OMR question layout and loads it.
     ''' </summary>
     Public Sub LoadDefaultQuestionLayout(questionCount As Integer, optionCount As Integer)

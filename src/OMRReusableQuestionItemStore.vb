@@ -253,7 +253,7 @@ Public NotInheritable Class OMRReusableQuestionItemStore
             Dim correct = correctNumbers.Contains([option].OptionNumber)
             ' The answer code is a comma-separated list matched against option codes ignoring
             ' case. "A, c" marks the options coded A and C.
-            If Not correct AndAlso correctNumbers.Count = 0 Then correct = correctCode.Split(","c, StringSplitOptions.None).Any(Function(token) String.Equals(token.Trim(), Canonical([option].OptionCode), StringComparison.OrdinalIgnoreCase))
+            If Not correct AndAlso correctNumbers.Count = 0 Then correct = correctCode.Split({","c}, StringSplitOptions.None).Any(Function(token) String.Equals(token.Trim(), Canonical([option].OptionCode), StringComparison.OrdinalIgnoreCase))
             ' And binds tighter than OrElse, so Matching and WordBank keep only their correct
             ' options while every other type keeps all of its options.
             If data.QuestionTypeCode <> "Matching" AndAlso data.QuestionTypeCode <> "WordBank" OrElse correct Then options.Add(New SavedOption() With {.Number = [option].OptionNumber, .Code = Canonical([option].OptionCode), .Text = Canonical([option].OptionText), .IsCorrect = correct})
@@ -271,7 +271,7 @@ Public NotInheritable Class OMRReusableQuestionItemStore
         ' text, score and options. Fields are joined by ChrW(30) and option fields by ChrW(31), so
         ' values can't run into each other. Because Decimal keeps its scale, a score of 2.50 and
         ' one of 2.5 give different signatures.
-        Dim definition = JsonSerializer.Serialize(New With {.signature = Convert.ToHexString(System.Security.Cryptography.SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(String.Join(ChrW(30), definitionRows)))), .score = part.ScoreValue})
+        Dim definition = JsonSerializer.Serialize(New With {.signature = BitConverter.ToString(System.Security.Cryptography.SHA256.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(String.Join(ChrW(30), definitionRows)))).Replace("-", ""), .score = part.ScoreValue})
         Using duplicate = connection.CreateCommand()
             duplicate.Transaction = transaction
             ' The whole JSON string is compared, so the same content with a different score is a

@@ -125,7 +125,7 @@ Public NotInheritable Class OMRStudentNameQrPrintRules
             If code Is Nothing Then Continue For
             ' Every condition must hold, so a hidden, fully transparent or zero-sized StudentName
             ' QR does not count.
-            If code.CodeType = OMRMachineCodeType.Qr AndAlso
+            If code.CodeType = OMRMachineCodeType.QRCode AndAlso
                code.DataSource = OMRMachineCodeDataSource.StudentName AndAlso
                code.IsVisible AndAlso
                code.Opacity > 0 AndAlso

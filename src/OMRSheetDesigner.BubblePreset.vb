@@ -240,7 +240,7 @@ Friend NotInheritable Class OMRBubblePresetPersistence
             File.WriteAllText(tempPath, If(textValue, String.Empty))
             ' Overwrite is True, so an existing target is replaced. A successful move leaves no
             ' file at tempPath.
-            File.Move(tempPath, filePath, True)
+            If File.Exists(filePath) Then File.Replace(tempPath, filePath, Nothing) Else File.Move(tempPath, filePath)
         Finally
             ' Runs only when writing or moving failed, so no partial temp file is left beside the
             ' target. The exception still propagates.

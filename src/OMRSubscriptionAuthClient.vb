@@ -142,7 +142,7 @@ Friend NotInheritable Class OMRSubscriptionAuthClient
         Dim [partial] = SessionFile & "." & Guid.NewGuid().ToString("N") & ".tmp"
         Try
             IO.File.WriteAllBytes([partial], encoded)
-            IO.File.Move([partial], SessionFile, True)
+            If IO.File.Exists(SessionFile) Then IO.File.Replace([partial], SessionFile, Nothing) Else IO.File.Move([partial], SessionFile)
         Finally
             ' Reached only when the write or move failed, so no temp file holding an encrypted
             ' token is left behind.
@@ -351,7 +351,7 @@ Friend NotInheritable Class OMRSubscriptionAuthClient
             ' The body is parsed before the status is checked, so an error reply's JSON "code"
             ' becomes the exception code. A non-JSON body gives invalid_server_response whatever
             ' the status.
-            Dim raw = Await response.Content.ReadAsStringAsync(cancellation).ConfigureAwait(False)
+            Dim raw = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
             Dim doc As JsonDocument
             Try
                 doc = JsonDocument.Parse(raw)

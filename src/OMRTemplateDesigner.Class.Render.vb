@@ -599,7 +599,7 @@ Partial Public NotInheritable Class OMRPageSurface
             Case OMRBubbleNumberingMode.RepeatPerRow
                 Return Math.Max(0, logicalColumn)
             Case Else
-                If bubbleGrid.FlowDirection = OMRBubbleFlowDirection.Horizontal Then
+                If bubbleGrid.FlowDirection = OMRBubbleFlowDirection.AcrossThenDown Then
                     Return Math.Max(0, logicalRow * bubbleGrid.ColumnCount + logicalColumn)
                 End If
                 Return Math.Max(0, logicalColumn * bubbleGrid.RowCount + logicalRow)

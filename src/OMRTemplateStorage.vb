@@ -37,7 +37,7 @@ Public NotInheritable Class OMRTemplateStorage
 
         text = text.Replace(" "c, "_"c)
         ' One Replace pass leaves "___" as "__", so it repeats until no pair remains.
-        While text.Contains("__", StringComparison.Ordinal)
+        While text.Contains("__")
             text = text.Replace("__", "_")
         End While
 

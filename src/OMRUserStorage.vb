@@ -78,7 +78,7 @@ Public NotInheritable Class OMRUserStorage
                 File.Copy(legacyPath, tempPath, False)
                 ' Overwrite is off, so if another process created the destination first, this
                 ' throws instead of replacing it.
-                File.Move(tempPath, destination, False)
+                File.Move(tempPath, destination)
             Catch ex As IOException When File.Exists(destination)
                 Return
             Finally
@@ -127,7 +127,7 @@ Public NotInheritable Class OMRUserStorage
                         source_connection.BackupDatabase(destination)
                     End Using
                 End Using
-                File.Move(tempPath, targetPath, False)
+                File.Move(tempPath, targetPath)
             Catch ex As IOException When File.Exists(targetPath)
                 Return
             Finally

@@ -151,7 +151,7 @@ Friend NotInheritable Class OMRVectorRenderer
             Dim flowRow As Integer
             ' ColumnFirst fills down a column before moving right. With 10 rows, offset 23 is
             ' column 2, row 3. Row-first with 3 columns puts offset 23 at column 2, row 7.
-            If block.FlowDirection = OMRQuestionFlowDirection.ColumnFirst Then
+            If block.FlowDirection = OMRQuestionFlowDirection.DownThenAcross Then
                 flowColumn = questionOffset \ rowCount
                 flowRow = questionOffset Mod rowCount
             Else
@@ -176,7 +176,7 @@ Friend NotInheritable Class OMRVectorRenderer
             }
             Dim bubbleCenterY As Single = rowTop + cellHeight / 2.0F
 
-            If block.OptionDirection = OMRBubbleOptionDirection.LeftToRight Then
+            If block.OptionDirection = OMRHorizontalDirection.LeftToRight Then
                 rowGeometry.QuestionNumberBoundsMm = New RectangleF(contentLeft, rowTop, numberWidth, cellHeight)
                 Dim firstBubbleCenterX As Single = contentLeft + numberWidth + contentGapAfterNumber + bubbleDiameter / 2.0F
                 AddBubbles(rowGeometry, firstBubbleCenterX, bubbleCenterY, optionCount, optionSpacing, bubbleDiameter, True)
@@ -364,7 +364,7 @@ Friend NotInheritable Class OMRVectorRenderer
     Private Shared Function GetLogicalQuestionRowIndex(block As OMRQuestionBlockLayoutItem, questionNumber As Integer) As Integer
         ' Question numbers below the block start clamp to the first row.
         Dim offset As Integer = Math.Max(0, questionNumber - block.StartQuestionNumber)
-        If block.FlowDirection = OMRQuestionFlowDirection.ColumnFirst Then
+        If block.FlowDirection = OMRQuestionFlowDirection.DownThenAcross Then
             Return offset Mod Math.Max(1, block.RowCount)
         End If
 

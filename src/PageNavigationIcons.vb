@@ -19,7 +19,7 @@ Public Module PageNavigationIcons
 
         ' The dialog appears only when at least one icon failed. Each failure leaves only that
         ' button unchanged.
-        If diagnostics.ToString().Contains("ERROR:", StringComparison.Ordinal) Then
+        If diagnostics.ToString().Contains("ERROR:") Then
             MessageBox.Show(diagnostics.ToString(), OMRMessageBoxText.T("M116", "Page icons diagnostic"),
             MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End If

@@ -750,7 +750,7 @@ Public NotInheritable Class QuestionBankRepository
                     End Using
 
                     Dim signatures As New HashSet(Of String)(StringComparer.Ordinal)
-                    For Each data In questions
+                    For Each data As QuestionEditData In questions
                         If data Is Nothing Then Throw New InvalidOperationException("Empty question in batch.")
                         If data.QuestionId <> 0 Then Throw New InvalidOperationException("JSON import cannot update existing questions.")
 
@@ -857,8 +857,8 @@ Public NotInheritable Class QuestionBankRepository
 
         ' SHA-256 over the UTF-8 bytes, returned as 64 uppercase hex characters. That is why the
         ' in-batch set compares ordinally.
-        Dim hash = System.Security.Cryptography.SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(builder.ToString()))
-        Return Convert.ToHexString(hash)
+        Dim hash = System.Security.Cryptography.SHA256.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(builder.ToString()))
+        Return BitConverter.ToString(hash).Replace("-", "")
     End Function
 
     Private Shared Sub ValidateQuestionData(data As QuestionEditData)

@@ -1,6 +1,31 @@
 Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
     Inherits Form
 
+    ' Icon art that is not shipped: each is a blank 1x1 transparent PNG, so the buttons show no
+    ' picture.
+    Private Const BlankIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private Const LineIconBase64 As String = BlankIconBase64
+    Private Const HorizontalIconBase64 As String = BlankIconBase64
+    Private Const VerticalIconBase64 As String = BlankIconBase64
+    Private Const UndoIconBase64 As String = BlankIconBase64
+    Private Const RedoIconBase64 As String = BlankIconBase64
+    Private Const SaveImageIconBase64 As String = BlankIconBase64
+    Private Const OpenImageIconBase64 As String = BlankIconBase64
+    Private Const FrameIconBase64 As String = BlankIconBase64
+    Private Const TextIconBase64 As String = BlankIconBase64
+    Private ReadOnly ClearButton As Button
+    Private ReadOnly SaveImageButton As Button
+    Private ReadOnly OpenImageButton As Button
+    Private ReadOnly ZoomResetButton As Button
+    Private ReadOnly InsertButton As Button
+    Private ReadOnly GeometryCancelButton As Button
+    Private ReadOnly UndoIcon As Image
+    Private ReadOnly RedoIcon As Image
+    Private ReadOnly SaveImageIcon As Image
+    Private ReadOnly OpenImageIcon As Image
+    Private ReadOnly FrameIcon As Image
+    Private ReadOnly TextIcon As Image
+
     Public Sub New()
         ' These lists are created before any control is built, so every later step here finds them
         ' assigned, including the update calls at the end.

@@ -456,7 +456,7 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
                 bounds.Y + strokeWidth / 2.0F,
                 Math.Max(1.0F, bounds.Width - strokeWidth),
                 Math.Max(1.0F, bounds.Height - strokeWidth))
-            graphics.DrawRectangle(framePen, frameBounds)
+            graphics.DrawRectangle(framePen, frameBounds.X, frameBounds.Y, frameBounds.Width, frameBounds.Height)
         End Using
     End Sub
 

@@ -64,7 +64,6 @@ Partial Public NotInheritable Class QuestionPaperQuestionBankInsertDialog
 
             .Controls.Add(NewLabel("Search"), 2, 0)
             TextBoxSearch.Dock = DockStyle.Fill
-            TextBoxSearch.PlaceholderText = "Question number or text"
             .Controls.Add(TextBoxSearch, 3, 0)
 
             Dim hintLabel As New Label()

@@ -288,7 +288,7 @@ Friend NotInheritable Class ReportsChartSurface
             ' Example: 30/10/5/5 of 50 gives sweeps of 216°, 72°, 36° and 36°.
             Dim sweep As Single = CSng(counts(index) * 360.0 / CDbl(total))
             Using brush As New SolidBrush(colors(index))
-                graphics.FillPie(brush, ringRect, startAngle, sweep)
+                graphics.FillPie(brush, ringRect.X, ringRect.Y, ringRect.Width, ringRect.Height, startAngle, sweep)
             End Using
             startAngle += sweep
         Next

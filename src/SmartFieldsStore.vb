@@ -116,7 +116,7 @@ Public NotInheritable Class SmartFieldsStore
             End If
             ' The target is replaced only after the new text is fully written, so a failed write
             ' leaves the old file intact.
-            File.Move(tempPath, storePath, True)
+            If File.Exists(storePath) Then File.Replace(tempPath, storePath, Nothing) Else File.Move(tempPath, storePath)
         Finally
             ' The temporary file remains only if writing or moving failed. After a successful move
             ' it no longer exists.

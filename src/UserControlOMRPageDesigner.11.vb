@@ -460,7 +460,7 @@ Partial Public Class UserControlOMRPageDesigner
         ' reloads and undo without storing a link. The SHA-256 hex is cut to its first 32
         ' characters (128 bits) and lowercased. IDs are hashed exactly as given, with no case
         ' folding.
-        Return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(If(sourceId, String.Empty) & PageInheritanceIdentitySalt))).Substring(0, 32).ToLowerInvariant()
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(If(sourceId, String.Empty) & PageInheritanceIdentitySalt))).Replace("-", String.Empty).Substring(0, 32).ToLowerInvariant()
     End Function
 
     Private Shared Sub OffsetPersistentObjectVerticalGeometry(objectModel As Object, verticalOffsetMm As Double)

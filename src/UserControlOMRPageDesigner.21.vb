@@ -329,11 +329,21 @@ Partial Public Class UserControlOMRPageDesigner
     Private Shared Function CompressPdfRgbBytes(rawRgbBytes As Byte()) As Byte()
         If rawRgbBytes Is Nothing Then Throw New ArgumentNullException(NameOf(rawRgbBytes))
         Using compressedStream As MemoryStream = New MemoryStream()
-            ' ZLibStream writes the zlib header and checksum. leaveOpen True keeps the
-            ' MemoryStream usable after the zlib stream is disposed.
-            Using zlibStream As ZLibStream = New ZLibStream(compressedStream, CompressionLevel.Optimal, True)
+            ' The zlib header, the deflate data and the Adler-32 checksum are written here.
+            ' leaveOpen True keeps the MemoryStream usable after the deflate stream is disposed.
+            compressedStream.WriteByte(&H78)
+            compressedStream.WriteByte(&H9C)
+            Using zlibStream As DeflateStream = New DeflateStream(compressedStream, CompressionLevel.Optimal, True)
                 zlibStream.Write(rawRgbBytes, 0, rawRgbBytes.Length)
             End Using
+            Dim adlerLow As UInteger = 1UI
+            Dim adlerHigh As UInteger = 0UI
+            For Each value As Byte In rawRgbBytes
+                adlerLow = (adlerLow + value) Mod 65521UI
+                adlerHigh = (adlerHigh + adlerLow) Mod 65521UI
+            Next
+            Dim adler As UInteger = (adlerHigh << 16) Or adlerLow
+            compressedStream.Write(New Byte() {CByte(adler >> 24), CByte((adler >> 16) And &HFFUI), CByte((adler >> 8) And &HFFUI), CByte(adler And &HFFUI)}, 0, 4)
             ' ToArray is read only after the inner Using ends, because the final compressed block
             ' is written on disposal.
             Return compressedStream.ToArray()

@@ -69,12 +69,12 @@ Partial Public Class UserControlOMRPageDesigner
         ' The name is matched with its quotes, so only a whole JSON string equal to it counts.
         ' This check runs first: a message containing both names only raises the left-pointer
         ' event.
-        If rawJson.Contains("""classicCanvasLeftPointerDown""", StringComparison.Ordinal) Then
+        If rawJson.Contains("""classicCanvasLeftPointerDown""") Then
             RaiseEvent RuntimeDesignerCanvasLeftPointerDown(Me, EventArgs.Empty)
             Return
         End If
 
-        If rawJson.Contains("""runtimeDesignerContextMenu""", StringComparison.Ordinal) Then
+        If rawJson.Contains("""runtimeDesignerContextMenu""") Then
             Try
                 ' A message that fails to parse leaves the previous context point and its flag
                 ' unchanged.

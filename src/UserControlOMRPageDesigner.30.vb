@@ -276,8 +276,7 @@ Partial Public Class UserControlOMRPageDesigner
 
             htmlSnapshotContent = htmlSnapshotContent.Replace(
                 "</style>",
-                $".qp-question-bank-block{{font-size:{validatedBlockFontSizePt.ToString(CultureInfo.InvariantCulture)}pt;}}</style>",
-                StringComparison.Ordinal)
+                $".qp-question-bank-block{{font-size:{validatedBlockFontSizePt.ToString(CultureInfo.InvariantCulture)}pt;}}</style>")
         End If
 
         Const answerSnapshotPageMarginMm As Double = 10.0R

@@ -304,7 +304,7 @@ Partial Public Class UserControlOMRPageDesigner
         ' A second clone keeps shared-style loading and range normalisation from altering the
         ' armed preset.
         Dim preset As OMRBubbleGridPreset = _pendingBubbleGridPreset.ClonePreset()
-        If preset.StyleScope = OMRBubbleStyleScope.Shared Then
+        If preset.StyleScope = OMRBubbleStyleScope.General Then
             ' The shared style is applied before any size is read, so a Shared preset takes the
             ' stored appearance and not its own values.
             OMRBubbleSharedStyleStore.LoadStyle(preset).ApplyToPreset(preset)
@@ -346,8 +346,8 @@ Partial Public Class UserControlOMRPageDesigner
                            OMRBubbleGridSplitMode.None),
         .SplitValue = Math.Max(1, rowsPerQuestionColumn),
         .SectionDirection = If(preset.AnswerOrientation = OMRBubbleAnswerOrientation.Vertical,
-                                   OMRBubbleGridSectionDirection.RightToLeft,
-                                   OMRBubbleGridSectionDirection.TopToBottom),
+                                   OMRBubbleGridSectionDirection.Horizontal,
+                                   OMRBubbleGridSectionDirection.Vertical),
         .SectionGapMm = Math.Max(0.0, preset.QuestionColumnGapMm),
         .ShowSectionFrames = preset.FrameStyle = OMRBubblePresetFrameStyle.EachQuestionColumn,
         .SectionFrameColorArgb = preset.FrameColorArgb,
@@ -486,7 +486,7 @@ Partial Public Class UserControlOMRPageDesigner
             .ColumnLabelPlacement = columnLabelPlacement,
             .RowLabelSource = OMRBubblePresetRowLabelSource.CustomText,
             .RowLabelStyle = If(source.ShowRowLabels,
-                                OMRBubblePresetRowLabelStyle.NumericSequence,
+                                OMRBubblePresetRowLabelStyle.Plain,
                                 OMRBubblePresetRowLabelStyle.None),
             .QuestionColumnCount = logicalSectionCount,
             .QuestionColumnGapMm = Math.Max(0.0, source.SectionGapMm),
@@ -604,8 +604,8 @@ Partial Public Class UserControlOMRPageDesigner
             ' SectionDirection is updated only for split grids. An unsplit grid keeps its previous
             ' value.
             target.SectionDirection = If(preset.AnswerOrientation = OMRBubbleAnswerOrientation.Vertical,
-                                        OMRBubbleGridSectionDirection.RightToLeft,
-                                        OMRBubbleGridSectionDirection.TopToBottom)
+                                        OMRBubbleGridSectionDirection.Horizontal,
+                                        OMRBubbleGridSectionDirection.Vertical)
         Else
             target.SplitMode = OMRBubbleGridSplitMode.None
             target.SplitValue = 1
@@ -672,13 +672,13 @@ Partial Public Class UserControlOMRPageDesigner
         styleSource As OMRBubbleGridPreset)
 
         If layout Is Nothing OrElse layout.BubbleGrids Is Nothing OrElse styleSource Is Nothing OrElse
-           styleSource.StyleScope <> OMRBubbleStyleScope.Shared Then
+           styleSource.StyleScope <> OMRBubbleStyleScope.General Then
 
             Return
         End If
 
         For Each bubbleGrid As OMRBubbleGridLayoutItem In layout.BubbleGrids
-            If bubbleGrid Is Nothing OrElse bubbleGrid.StyleScope <> OMRBubbleStyleScope.Shared Then
+            If bubbleGrid Is Nothing OrElse bubbleGrid.StyleScope <> OMRBubbleStyleScope.General Then
                 Continue For
             End If
 

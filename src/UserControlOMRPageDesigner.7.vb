@@ -183,7 +183,7 @@ Partial Public Class UserControlOMRPageDesigner
     ''' </summary>
     Private Shared Function OMRPAGE_HasFrameOrBorder(ByVal layout As OMRTemplateLayoutDefinition) As Boolean
         If layout Is Nothing Then Return False
-        If layout.Page IsNot Nothing AndAlso layout.Page.PageBorderStyle <> OMRBorderLineStyle.None Then Return True
+        If layout.Page IsNot Nothing AndAlso layout.Page.PageBorderStyle <> QuestionPaperPageBorderStyle.None Then Return True
         If layout.Frames IsNot Nothing Then
             For Each item In layout.Frames
                 If item IsNot Nothing Then Return True
@@ -224,7 +224,7 @@ Partial Public Class UserControlOMRPageDesigner
         Dim page As OMRPageLayoutItem = _pageSurface.CurrentLayout.Page
         ' Only switching the border from None to a visible style is blocked while a frame exists.
         ' Changing or removing an existing border is allowed. When blocked, no setting is applied.
-        If settings.Style <> OMRBorderLineStyle.None AndAlso page.PageBorderStyle = OMRBorderLineStyle.None AndAlso _pageSurface.CurrentLayout.Frames IsNot Nothing Then
+        If settings.Style <> QuestionPaperPageBorderStyle.None AndAlso page.PageBorderStyle = QuestionPaperPageBorderStyle.None AndAlso _pageSurface.CurrentLayout.Frames IsNot Nothing Then
             For Each existing In _pageSurface.CurrentLayout.Frames
                 If existing IsNot Nothing Then
                     MessageBox.Show(OMRMessageBoxText.T("M123", "This page already contains a Frame. Edit the existing frame instead of adding a second one."), OMRMessageBoxText.T("M124", "One frame per page"), MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -288,7 +288,7 @@ Partial Public Class UserControlOMRPageDesigner
 
         ' Hide only the simplified layout background helper used by old/simple projects.
         ' It is an A4 workspace guide and must not be printed/exported.
-        htmlDocument = htmlDocument.Replace("<rect x=""10"" y=""10"" width=""190"" height=""277"" fill=""none"" stroke=""#b8b8b8"" stroke-width=""0.22"" stroke-dasharray=""1.6 1.6""/>", String.Empty, StringComparison.OrdinalIgnoreCase)
+        htmlDocument = System.Text.RegularExpressions.Regex.Replace(htmlDocument, System.Text.RegularExpressions.Regex.Escape("<rect x=""10"" y=""10"" width=""190"" height=""277"" fill=""none"" stroke=""#b8b8b8"" stroke-width=""0.22"" stroke-dasharray=""1.6 1.6""/>"), String.Empty, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
         ' Runtime shapes whose object id starts with "bubblehighlight_", and .screen-only
         ' elements, are hidden. For print, the @page margin is zero and the page and SVG are

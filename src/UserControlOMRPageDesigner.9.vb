@@ -347,7 +347,7 @@ Partial Public Class UserControlOMRPageDesigner
     End Function
 
     ''' <summary>
-    ''' 'create' needs no objectId. 'edit-request' is ignored here. Any other named event with an
+    ''' 'create' needs no objectId. 'edit-request' opens the table designer. Any other named event with an
     ''' objectId is treated as a selection. Only JsonException is caught, so other failures
     ''' propagate.
     ''' </summary>
@@ -365,6 +365,7 @@ Partial Public Class UserControlOMRPageDesigner
                 If String.IsNullOrWhiteSpace(objectId) Then Return
 
                 If String.Equals(eventName, "edit-request", StringComparison.OrdinalIgnoreCase) Then
+                    RequestTableDesignerEditFromLayers(objectId)
                     Return
                 End If
 

@@ -281,7 +281,7 @@ Partial Public Class UserControlOMRPageDesigner
             ' The grid stores rows by physical position, so a logical row is flipped when the grid
             ' runs bottom to top. With RowCount 5, logical row 2 becomes physical row 1 top to
             ' bottom, and 5 - 2 = 3 otherwise.
-            Dim physicalRow = If(bubbleGrid.VerticalDirection = OMRBubbleGridVerticalDirection.TopToBottom,
+            Dim physicalRow = If(bubbleGrid.VerticalDirection = OMRBubbleVerticalDirection.TopToBottom,
                                  logicalRow - 1,
                                  bubbleGrid.RowCount - logicalRow)
 

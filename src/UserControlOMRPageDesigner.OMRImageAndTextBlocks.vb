@@ -303,7 +303,7 @@ Partial Public Class UserControlOMRPageDesigner
         Dim temporaryPath As String = filePath & ".tmp." & Guid.NewGuid().ToString("N") & ".png"
         Try
             image.Save(temporaryPath, Imaging.ImageFormat.Png)
-            File.Move(temporaryPath, filePath, True)
+            If File.Exists(filePath) Then File.Replace(temporaryPath, filePath, Nothing) Else File.Move(temporaryPath, filePath)
         Finally
             ' Only reached with a leftover file when saving or moving failed. Delete errors are
             ' swallowed so the original exception still propagates.
@@ -607,7 +607,7 @@ Partial Public Class UserControlOMRPageDesigner
     Private Function IsRichTextBlockEditMessage(jsonMessage As String) As Boolean
         ' A plain substring test on the raw JSON: the quoted token matches anywhere in the
         ' message, not only as the type.
-        Return Not String.IsNullOrWhiteSpace(jsonMessage) AndAlso jsonMessage.Contains("""runtimeDesignerRichTextEdit""", StringComparison.Ordinal)
+        Return Not String.IsNullOrWhiteSpace(jsonMessage) AndAlso jsonMessage.Contains("""runtimeDesignerRichTextEdit""")
     End Function
 
 End Class

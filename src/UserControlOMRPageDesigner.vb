@@ -45,7 +45,7 @@ Partial Public Class UserControlOMRPageDesigner
 
     Private _viewportFocusModeEnabled As Boolean
     Private _viewportFocusCursorDataUri As String
-    Private ReadOnly _viewportFocusHistory As Stack(Of OMRViewportFocusSnapshot)
+    Private ReadOnly _viewportFocusHistory As New Stack(Of OMRViewportFocusSnapshot)()
     Private _viewportFocusAnchorDocumentX As Double
     Private _viewportFocusAnchorDocumentY As Double
 
@@ -171,7 +171,7 @@ Partial Public Class UserControlOMRPageDesigner
 
     Private _isApplyingAutomaticZoom As Boolean
 
-    Private _savedZoomPercent As Integer
+    Private _savedZoomPercent As Integer = DefaultZoomPercent
 
     Private _hasUserSelectedZoom As Boolean
 
@@ -213,10 +213,10 @@ Partial Public Class UserControlOMRPageDesigner
 
     Private _runtimeDesignerMultiSelectionPrimaryObjectId As String
 
-    Private ReadOnly _runtimeDesignerMultiSelectedObjectIds As HashSet(Of String)
+    Private ReadOnly _runtimeDesignerMultiSelectedObjectIds As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
-    Private ReadOnly _undoHistory As List(Of OMRDesignerHistoryEntry)
-    Private ReadOnly _redoHistory As List(Of OMRDesignerHistoryEntry)
+    Private ReadOnly _undoHistory As New List(Of OMRDesignerHistoryEntry)()
+    Private ReadOnly _redoHistory As New List(Of OMRDesignerHistoryEntry)()
     Private _lastCommittedLayoutJson As String
     Private _lastCommittedSelectedObjectId As String
     Private _historyLayoutInstance As OMRTemplateLayoutDefinition
@@ -224,8 +224,8 @@ Partial Public Class UserControlOMRPageDesigner
     Private _isApplyingUndoRedoSnapshot As Boolean
 
     Private _isPageInheritanceEnabled As Boolean
-    Private ReadOnly _pageInheritanceBaselineBySourceId As Dictionary(Of String, String)
-    Private ReadOnly _pageInheritanceLinkedSourceIds As HashSet(Of String)
+    Private ReadOnly _pageInheritanceBaselineBySourceId As New Dictionary(Of String, String)(StringComparer.Ordinal)
+    Private ReadOnly _pageInheritanceLinkedSourceIds As New HashSet(Of String)(StringComparer.Ordinal)
     Private _isSynchronizingPageInheritance As Boolean
 
     Private Const RuntimeDesignerPasteOffsetMm As Double = 3.0R
@@ -272,7 +272,7 @@ Partial Public Class UserControlOMRPageDesigner
 
     Private _viewportNavigationBridgeHooked As Boolean
 
-    Private ReadOnly _viewportButtonPanQueueSync As Object
+    Private ReadOnly _viewportButtonPanQueueSync As New Object()
     Private _viewportButtonPanPendingDeltaX As Integer
     Private _viewportButtonPanPendingDeltaY As Integer
     Private _viewportButtonPanDispatchActive As Boolean
@@ -555,7 +555,7 @@ Partial Public Class UserControlOMRPageDesigner
             ' grid's fill direction. For a grid filled downward, physical row 0 is row 1.
             ' Otherwise rows count from the bottom: with RowCount 5, physical row 0 is row 5 and
             ' physical row 4 is row 1.
-            Dim sourceRow = If(grid.VerticalDirection = OMRFillDirection.Down,
+            Dim sourceRow = If(grid.VerticalDirection = OMRBubbleVerticalDirection.TopToBottom,
                                bubble.PhysicalRow + 1,
                                grid.RowCount - bubble.PhysicalRow)
             ' Makes the row relative to the first inserted row. With firstLogicalRow 3 and

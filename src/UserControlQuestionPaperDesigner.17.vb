@@ -50,7 +50,7 @@ Partial Public Class UserControlQuestionPaperDesigner
                 Dim replacement As String = anchorTag & " data-question-instruction=""" & encodedInstruction & """"
                 ' Replace hits every occurrence of the block tag. The replacement starts with the
                 ' same tag, so the later replacements can still find it.
-                htmlData = htmlData.Replace(anchorTag, replacement, StringComparison.Ordinal)
+                htmlData = htmlData.Replace(anchorTag, replacement)
             End If
         End If
 
@@ -78,7 +78,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         Dim blockWithAutomation As String = originalBlockTag _
             & " data-omr-insertion-id=""" & insertionId & """" _
             & " data-omr-total-part-count=""" & Math.Max(1, totalPartCount).ToString(CultureInfo.InvariantCulture) & """"
-        htmlData = htmlData.Replace(originalBlockTag, blockWithAutomation, StringComparison.Ordinal)
+        htmlData = htmlData.Replace(originalBlockTag, blockWithAutomation)
 
         If String.Equals(data.QuestionTypeCode, "Essay", StringComparison.OrdinalIgnoreCase) AndAlso
            automationMode = QuestionBankDropAutomationMode.AnswerSheet Then
@@ -107,8 +107,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             ' Depends on the insertion-id attribute added above. The GUID makes this match unique
             ' to the current block.
             htmlData = htmlData.Replace(" data-omr-insertion-id=""" & insertionId & """",
-                                       " data-omr-insertion-id=""" & insertionId & """ data-omr-essay-max-scores=""" & String.Join(",", essayScores) & """",
-                                       StringComparison.Ordinal)
+                                       " data-omr-insertion-id=""" & insertionId & """ data-omr-essay-max-scores=""" & String.Join(",", essayScores) & """")
         End If
 
         If QuestionBankInsertionFontSizePt > 0 Then
@@ -117,7 +116,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             Dim safeInsertionPt As Integer = Math.Max(8, Math.Min(30, QuestionBankInsertionFontSizePt))
             Dim blockTagWithFont As String = "<div class=""qp-question-bank-block"""
             Dim fontStyleAttr = blockTagWithFont & " style=""font-size:" & safeInsertionPt.ToString(CultureInfo.InvariantCulture) & "pt;"""
-            htmlData = htmlData.Replace(blockTagWithFont, fontStyleAttr, StringComparison.Ordinal)
+            htmlData = htmlData.Replace(blockTagWithFont, fontStyleAttr)
         End If
 
         ' Base64 keeps quotes and line breaks in the HTML out of the script text. Serialize then

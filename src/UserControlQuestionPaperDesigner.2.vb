@@ -170,7 +170,8 @@ Partial Public Class UserControlQuestionPaperDesigner
         Dim tempPath As String = filePath & ".tmp." & Guid.NewGuid().ToString("N") & ".png"
         Try
             image.Save(tempPath, ImageFormat.Png)
-            File.Move(tempPath, filePath, True)
+            If File.Exists(filePath) Then File.Delete(filePath)
+            File.Move(tempPath, filePath)
         Finally
             ' The temporary file still exists only when saving or moving failed. The original
             ' exception still propagates.

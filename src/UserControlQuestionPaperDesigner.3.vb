@@ -8,6 +8,110 @@ Imports System.Threading.Tasks
 Partial Public Class UserControlQuestionPaperDesigner
     Inherits UserControl
 
+    Private Const TextToolboxOuterMargin As Integer = 8
+    Private Const TextToolboxIconSize As Integer = 14
+    Private Const TextToolboxDockThreshold As Integer = 40
+    Private Const DefaultViewportGridOpacityPercent As Integer = 35
+    Private Const InitialViewportFitDelayMilliseconds As Integer = 250
+    Private Const VerticalRulerThickness As Integer = 30
+    Private Const QuestionPaperStartupDisplayScale As Double = 1.0R
+    Private Const CustomNumberingSettingsFolderName As String = "OMRSheetDesigner"
+    Private Const CustomNumberingSettingsFileName As String = "QuestionPaperCustomNumbering.txt"
+    ' Icon art that is not shipped: an empty file name or Base64 value loads no image, so the
+    ' buttons keep their fallback captions.
+    Private Const TextDirectionRtlIconFileName As String = ""
+    Private Const TextDirectionAutoIconFileName As String = ""
+    Private Const TextDirectionLtrIconFileName As String = ""
+    Private Const TextAlignLeftIconFileName As String = ""
+    Private Const TextAlignCenterIconFileName As String = ""
+    Private Const TextAlignRightIconFileName As String = ""
+    Private Const TextAlignJustifyIconFileName As String = ""
+    Private Const TextNumberingIconFileName As String = ""
+    Private Const TextPropertiesIconFileName As String = ""
+    Private Const PageBackgroundIconFileName As String = ""
+    Private Const PageBorderIconFileName As String = ""
+    Private Const TextFrameIconFileName As String = ""
+    Private Const TextObjectIconFileName As String = ""
+    Private Const PictureObjectIconFileName As String = ""
+    Private Const GeometryDrawingIconFileName As String = ""
+    Private Const LineIconFileName As String = ""
+    Private Const ObjectSnapActiveIconFileName As String = ""
+    Private Const ObjectSnapNeutralIconFileName As String = ""
+    Private Const TextPropertiesIconBase64 As String = ""
+    Private Const TextObjectIconBase64 As String = ""
+    Private Const PictureObjectIconBase64 As String = ""
+    Private Const GeometryDrawingIconBase64 As String = ""
+    Private Const PageBackgroundIconBase64 As String = ""
+    Private Const ObjectSnapActiveIconBase64 As String = ""
+    Private Const AnswerWatermarkIconBase64 As String = ""
+    Private ReadOnly LabelPagesTitle As Label
+    Private ReadOnly PanelPageCommands As FlowLayoutPanel
+    Private ReadOnly ButtonAddPage As Button
+    Private ReadOnly ButtonDeletePage As Button
+    Private ReadOnly ButtonPreviousPage As Button
+    Private ReadOnly ButtonNextPage As Button
+    Private ReadOnly PanelQuestionBank As Panel
+    Private ReadOnly LabelQuestionBankTitle As Label
+    Private ReadOnly ComboBoxQuestionBankType As ComboBox
+    Private ReadOnly TextBoxQuestionBankSearch As TextBox
+    Private ReadOnly ComboBoxQuestionBankFontSize As ComboBox
+    Private ReadOnly LabelQuestionBankStatus As Label
+    Private ReadOnly FlowQuestionBankQuestions As FlowLayoutPanel
+    Private ReadOnly QuestionPaperSidebarLayout As TableLayoutPanel
+    Private ReadOnly LabelPageStatus As Label
+    Private ReadOnly TableViewportLayout As TableLayoutPanel
+    Private ReadOnly RulerCorner As Panel
+    Private ReadOnly HorizontalRuler As QuestionPaperRulerControl
+    Private ReadOnly VerticalRuler As QuestionPaperRulerControl
+    Private ReadOnly FloatingTextToolboxGrip As QuestionPaperToolboxGripControl
+    Private ReadOnly TextFrameInspectorHost As Form
+    Private ReadOnly TextFrameInspector As ToolStrip
+    Private ReadOnly TextFrameInspectorFillButton As ToolStripButton
+    Private ReadOnly TextFrameInspectorNoFillButton As ToolStripButton
+    Private ReadOnly TextFrameInspectorBorderButton As ToolStripButton
+    Private ReadOnly TextFrameInspectorThicknessControl As NumericUpDown
+    Private ReadOnly TextFrameInspectorThicknessHost As ToolStripControlHost
+    Private ReadOnly TextFrameInspectorBorderStyle As ToolStripComboBox
+    Private ReadOnly TextFrameInspectorCornerStyle As ToolStripComboBox
+    Private ReadOnly TextFrameInspectorCornerSizeControl As NumericUpDown
+    Private ReadOnly TextFrameInspectorCornerSizeHost As ToolStripControlHost
+    Private ReadOnly TextFrameInspectorPaddingControl As NumericUpDown
+    Private ReadOnly TextFrameInspectorPaddingHost As ToolStripControlHost
+    Private ReadOnly TextFrameInspectorFrontButton As ToolStripButton
+    Private ReadOnly TextFrameInspectorBackButton As ToolStripButton
+    Private ReadOnly LineInspectorWidthHost As ToolStripControlHost
+    Private ReadOnly LineInspectorGapHost As ToolStripControlHost
+    Private ReadOnly LineInspectorOpacityHost As ToolStripControlHost
+    Private ReadOnly LineInspectorFrontButton As ToolStripButton
+    Private ReadOnly LineInspectorBackButton As ToolStripButton
+    Private ReadOnly TextFormatInspectorSelectAllMenuItem As ToolStripMenuItem
+    Private ReadOnly TextFormatInspectorClearAllMenuItem As ToolStripMenuItem
+    Private LineSnapAltMessageFilter As QuestionPaperLineSnapAltMessageFilter
+    Private ReadOnly DocumentDirectionContextMenu As ContextMenuStrip
+    Private ReadOnly NumberingContextMenu As ContextMenuStrip
+    Private ReadOnly NumberingDecimalMenuItem As ToolStripMenuItem
+    Private ReadOnly NumberingUpperLatinMenuItem As ToolStripMenuItem
+    Private ReadOnly NumberingLowerLatinMenuItem As ToolStripMenuItem
+    Private ReadOnly NumberingUpperRomanMenuItem As ToolStripMenuItem
+    Private ReadOnly NumberingLowerRomanMenuItem As ToolStripMenuItem
+    Private ReadOnly NumberingBulletMenuItem As ToolStripMenuItem
+    Private ReadOnly NumberingDiamondMenuItem As ToolStripMenuItem
+    Private ReadOnly NumberingSquareMenuItem As ToolStripMenuItem
+    Private ReadOnly NumberingCustomizeMenuItem As ToolStripMenuItem
+    Private ReadOnly ToolboxNumberingButton As Button
+    Private ReadOnly ToolboxTextPropertiesButton As Button
+    Private ReadOnly ToolboxAnswerWatermarkButton As Button
+    Private ReadOnly ToolboxPictureObjectButton As Button
+    Private ReadOnly ToolboxGeometryDrawingButton As Button
+    Private ReadOnly ToolboxObjectSnapButton As OMRObjectSnapToggleButton
+    Private ReadOnly FloatingTextToolboxSeparator As Panel
+    Private ReadOnly FloatingTextToolboxPageSeparator As Panel
+    Private ReadOnly InitialViewportFitTimer As System.Windows.Forms.Timer
+    Private LastCommittedQuestionPaperHistorySnapshot As QuestionPaperHistorySnapshot
+    Private QuestionBankPanelLoading As Boolean
+    Private ToolboxDragGrabOffset As Point
+    Private ToolboxDragStartOrientation As QuestionPaperToolboxOrientation
+
 #Region "Document"
     ''' <summary>
     ''' Builds the whole designer in code: page sidebar, question bank, rulers, WebView2 workspace,
@@ -125,7 +229,6 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Name = "TextBoxQuestionPaperQuestionBankSearch",
             .Dock = DockStyle.Top,
             .Height = 26,
-            .PlaceholderText = OMRLanguageBridge.T("QuestionPaper.TextBoxQuestionPaperQuestionBankSearch", "Search questions..."),
             .Font = New Font("Segoe UI", 8.0!, FontStyle.Regular),
             .RightToLeft = Windows.Forms.RightToLeft.Yes,
             .Margin = New Padding(0, 3, 0, 0)
@@ -1368,13 +1471,13 @@ Partial Public Class UserControlQuestionPaperDesigner
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
     Private IsApplyingQuestionPaperHistorySnapshot As Boolean = False
     ''' <summary>
-    ''' These ReadOnly fields cannot change after construction. The toolbox therefore keeps the Top
-    ''' dock, horizontal orientation and this top offset for the control's life.
+    ''' The toolbox starts docked at the top, horizontal, at this top offset; dragging and docking
+    ''' change these values.
     ''' </summary>
-    Private ReadOnly ToolboxDockStateValue As QuestionPaperToolboxDockState = QuestionPaperToolboxDockState.Top
-    Private ReadOnly ToolboxOrientationValue As QuestionPaperToolboxOrientation = QuestionPaperToolboxOrientation.Horizontal
+    Private ToolboxDockStateValue As QuestionPaperToolboxDockState = QuestionPaperToolboxDockState.Top
+    Private ToolboxOrientationValue As QuestionPaperToolboxOrientation = QuestionPaperToolboxOrientation.Horizontal
     Private ToolboxLeftValue As Integer = -1
-    Private ReadOnly ToolboxTopValue As Integer = TextToolboxOuterMargin
+    Private ToolboxTopValue As Integer = TextToolboxOuterMargin
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
     Private HasCustomToolboxPlacement As Boolean = False
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
@@ -1436,7 +1539,7 @@ Partial Public Class UserControlQuestionPaperDesigner
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
     Private QuestionBankPanelError As String = String.Empty
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
-    Private QuestionBankPanelHostValue As UserControl = Nothing
+    Private QuestionBankPanelHostValue As Control = Nothing
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
     Private HasAppliedInitialAnswerSheetViewportFit As Boolean = False
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
@@ -1467,7 +1570,7 @@ Partial Public Class UserControlQuestionPaperDesigner
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
     Private IsInitialFitRunning As Boolean = False
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
-    Private HookedAnswerSheetPageSurface As String = Nothing
+    Private HookedAnswerSheetPageSurface As OMRPageSurface = Nothing
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
     Private TrueFalseBubblePickerRetryTimer As Timer = Nothing
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>

@@ -240,8 +240,8 @@ Partial Public Class UserControlQuestionPaperDesigner
         Dim replacement As String = questionWrapperOpen & " data-omr-auto-target=""" & targetValue & """"
         ' Replace adds the attribute to every occurrence of the wrapper's opening, directly after
         ' its class attribute.
-        If questionHtml.Contains(questionWrapperOpen, StringComparison.Ordinal) Then
-            Return questionHtml.Replace(questionWrapperOpen, replacement, StringComparison.Ordinal)
+        If questionHtml.Contains(questionWrapperOpen) Then
+            Return questionHtml.Replace(questionWrapperOpen, replacement)
         End If
 
         ' When there is no bank wrapper, the attribute is inserted before the first ">" in the

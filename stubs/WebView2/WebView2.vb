@@ -32,6 +32,7 @@ Namespace Microsoft.Web.WebView2.WinForms
 
         Public Property ZoomFactor As Double = 1.0R
         Public Property DefaultBackgroundColor As Color = Color.White
+        Public Property AllowExternalDrop As Boolean = True
 
         Public Property Source As Uri
             Get
@@ -153,6 +154,7 @@ Namespace Microsoft.Web.WebView2.Core
         Public Property AreDefaultContextMenusEnabled As Boolean = True
         Public Property IsWebMessageEnabled As Boolean = True
         Public Property IsScriptEnabled As Boolean = True
+        Public Property AreBrowserAcceleratorKeysEnabled As Boolean = True
     End Class
 
     Public Class CoreWebView2PrintSettings
