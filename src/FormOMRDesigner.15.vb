@@ -7,6 +7,18 @@ Imports SkiaSharp.Views.Desktop
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private FloatingMagnifierForm As FormOMRFloatingMagnifier
+    Private Const FloatingMagnifierIniSection As String = "FloatingMagnifier"
+    Private Const FloatingMagnifierIniWidthKey As String = "Width"
+    Private Const FloatingMagnifierIniHeightKey As String = "Height"
+    Private Const FloatingMagnifierIniHasCustomBoundsKey As String = "HasCustomBounds"
+    Private FloatingMagnifierOriginalVisualCaptured As Boolean
+    Private FloatingMagnifierOriginalBackColor As Color
+    Private FloatingMagnifierOriginalUseVisualStyleBackColor As Boolean
+    Private FloatingMagnifierOriginalMouseOverBackColor As Color
+    Private FloatingMagnifierOriginalMouseDownBackColor As Color
+    Private RuntimeAnswerSheetQuestionBankWindow As OMRAnswerSheetQuestionBankWindow
+
     ''' <summary>
     ''' Resizes an empty item in millimetres. Nothing happens for a missing or locked item or for a
     ''' NaN or infinite size. Otherwise the item is resized, selected, committed under the given

@@ -4,6 +4,35 @@ Imports OMRSheetDesigner.Drawing
 Partial Class FormOMRDesigner
     Inherits System.Windows.Forms.Form
 
+    Private OMRHintsTimer As Timer
+    Private OMRHintsToolTip As ToolTip
+    Private OMRHintsCtrlPicture As PictureBox
+    Private OMRHintsAltPicture As PictureBox
+    Private OMRHintsShiftPicture As PictureBox
+    Private OMRHintsLastCtrl As Boolean?
+    Private OMRHintsLastAlt As Boolean?
+    Private OMRHintsLastShift As Boolean?
+    Private OMRHintsLastQuestionPaper As Boolean?
+    Private ReadOnly OMRHintsOriginalIcons As New Dictionary(Of PictureBox, Image)()
+    Private ReadOnly OMRHintsRenderedImages As New Dictionary(Of PictureBox, Image)()
+    Private OMRHintsQuestionDragStartedInBank As Boolean
+    Private OMRHintsQuestionPaperTextToolbox As Control
+    Private OMRHintsBottomHeightAdjusted As Boolean
+    Private Const MeasurementGuidesIniSection As String = "MeasurementGuides"
+    Private Const MeasurementGuidesIniHorizontalRulerKey As String = "HorizontalRuler"
+    Private Const MeasurementGuidesIniVerticalRulerKey As String = "VerticalRuler"
+    Private Const MeasurementGuidesIniMouseCrosshairKey As String = "MouseCrosshair"
+    Private Const MeasurementGuidesIniXAxisColorKey As String = "XAxisColor"
+    Private Const MeasurementGuidesIniYAxisColorKey As String = "YAxisColor"
+    Private Const MeasurementGuidesPanelMinimumHeight As Integer = 193
+    Private MeasurementGuidesSettingsRestored As Boolean
+    Private RuntimeMeasurementGuidesControl As OMRMeasurementGuidesControl
+    Private RuntimeMeasurementToolsControl As OMRMeasurementToolsControl
+    Private RuntimeMeasurementToolsHost As ToolStripControlHost
+    Private RuntimeMeasurementToolsDropDown As ToolStripDropDown
+    Private _omrMeasurementInteractionActive As Boolean
+    Private _omrMeasurementExternalToolTransition As Boolean
+
     Private Sub RestoreMeasurementGuidesSettings()
 
         If MeasurementGuidesSettingsRestored OrElse RuntimeMeasurementGuidesControl Is Nothing OrElse RuntimeMeasurementGuidesControl.IsDisposed Then

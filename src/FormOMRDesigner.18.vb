@@ -4,6 +4,21 @@ Imports System.IO
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private Const EmbeddedObjectSnapIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private Const EmbeddedObjectSnapActiveIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private _omrObjectSnapButton As OMRObjectSnapToggleButton
+    Private _omrObjectSnapAltFilter As OMRObjectSnapAltMessageFilter
+    Private _omrObjectSnapAltPhysicalDown As Boolean
+    Private _omrObjectSnapManuallyEnabled As Boolean
+    Private _omrObjectSnapStateHooked As Boolean
+    Private _omrObjectSnapVisualInitialized As Boolean
+    Private _omrObjectSnapVisualEnabled As Boolean
+    Private _omrObjectSnapVisualMode As OMRObjectSnapMode
+    Private PanelNoTemplateMessage As Panel
+    Private LabelNoTemplateMessage As Label
+    Private OMRRESTORE_CommandInstalled As Boolean
+    Private OMRRESTORE_LastObservedTemplateProject As OMRTemplateProject
+
     ''' <summary>
     ''' The search is recursive and takes the first match. Returns Nothing when no match exists or
     ''' the match is not a PictureBox.

@@ -424,6 +424,9 @@ Partial Public Class FormOMRDesigner
 
 #Region " Open Template JSON Restore Layer "
 
+    Private OMRRESTORE_CommandInstalled As Boolean
+    Private OMRRESTORE_LastObservedTemplateProject As OMRTemplateProject
+
     Private Sub OMRRESTORE_Form_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' The project present at load is the reference that later Open clicks compare against.
         OMRRESTORE_LastObservedTemplateProject = _currentTemplateProject
@@ -546,6 +549,278 @@ Partial Public Class FormOMRDesigner
 #End Region
 
 #Region " Template Save And Open Command Layer "
+
+    Private OMRTP_HasSavedLayoutBaseline As Boolean
+    Private OMRTP_HasLinkedAnswerSheetBaseline As Boolean
+    Private OMRTP_IsApplyingDocumentTransition As Boolean
+    Private OMRTP_CommandBridgeInstalled As Boolean
+    Private OMRTP_FormClosingGuardInstalled As Boolean
+    Private OMRTP_LayoutChangedHookInstalled As Boolean
+    Private OMRTP_QuestionPaperChangedHookInstalled As Boolean
+    Private Const OMRTP_TemplateThumbnailSuffix As String = ".thumbnail.png"
+
+    Private Sub OMRTP_OpenTemplate_Click(sender As Object, e As EventArgs)
+        If Not OMRTP_ConfirmCanAbandonCurrentTemplate("opening another template") Then
+            Return
+        End If
+
+        Using dialog As New FormOpenTemplate()
+            If dialog.ShowDialog(Me) <> DialogResult.OK OrElse dialog.SelectedTemplate Is Nothing Then
+                Return
+            End If
+
+            Try
+                OMRTP_OpenTemplateProject(dialog.SelectedTemplate, dialog.SelectedTemplateFilePath)
+            Catch ex As Exception
+                OMRTP_ShowTemplateError(OMRMessageBoxText.T("M163", "The template could not be opened."), OMRMessageBoxText.T("M037", "Open Template"), ex)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Everything read from the file is validated before the open document is replaced. A question
+    ''' paper loads its paper into the question paper designer and its linked answer sheet into the
+    ''' page surface; an answer sheet loads its layout into the page surface.
+    ''' </summary>
+    Private Sub OMRTP_OpenTemplateProject(templateProject As OMRTemplateProject, templateFilePath As String)
+        Dim isQuestionPaper As Boolean = templateProject.DocumentType = OMRTemplateDocumentType.QuestionPaper
+        Dim layoutJson As String
+
+        If isQuestionPaper Then
+            OMRTP_ValidateQuestionPaperJson(templateProject.QuestionPaperJson)
+            layoutJson = OMRTP_GetValidatedQuestionPaperCompanionLayout(templateProject)
+        Else
+            layoutJson = If(templateProject.ObjectsJson, String.Empty).Trim()
+            If layoutJson.Length = 0 OrElse String.Equals(layoutJson, "[]", StringComparison.Ordinal) Then
+                layoutJson = OMRTP_CreateBlankTemplateJson(templateProject.SheetType)
+            End If
+        End If
+
+        OMRTP_IsApplyingDocumentTransition = True
+        Try
+            _currentTemplateProject = templateProject
+            OMRTP_CurrentTemplateFilePath = If(templateFilePath, String.Empty)
+            ApplyActiveTemplateToDesigner()
+
+            If isQuestionPaper Then
+                OMRTP_GetQuestionPaperDesigner().LoadDocumentJson(templateProject.QuestionPaperJson)
+            End If
+
+            OMRTP_GetPageSurface().LoadLayoutFromJson(layoutJson)
+            If UserControlomrPageDesigner1 IsNot Nothing Then
+                UserControlomrPageDesigner1.ResetUndoRedoHistory()
+            End If
+        Finally
+            OMRTP_IsApplyingDocumentTransition = False
+        End Try
+
+        OMRTP_CaptureSavedBaseline()
+    End Sub
+
+    ''' <summary>
+    ''' Returns False when the user cancels the name dialog or declines to overwrite another
+    ''' template. Save errors reach the caller; the template keeps its previous name then.
+    ''' </summary>
+    Private Function OMRTP_SaveTemplateAs(showSuccessMessage As Boolean) As Boolean
+        If _currentTemplateProject Is Nothing Then
+            Return False
+        End If
+
+        Dim newName As String
+
+        Using dialog As New FormSaveAsTemplate(_currentTemplateProject.TemplateName)
+            If dialog.ShowDialog(Me) <> DialogResult.OK Then
+                Return False
+            End If
+
+            newName = dialog.TemplateName
+        End Using
+
+        If OMRTemplateStorage.SanitizeFileName(newName).Length = 0 Then
+            MessageBox.Show(Me, OMRMessageBoxText.T("M042", "The template name is invalid."), OMRMessageBoxText.T("M043", "Save As"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return False
+        End If
+
+        Dim newFullPath As String = Path.GetFullPath(OMRTemplateStorage.BuildTemplateFilePath(newName))
+        Dim isCurrentFile As Boolean = Not String.IsNullOrWhiteSpace(OMRTP_CurrentTemplateFilePath) AndAlso
+            String.Equals(Path.GetFullPath(OMRTP_CurrentTemplateFilePath), newFullPath, StringComparison.OrdinalIgnoreCase)
+
+        If Not isCurrentFile AndAlso File.Exists(newFullPath) AndAlso
+           MessageBox.Show(Me, OMRMessageBoxText.T("M050", "A template with this name already exists.\n\nDo you want to overwrite it?"), OMRMessageBoxText.T("M043", "Save As"), MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then
+            Return False
+        End If
+
+        Dim originalName As String = _currentTemplateProject.TemplateName
+        _currentTemplateProject.TemplateName = newName
+
+        Try
+            OMRTP_SaveTemplateToPath(newFullPath)
+        Catch
+            _currentTemplateProject.TemplateName = originalName
+            Throw
+        End Try
+
+        If showSuccessMessage Then
+            MessageBox.Show(Me, OMRMessageBoxText.F("M051", "Template saved successfully as:\n{0}", newName), OMRMessageBoxText.T("M043", "Save As"), MessageBoxButtons.OK, MessageBoxIcon.Information)
+        End If
+
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The licence is checked before anything is written; a blocked save throws with the block
+    ''' explanation, which the callers show in their error box.
+    ''' </summary>
+    Private Sub OMRTP_SaveTemplateToPath(templateFilePath As String)
+        OMRLicenseOperationMonitor.Observe(OMRLicenseReadOnlyPolicy.OperationKind.SaveChanges, "Template.Save")
+        If OMRLicenseOperationMonitor.TryBlockOperation(OMRLicenseReadOnlyPolicy.OperationKind.SaveChanges, "Template.Save") Then
+            Throw New InvalidOperationException(OMRLicenseOperationMonitor.BlockExplanation)
+        End If
+
+        OMRTP_WriteTemplateFile(templateFilePath)
+    End Sub
+
+    ''' <summary>
+    ''' Stores the designers' current content in the project, writes it, then makes the written
+    ''' state the saved baseline, drops this session's recovery snapshots and refreshes the
+    ''' gallery thumbnail.
+    ''' </summary>
+    Private Sub OMRTP_WriteTemplateFile(templateFilePath As String)
+        If _currentTemplateProject Is Nothing Then
+            Throw New InvalidOperationException("No template is open.")
+        End If
+
+        Dim fullPath As String = Path.GetFullPath(templateFilePath)
+
+        If _currentTemplateProject.DocumentType = OMRTemplateDocumentType.QuestionPaper Then
+            _currentTemplateProject.QuestionPaperJson = OMRTP_GetCurrentDocumentSnapshot()
+            _currentTemplateProject.ObjectsJson = OMRTP_GetCurrentLinkedAnswerSheetSnapshot()
+        Else
+            _currentTemplateProject.ObjectsJson = OMRTP_GetCurrentDocumentSnapshot()
+        End If
+
+        OMRTemplateStorage.SaveTemplate(_currentTemplateProject, fullPath)
+        OMRTP_CurrentTemplateFilePath = fullPath
+        OMRTP_CaptureSavedBaseline()
+        OMRASR_OnManualSaveCommitted()
+        Dim thumbnailTask As Task = OMRTP_RefreshTemplateThumbnailAsync(fullPath)
+    End Sub
+
+    Private Sub OMRTP_ShowTemplateError(message As String, title As String, ex As Exception)
+        Dim detail As String = If(ex Is Nothing, String.Empty, Environment.NewLine & Environment.NewLine & ex.Message)
+        MessageBox.Show(Me, message & detail, title, MessageBoxButtons.OK, MessageBoxIcon.Error)
+    End Sub
+
+    ''' <summary>
+    ''' Example: "OMR Sheet Designer - Quiz 1 [Question Paper *]", where the star marks unsaved
+    ''' changes. Without an open template the title is the program name alone.
+    ''' </summary>
+    Private Sub OMRTP_UpdateWindowTitle()
+        If Not _isTemplateOpen OrElse _currentTemplateProject Is Nothing Then
+            Text = "OMR Sheet Designer"
+            Return
+        End If
+
+        Dim templateName As String = If(String.IsNullOrWhiteSpace(_currentTemplateProject.TemplateName), "Untitled", _currentTemplateProject.TemplateName.Trim())
+        Text = "OMR Sheet Designer - " & templateName & " [" &
+            GetDocumentTypeDisplayName(_currentTemplateProject.DocumentType) &
+            If(OMRTP_IsCurrentTemplateDirty(), " *", String.Empty) & "]"
+    End Sub
+
+    ''' <summary>
+    ''' The JSON of an empty page for the given sheet type, as the page surface exports it.
+    ''' </summary>
+    Private Function OMRTP_CreateBlankTemplateJson(sheetType As OMRTemplateSheetType) As String
+        Using blankSurface As New OMRPageSurface()
+            blankSurface.PageProfile = If(sheetType = OMRTemplateSheetType.HalfA4, OMRPageProfile.A4Half, OMRPageProfile.A4Full)
+            Return blankSurface.ExportLayoutToJson()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Loads the new document's layout into the page surface with a fresh undo history, binds the
+    ''' document to the given path (empty for a document never saved) and takes the result as the
+    ''' saved baseline.
+    ''' </summary>
+    Private Sub OMRTP_CommitNewTemplateDocument(templateFilePath As String, layoutJson As String)
+        OMRTP_IsApplyingDocumentTransition = True
+        Try
+            OMRTP_GetPageSurface().LoadLayoutFromJson(layoutJson)
+            If UserControlomrPageDesigner1 IsNot Nothing Then
+                UserControlomrPageDesigner1.ResetUndoRedoHistory()
+            End If
+        Finally
+            OMRTP_IsApplyingDocumentTransition = False
+        End Try
+
+        _currentTemplateProject.ObjectsJson = layoutJson
+        OMRTP_CurrentTemplateFilePath = If(templateFilePath, String.Empty)
+        OMRTP_CaptureSavedBaseline()
+    End Sub
+
+    Private Function OMRTP_GetPageSurface() As OMRPageSurface
+        Dim designer As UserControlOMRPageDesigner = EnsureOMRPageDesignerIsAvailable()
+
+        If designer Is Nothing OrElse designer.PageSurface Is Nothing Then
+            Throw New InvalidOperationException("The OMR page designer is not available.")
+        End If
+
+        Return designer.PageSurface
+    End Function
+
+    ''' <summary>
+    ''' Applies the rule the question paper designer loads by: a JSON object whose Pages array holds
+    ''' at least one page. Throws InvalidDataException otherwise, without touching the designer.
+    ''' </summary>
+    Private Shared Sub OMRTP_ValidateQuestionPaperJson(questionPaperJson As String)
+        If String.IsNullOrWhiteSpace(questionPaperJson) Then
+            Throw New InvalidDataException("The Question Paper document is empty.")
+        End If
+
+        Try
+            Using document As JsonDocument = JsonDocument.Parse(questionPaperJson)
+                If document.RootElement.ValueKind = JsonValueKind.Object Then
+                    For Each documentProperty As JsonProperty In document.RootElement.EnumerateObject()
+                        If String.Equals(documentProperty.Name, "Pages", StringComparison.OrdinalIgnoreCase) AndAlso
+                           documentProperty.Value.ValueKind = JsonValueKind.Array AndAlso
+                           documentProperty.Value.GetArrayLength() > 0 Then
+                            Return
+                        End If
+                    Next
+                End If
+            End Using
+        Catch ex As JsonException
+            Throw New InvalidDataException("The Question Paper document is not valid JSON.", ex)
+        End Try
+
+        Throw New InvalidDataException("The Question Paper document does not contain any pages.")
+    End Sub
+
+    ''' <summary>
+    ''' The answer sheet linked to a question paper, loaded into a throwaway page surface and
+    ''' re-exported. No linked layout gives an empty full A4 page.
+    ''' </summary>
+    Private Function OMRTP_GetValidatedQuestionPaperCompanionLayout(templateProject As OMRTemplateProject) As String
+        Dim layoutJson As String = If(templateProject.ObjectsJson, String.Empty).Trim()
+
+        If layoutJson.Length = 0 OrElse String.Equals(layoutJson, "[]", StringComparison.Ordinal) Then
+            Return OMRTP_CreateBlankTemplateJson(OMRTemplateSheetType.FullA4)
+        End If
+
+        Using validationSurface As New OMRPageSurface()
+            validationSurface.LoadLayoutFromJson(layoutJson)
+            Return validationSurface.ExportLayoutToJson()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The gallery's thumbnail beside the template: "Exam1.omrtemplate" pairs with
+    ''' "Exam1.thumbnail.png".
+    ''' </summary>
+    Private Shared Function OMRTP_GetTemplateThumbnailPath(templateFilePath As String) As String
+        Dim folderPath As String = Path.GetDirectoryName(Path.GetFullPath(templateFilePath))
+        Return Path.Combine(folderPath, Path.GetFileNameWithoutExtension(templateFilePath) & OMRTP_TemplateThumbnailSuffix)
+    End Function
 
     Private Sub InstallOpenTemplateCommand()
         ' The Load handler is attached once. The wiring below is idempotent and runs on every

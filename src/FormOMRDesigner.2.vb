@@ -11,6 +11,9 @@ Imports DrawingFont = System.Drawing.Font
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private ReadOnly _bankOnlyOriginalStates As New Dictionary(Of Control, Boolean)()
+    Private _bankOnlyUiRestricted As Boolean
+
     ''' <summary>
     ''' Everything that can fail on bad snapshot data (payload validation, project clone, companion
     ''' layout) runs before any designer field is touched. A corrupt snapshot therefore leaves the

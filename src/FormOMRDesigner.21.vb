@@ -5,6 +5,32 @@ Option Infer Off
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private Const SelectedObjectStateIconPanelInset As Integer = 2
+    Private Const OMRLIST_SelectedObjectStateIconSlotWidth As Integer = 18
+    Private OMRLIST_ColumnType As ColumnHeader
+    Private OMRLIST_InspectorInstalled As Boolean
+    Private OMRLIST_IsUpdatingColumnWidths As Boolean
+    Private OMRLIST_LayoutNormalizationRunning As Boolean
+    Private OMRLIST_PanelPropertiesHeader As Panel
+    Private OMRLIST_PanelPropertiesPresetButtonsHost As Panel
+    Private OMRLIST_PanelSelectedObjectProperties As Panel
+    Private OMRLIST_PreferredSplitterDistance As Integer
+    Private OMRLIST_SplitterDistanceInitialized As Boolean
+    Private OMRLIST_PropertyGridStripeHook As OMRLIST_PropertyGridStripeNativeWindow
+
+    <System.Runtime.InteropServices.DllImport("user32.dll", EntryPoint:="ShowScrollBar")>
+    Private Shared Function OMRLIST_NativeShowScrollBar(hWnd As IntPtr, wBar As Integer, bShow As Boolean) As Boolean
+    End Function
+
+    Private Shared Function OMRLIST_ShowScrollBar(hWnd As IntPtr, wBar As Integer, bShow As Boolean) As Boolean
+        Try
+            Return OMRLIST_NativeShowScrollBar(hWnd, wBar, bShow)
+        Catch ex As EntryPointNotFoundException
+            ' Windows Forms on Mono has no ShowScrollBar; the list keeps its own scroll bars.
+            Return False
+        End Try
+    End Function
+
     ''' <summary>
     ''' Builds the layers section. A 26-px header holds the title and the lock-all and hide-all
     ''' buttons, and an owner-drawn list of the sheet's objects sits below it.

@@ -9,6 +9,38 @@ Imports OMRSheetDesigner.Utility.AppConstants
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private Const BlenderSidePanelLogicalWidth As Integer = 170
+    Private Const BlenderSidePanelMaximumWorkspaceRatio As Double = 0.5R
+    Private Const BlenderViewportButtonTopOffset As Integer = 96
+    Private Const BlenderViewportZoomIconFileName As String = ""
+    Private Const BlenderViewportPanIconFileName As String = ""
+    Private Const BlenderViewportGridIconFileName As String = ""
+    Private RuntimeBlenderViewportButtonsInstalled As Boolean
+    Private RuntimeBlenderViewportStateHooked As Boolean
+    Private RuntimeBlenderViewportButtonToolTip As ToolTip
+    Private RuntimeBlenderButtonImageDisposeHooked As Boolean
+    Private ReadOnly RuntimeBlenderOwnedButtonImages As New List(Of Image)()
+    Private RuntimeBlenderFullScreenButtonAdded As Boolean
+    Private RuntimeBlenderZoomBarVisibilityHooked As Boolean
+    Private RuntimeBlenderPanButtonDragActive As Boolean
+    Private RuntimeBlenderPanButtonLastScreenPoint As Point
+    Private RuntimeBlenderZoomButtonDragActive As Boolean
+    Private RuntimeBlenderZoomButtonDragStartPercent As Integer
+    Private RuntimeBlenderZoomButtonDragStartScreenY As Integer
+    Private RuntimeBlenderGridDragActive As Boolean
+    Private RuntimeBlenderGridDragStartOpacityPercent As Integer
+    Private RuntimeBlenderGridDragStartScreenY As Integer
+    Private RuntimeBlenderGridSuppressNextClick As Boolean
+    Private RuntimeBlenderSidePanel As Panel
+    Private RuntimeBlenderSideSeparator As Panel
+    Private RuntimeBlenderSideTab As OMRBlenderSideTabControl
+    Private RuntimeBlenderSidePanelExpanded As Boolean
+    Private RuntimeBlenderSidePanelInstalled As Boolean
+    Private RuntimeBlenderSidePanelOutsideClickFilter As OMRBlenderSidePanelOutsideClickMessageFilter
+    Private RuntimeBlenderSidePanelOutsideCloseQueued As Boolean
+    Private RuntimeFullScreenObjectToolboxInstalled As Boolean
+    Private RuntimeFullScreenObjectToolboxParked As Boolean
+
 
     ' Runtime handlers for SideBlender's Blender-style viewport cap buttons and floating side panel.
 

@@ -1,6 +1,18 @@
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private OMRTR_LanguageHandlerAttached As Boolean
+
+    Private Const ClassicCutIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private Const ClassicCopyIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private Const ClassicPasteIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private Const ClassicDeleteIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private _classicClipboardMenuInstalled As Boolean
+    Private _classicLayersTypeMenu As ContextMenuStrip
+    Private _classicPasteOnlyMenu As ContextMenuStrip
+    Private _classicObjectMenuOpenedFromLayers As Boolean
+    Private _classicPasteOnlyUseCanvasPoint As Boolean
+
     Private Sub ShowClassicLayersTypeMenu(clickedItem As ListViewItem, screenPoint As Point)
         If clickedItem Is Nothing OrElse UserControlomrPageDesigner1 Is Nothing Then
             Exit Sub

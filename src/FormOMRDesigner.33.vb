@@ -3,6 +3,19 @@ Imports System.IO
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private Const UndoLimitIconFileName As String = ""
+    Private Const RedoLimitIconFileName As String = ""
+    Private _undoRedoLimitIconsInstalled As Boolean
+    Private _undoNormalImage As Image
+    Private _undoLimitImage As Image
+    Private _undoUsesBackgroundImage As Boolean
+    Private _redoNormalImage As Image
+    Private _redoLimitImage As Image
+    Private _redoUsesBackgroundImage As Boolean
+    Private OMRTOOLTIP_Service As ToolTip
+    Private OMRTOOLTIP_DisabledEditHost As Control
+    Private OMRTOOLTIP_DisabledEditLast As Button
+
     ''' <summary>
     ''' Each kind is unparked only when its flag allows it and it is actually on the shelf.
     ''' </summary>

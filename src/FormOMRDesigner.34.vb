@@ -16,6 +16,109 @@ Imports System.Text.Json
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private Const VerticalResizeCursorImageFileName As String = ""
+    Private Const HorizontalResizeCursorImageFileName As String = ""
+    Private VerticalResizeCursor As Cursor
+    Private VerticalResizeCursorNativeHandle As IntPtr = IntPtr.Zero
+    Private HorizontalResizeCursor As Cursor
+    Private HorizontalResizeCursorNativeHandle As IntPtr = IntPtr.Zero
+    Private FloatingImageDragOffset As Point
+    Private HasCustomFloatingImageLocation As Boolean
+    Private SavedFloatingImageLocation As Point
+    Private SuppressNextWorkspaceToggleClick As Boolean
+    Private LastNormalWorkspaceHeight As Integer
+    Private TopPanelResizeStartHeight As Integer
+    Private TopPanelResizeStartScreenY As Integer
+    Private IsResizeReferenceCaptured As Boolean
+    Private InitialTopPanelHeight As Integer
+    Private InitialWorkspaceHeight As Integer
+
+    <DllImport("user32.dll", SetLastError:=True)>
+    Private Shared Function GetIconInfo(hIcon As IntPtr, ByRef piconinfo As NativeIconInfo) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    <DllImport("user32.dll", SetLastError:=True)>
+    Private Shared Function CreateIconIndirect(ByRef piconinfo As NativeIconInfo) As IntPtr
+    End Function
+
+    <DllImport("user32.dll", SetLastError:=True)>
+    Private Shared Function DestroyIcon(hIcon As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    <DllImport("gdi32.dll")>
+    Private Shared Function DeleteObject(hObject As IntPtr) As <MarshalAs(UnmanagedType.Bool)> Boolean
+    End Function
+
+    ''' <summary>
+    ''' Builds a cursor with its hotspot in the centre of the PNG. The native handle is kept so the
+    ''' Release methods can destroy it; Nothing is returned when the image or the handle fails.
+    ''' </summary>
+    Private Function CreateCursorFromPng(imagePath As String, ByRef nativeHandle As IntPtr) As Cursor
+        nativeHandle = IntPtr.Zero
+        Dim sourceImage As Image = LoadImageWithoutFileLock(imagePath)
+        If sourceImage Is Nothing Then
+            Return Nothing
+        End If
+
+        Try
+            Using cursorBitmap As New Bitmap(sourceImage)
+                Dim iconHandle As IntPtr = cursorBitmap.GetHicon()
+                Dim iconInfo As New NativeIconInfo()
+                Dim hasInfo As Boolean = GetIconInfo(iconHandle, iconInfo)
+                DestroyIcon(iconHandle)
+                If Not hasInfo Then
+                    Return Nothing
+                End If
+
+                iconInfo.fIcon = False
+                iconInfo.xHotspot = CUInt(cursorBitmap.Width \ 2)
+                iconInfo.yHotspot = CUInt(cursorBitmap.Height \ 2)
+                nativeHandle = CreateIconIndirect(iconInfo)
+                DeleteObject(iconInfo.hbmMask)
+                DeleteObject(iconInfo.hbmColor)
+            End Using
+
+            If nativeHandle = IntPtr.Zero Then
+                Return Nothing
+            End If
+
+            Return New Cursor(nativeHandle)
+        Catch ex As Exception
+            Debug.WriteLine("Resize cursor not created: " & ex.Message)
+            If nativeHandle <> IntPtr.Zero Then
+                DestroyIcon(nativeHandle)
+                nativeHandle = IntPtr.Zero
+            End If
+            Return Nothing
+        Finally
+            sourceImage.Dispose()
+        End Try
+    End Function
+
+    Private Sub ReleaseVerticalResizeCursor()
+        If VerticalResizeCursor IsNot Nothing Then
+            VerticalResizeCursor.Dispose()
+            VerticalResizeCursor = Nothing
+        End If
+
+        If VerticalResizeCursorNativeHandle <> IntPtr.Zero Then
+            DestroyIcon(VerticalResizeCursorNativeHandle)
+            VerticalResizeCursorNativeHandle = IntPtr.Zero
+        End If
+    End Sub
+
+    Private Sub ReleaseHorizontalResizeCursor()
+        If HorizontalResizeCursor IsNot Nothing Then
+            HorizontalResizeCursor.Dispose()
+            HorizontalResizeCursor = Nothing
+        End If
+
+        If HorizontalResizeCursorNativeHandle <> IntPtr.Zero Then
+            DestroyIcon(HorizontalResizeCursorNativeHandle)
+            HorizontalResizeCursorNativeHandle = IntPtr.Zero
+        End If
+    End Sub
+
     ' ============================================================
     ' "Resize handle" helpers
     ' Used to hit-test and operate the runtime resize grip(s).

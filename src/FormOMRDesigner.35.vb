@@ -4,6 +4,10 @@ Imports System.Security.Cryptography
 Partial Public Class FormOMRDesigner
     Inherits System.Windows.Forms.Form
 
+    <System.Runtime.InteropServices.DllImport("user32.dll", EntryPoint:="SendMessage")>
+    Private Shared Function OMR_SendWindowMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
+    End Function
+
     Private OMRLIST_SplitContainerRight As SplitContainer
     Private RuntimePanelLeftToolboxHost As Panel
     Private RuntimeLeftWorkspaceResizeHandle As Label

@@ -4,6 +4,26 @@ Imports System.Runtime.InteropServices
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private Const BubbleHighlighterCursorSizePixels As Integer = 32
+    Private BubbleHighlighterButtonBound As Boolean
+    Private BubbleHighlighterButtonControl As Control
+    Private BubbleHighlighterToolStripItem As ToolStripItem
+    Private BubbleHighlighterToolTip As ToolTip
+    Private BubbleHighlighterBindTimer As Timer
+    Private BubbleHighlighterBindAttempts As Integer
+    Private BubbleHighlighterCommandFilter As BubbleHighlighterMouseMessageFilter
+    Private BubbleHighlighterLastCommandHost As Object
+    Private BubbleHighlighterLastCommandUtc As DateTime
+    Private BubbleHighlighterActiveNormalControl As Control
+    Private BubbleHighlighterActiveToolStripItem As ToolStripItem
+    Private BubbleHighlighterOriginalVisualCaptured As Boolean
+    Private BubbleHighlighterOriginalNormalBackColor As Color
+    Private BubbleHighlighterOriginalNormalUseVisualStyleBackColor As Boolean
+    Private BubbleHighlighterOriginalNormalMouseOverBackColor As Color
+    Private BubbleHighlighterOriginalNormalMouseDownBackColor As Color
+    Private BubbleHighlighterOriginalToolStripBackColor As Color
+    Private BubbleHighlighterPropertiesInstalled As Boolean
+
     ' ============================================================
     ' BUBBLE HIGHLIGHTER COMMAND BRIDGE
     ' ============================================================

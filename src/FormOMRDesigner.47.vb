@@ -15,6 +15,8 @@ Imports OMRSheetDesigner.UserControlomrPageDesigner
 Partial Public Class FormOMRDesigner
     Inherits System.Windows.Forms.Form
 
+    Private _omrAutomaticPinkFillInProgress As Boolean
+
     Private Async Sub OMRMoveButton_Click(sender As Object, e As EventArgs)
         DeactivateRuntimeMeasurementInteractionForExternalTool()
 

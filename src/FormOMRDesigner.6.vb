@@ -15,6 +15,32 @@ Imports System.Net.Http
 Partial Public Class FormOMRDesigner
     Inherits System.Windows.Forms.Form
 
+    Private Const OMRHIER_PageIconFile As String = ""
+    Private Const OMRHIER_FolderClosedIconFile As String = ""
+    Private Const OMRHIER_FolderOpenIconFile As String = ""
+    Private Const OMRHIER_FolderAddIconFile As String = ""
+    Private Const OMRHIER_FolderColorIconFile As String = ""
+    Private Const OMRHIER_DefaultFolderIconFile As String = ""
+    Private Const OMRHIER_AnswerMapFolderIconFile As String = ""
+    Private Const OMRHIER_ChevronRightIconFile As String = ""
+    Private Const OMRHIER_ChevronDownIconFile As String = ""
+    Private Const OMRHIER_AnswerMapFolderIconFallbackBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private Const OMRHIER_ChildBadgePngBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private OMRHIER_ImagePage As Image
+    Private OMRHIER_ImageFolderClosed As Image
+    Private OMRHIER_ImageFolderOpen As Image
+    Private OMRHIER_ImageFolderAdd As Image
+    Private OMRHIER_ImageFolderColor As Image
+    Private OMRHIER_ImageAnswerMapFolder As Image
+    Private OMRHIER_ImageChevronRight As Image
+    Private OMRHIER_ImageChevronDown As Image
+    Private OMRHIER_ContextFolderId As String = String.Empty
+    Private OMRHIER_TrackedLayoutInstance As OMRTemplateLayoutDefinition
+    Private OMRHIER_ActiveInsertionLayoutInstance As OMRTemplateLayoutDefinition
+    Private ReadOnly OMRHIER_KnownObjectIds As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+    Private OMRHIER_RefreshAllActive As Boolean
+    Private OMRHIER_ApplyPending As Boolean
+
     Friend WithEvents ButtonAIJsonGenerator As System.Windows.Forms.Button
     Friend WithEvents TableLayoutPanel5 As System.Windows.Forms.TableLayoutPanel
     Friend WithEvents chkTutorialKeystrokes As System.Windows.Forms.CheckBox

@@ -1,6 +1,28 @@
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private RuntimeQuestionPaperRightSplitContainer As SplitContainer
+    Private RuntimeQuestionPaperRightInspectorHost As Control
+    Private RuntimeQuestionPaperFallbackRightHost As Panel
+    Private RuntimeQuestionPaperPagesBankSplitContainer As SplitContainer
+    Private QuestionPaperPagePanel As Panel
+    Private QuestionPaperPagePanelOriginalParent As Control
+    Private QuestionPaperPagePanelOriginalDock As DockStyle
+    Private QuestionPaperPagePanelOriginalWidth As Integer
+    Private QuestionPaperPagePanelOriginalHeight As Integer
+    Private QuestionPaperPagePanelOriginalChildIndex As Integer = -1
+    Private QuestionPaperPagesBankSplitLayoutActive As Boolean
+    Private QuestionPaperPagesBankSplitterInitialized As Boolean
+    Private ReadOnly QuestionPaperSavedUpperInspectorVisibility As New Dictionary(Of Control, Boolean)()
+    Private ReadOnly QuestionPaperSavedLowerInspectorVisibility As New Dictionary(Of Control, Boolean)()
+    Private QuestionPaperSavedRightInspectorHostVisible As Boolean
+    Private QuestionPaperSavedManipulationToolboxVisible As Boolean
+    Private QuestionPaperSavedObjectToolboxVisible As Boolean
+    Private QuestionPaperSavedToolboxShelfVisible As Boolean
+    Private QuestionPaperUiVisibilityBridgeInstalled As Boolean
+    Private QuestionPaperUiVisibilityActive As Boolean
+    Private QuestionPaperUiVisibilityTransitioning As Boolean
+
     ''' <summary>
     ''' The dictionaries are cleared first so controls from an earlier capture are not restored
     ''' later. A saved flag keeps its old value when its control is missing or disposed.

@@ -6,6 +6,15 @@ Imports System.Text.Json.Nodes
 Imports Microsoft.Web.WebView2.WinForms
 
 Partial Public Class FormOMRDesigner
+
+    Private Const OMREMPTY_FrameSelectedContextRelativePercent As Integer = 175
+    Private Const OMREMPTY_FrameSelectedObjectRelativePercent As Integer = 300
+    Private OMREMPTY_FrameSelectedTargetId As String = String.Empty
+    Private OMREMPTY_FrameSelectedStage As Integer
+    Private OMREMPTY_FrameSelectedHasRestoreState As Boolean
+    Private OMREMPTY_FrameSelectedRestoreZoomPercent As Integer
+    Private OMREMPTY_FrameSelectedRestoreScrollX As Double
+    Private OMREMPTY_FrameSelectedRestoreScrollY As Double
     ''' <summary>
     ''' Each call advances one stage: page, then context, then object, then restore. The busy flag
     ''' drops calls made while a previous step is still awaiting.

@@ -27,6 +27,11 @@ Partial Public Class FormOMRDesigner
             ' >= 74.
             If e.X >= measuredActionsWidth + 26 Then OMRHIER_ToggleFolderCollapsed(OMRHIER_GetFolderIdFromTag(hitTag))
         End If
+        ' Outside the name cell (which renames), a bubble-grid or table row opens its designer.
+        If hitTag.Length > 0 AndAlso Not OMRHIER_IsHierarchyTag(hitTag) AndAlso Not (hitItem.SubItems.Count > 2 AndAlso hitItem.SubItems(2).Bounds.Contains(e.Location)) Then
+            UserControlomrPageDesigner1.RequestBubbleGridDesignerEditFromLayers(hitTag)
+            UserControlomrPageDesigner1.RequestTableDesignerEditFromLayers(hitTag)
+        End If
     End Sub
 
     'OMRWORKSPACE: keyboard shortcuts for explorer nodes

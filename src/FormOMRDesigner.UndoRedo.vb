@@ -1,6 +1,12 @@
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    Private RuntimeLabelPageInheritanceStatus As Label
+    Private HasCapturedPageInheritanceButtonAppearance As Boolean
+    Private PageInheritanceButtonOriginalBackColor As Color
+    Private PageInheritanceButtonOriginalUseVisualStyleBackColor As Boolean
+    Private WorkspaceTabClipHost As Panel
+
     ''' <summary>
     ''' Explicit control names are tried in the order given. Only if none of them exists is the form
     ''' searched for a button whose Text, AccessibleName or Tag matches commandName, ignoring case.

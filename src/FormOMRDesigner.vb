@@ -390,6 +390,7 @@ Partial Public Class FormOMRDesigner
     Private OMRASR_LastAutoSavedDocumentJson As String
     Private OMRASR_LastAutoSavedLinkedAnswerSheetJson As String
     Private OMRASR_RecoveredSourceSessionId As String
+    Private OMRASR_SaveInProgress As Boolean
 
     ''' <summary>
     ''' Starts the recovery session once per form and arms the timer. If a previous session was

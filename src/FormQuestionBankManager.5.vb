@@ -345,9 +345,11 @@ Partial Public Class FormQuestionBankManager
         For attemptIndex = 1 To 200
             Dim permutation = Enumerable.Range(0, options.Count).ToArray()
             For index = permutation.Length - 1 To 1 Step -1
-                ' GetInt32 has an exclusive upper bound, so swapIndex is in 0..index, which keeps
-                ' this Fisher-Yates pass uniform.
-                Dim swapIndex = RandomNumberGenerator.GetInt32(index + 1)
+                ' Four random bytes modulo index + 1 put swapIndex in 0..index for this
+                ' Fisher-Yates pass.
+                Dim randomBytes(3) As Byte
+                RandomNumberGenerator.Create().GetBytes(randomBytes)
+                Dim swapIndex = CInt(BitConverter.ToUInt32(randomBytes, 0) Mod CUInt(index + 1))
                 Dim temp = permutation(index)
                 permutation(index) = permutation(swapIndex)
                 permutation(swapIndex) = temp

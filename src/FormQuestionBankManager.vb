@@ -3,6 +3,9 @@ Imports System.Globalization
 Partial Public Class FormQuestionBankManager
     Inherits Form
 
+    <Runtime.InteropServices.DllImport("user32.dll", CharSet:=Runtime.InteropServices.CharSet.Unicode)>
+    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As String) As IntPtr
+    End Function
 
     ''' <summary>
     ''' Works out the answer value to put in the editor for a saved item and fits the options grid
@@ -187,7 +190,7 @@ Partial Public Class FormQuestionBankManager
                 layout.Controls.Add(trueFalseCombo, 0, 3)
             ElseIf typeCode = "MultipleChoice" Then
                 Dim mcPanel As New Panel() With {.Dock = DockStyle.Fill}
-                answerTextBox.PlaceholderText = "Correct answer code (matching an option)"
+                SendMessage(answerTextBox.Handle, &H1501, New IntPtr(1), "Correct answer code (matching an option)")
                 ' Starts with four empty options, A to D, in code|text form.
                 optionLinesTextBox.Text = "A|" & Environment.NewLine & "B|" & Environment.NewLine & "C|" & Environment.NewLine & "D|"
                 optionLinesTextBox.Dock = DockStyle.Fill
@@ -223,7 +226,7 @@ Partial Public Class FormQuestionBankManager
                             If String.IsNullOrWhiteSpace(line) Then Continue For
                             ' Splits at the first "|" only, so the option text may itself contain
                             ' "|". Blank lines are skipped and do not use up a number.
-                            Dim parts = line.Split("|"c, 2)
+                            Dim parts = line.Split({"|"c}, 2)
                             ' A line without "|" stops the save before anything is stored.
                             If parts.Length <> 2 Then Throw New Exception("Each option must use code|text.")
                             parsedOptions.Add(New OMRReusableQuestionItemStore.SavedOption(

@@ -304,3 +304,11 @@ Public Class ModelExamQuestionBlock
 
 
 End Class
+
+''' <summary>
+''' Program defaults for new question blocks: 1 point for a correct answer and 0 for a wrong one.
+''' </summary>
+Public NotInheritable Class ProgramLocalData
+    Public Shared Property PointsForCorrectAnswer As Integer = 1
+    Public Shared Property PointsForWrongAnswer As Integer = 0
+End Class

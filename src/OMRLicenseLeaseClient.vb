@@ -675,6 +675,66 @@ Friend NotInheritable Class OMRLicenseLeaseClient
         End Try
     End Function
 
+    ''' <summary>
+    ''' The order matches the scenario picker of the access-policy preview, which casts its index.
+    ''' </summary>
+    Friend Enum LicenseExpirySimulationScenario
+        CurrentRealLicense
+        SimulatedExpiredLease
+        SimulatedMissingOrInvalidLease
+        SimulatedUnlinkedDevice
+        SimulatedValidLease
+    End Enum
+
+    Private Shared ReadOnly PolicySimulationOperations As (Operation As OMRLicenseReadOnlyPolicy.OperationKind, EntryPoint As String)() = {
+        (OMRLicenseReadOnlyPolicy.OperationKind.CreateNew, "QuestionBank.SaveQuestion"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.DeleteExisting, "QuestionBank.DeleteOrArchive"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.CreateNew, "Students.Add"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.CreateNew, "Subjects.Add"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.OpenExisting, "Template.Open"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.SaveChanges, "Template.Save"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.ViewExistingReports, "Reports.OpenFromDesigner"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.PrintDocuments, "Print.Direct"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.PrintDocuments, "Export.ExamPdf"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.GradePapers, "LocalGradingServer.GetPackage"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.SyncGradingResults, "MobileResults.ReceiveAndSave"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.ExportExistingBackup, "DatabaseMaintenance.Backup"),
+        (OMRLicenseReadOnlyPolicy.OperationKind.ManageSubscription, "Subscription.Manage")}
+
+    ''' <summary>
+    ''' Reports what the access policy allows for the real local licence or for a simulated verdict.
+    ''' Simulated snapshots only feed this report: TryBlockOperation never takes them, and nothing
+    ''' is written or sent.
+    ''' </summary>
+    Friend Shared Function BuildParallelPolicySimulationReport(scenario As LicenseExpirySimulationScenario) As String
+        Dim policy As OMRLicenseReadOnlyPolicy.PolicySnapshot
+        Select Case scenario
+            Case LicenseExpirySimulationScenario.SimulatedExpiredLease
+                policy = OMRLicenseReadOnlyPolicy.PreviewScenario(OMRLicensePolicyEvaluator.LicenseDecision.ExpiredSignedLease)
+            Case LicenseExpirySimulationScenario.SimulatedMissingOrInvalidLease
+                policy = OMRLicenseReadOnlyPolicy.PreviewScenario(OMRLicensePolicyEvaluator.LicenseDecision.MissingOrUnverifiableLease)
+            Case LicenseExpirySimulationScenario.SimulatedUnlinkedDevice
+                policy = OMRLicenseReadOnlyPolicy.PreviewScenario(OMRLicensePolicyEvaluator.LicenseDecision.NoRegisteredDevice)
+            Case LicenseExpirySimulationScenario.SimulatedValidLease
+                policy = OMRLicenseReadOnlyPolicy.PreviewScenario(OMRLicensePolicyEvaluator.LicenseDecision.ValidSignedLease)
+            Case Else
+                policy = OMRLicenseReadOnlyPolicy.EvaluateCurrent()
+        End Select
+        Dim lines As New List(Of String) From {
+            "LICENSE ACCESS POLICY - " & If(policy.Simulated, "SIMULATION", "CURRENT LOCAL LICENSE"),
+            "Scenario: " & scenario.ToString(),
+            "License verdict: " & policy.SourceVerdict.ToString(),
+            "Access mode: " & policy.Mode.ToString(),
+            String.Empty}
+        For Each entry In PolicySimulationOperations
+            lines.Add(If(OMRLicenseReadOnlyPolicy.WouldAllow(policy, entry.Operation, entry.EntryPoint), "ALLOW  ", "BLOCK  ") &
+                entry.EntryPoint & " (" & entry.Operation.ToString() & ")")
+        Next
+        lines.Add(String.Empty)
+        lines.Add("Actual cached lease: UNCHANGED. Network requests: NONE.")
+        Return String.Join(Environment.NewLine, lines)
+    End Function
+
     Private Shared Function FlipBase64UrlCharacter(value As String) As String
         ' The first character always changes, because "A" becomes "B" and anything else becomes
         ' "A".
