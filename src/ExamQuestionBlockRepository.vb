@@ -188,6 +188,14 @@ Public NotInheritable Class ExamQuestionBlockRepository
         )
         End If
 
+        Return InsertBlock(examSheetVersionID, blockOrder, blockTitle, questionType, startQuestionNumber, questionCount, optionCount, itemsPerColumn, positionXmm, positionYmm, widthMm, heightMm, blockDefinitionJson)
+    End Function
+
+    ''' <summary>
+    ''' AddBlock's checks and insert after its licence check.
+    ''' </summary>
+    Friend Shared Function InsertBlock(examSheetVersionID As Integer, blockOrder As Integer, blockTitle As String, questionType As String, startQuestionNumber As Integer, questionCount As Integer, optionCount As Integer, itemsPerColumn As Integer, positionXmm As Double, positionYmm As Double, widthMm As Double, heightMm As Double, blockDefinitionJson As String) As Integer
+
         ValidatePositiveID(
         examSheetVersionID,
         NameOf(examSheetVersionID),

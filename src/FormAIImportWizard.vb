@@ -876,23 +876,46 @@ Public Class FormAIImportWizard
         Using dialog As New SaveFileDialog() With {.Title = AiWizardLocalization.T("Save reviewed JSON"), .Filter = AiWizardLocalization.T("JSON Files (*.json)|*.json"), .FileName = DataTypeName(_kind) & "_reviewed.json"}
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
             Try
-                Dim json As String
-                If _kind = AiImportKind.Students Then
-                    json = JsonSerializer.Serialize(New With {.schemaVersion = 1, .dataType = "students", .students = payload.Students.Select(Function(student) New With {.name = student.Name}).ToArray()}, JsonOpts())
-                ElseIf _kind = AiImportKind.TrueFalse Then
-                    ' CorrectAnswer.Value relies on ReviewedPayload taking only Ready rows.
-                    ' ValidateRows marks a true/false row Ready only when its answer has a value.
-                    json = JsonSerializer.Serialize(New With {.schemaVersion = 1, .dataType = "true_false", .questions = payload.TrueFalseQuestions.Select(Function(q) New With {.text = q.QuestionText, .correctAnswer = q.CorrectAnswer.Value}).ToArray()}, JsonOpts())
-                Else
-                    Dim questions = payload.StructuredQuestions.Select(Function(q) QuestionToJson(q, _kind)).ToArray()
-                    json = JsonSerializer.Serialize(New Dictionary(Of String, Object) From {{"schemaVersion", 1}, {"dataType", DataTypeName(_kind)}, {"questions", questions}}, JsonOpts())
-                End If
-                IO.File.WriteAllText(dialog.FileName, json, New UTF8Encoding(False)) : SetStatus("Reviewed JSON saved to file. This does NOT update the database.")
+                IO.File.WriteAllText(dialog.FileName, ReviewedJson(payload), New UTF8Encoding(False)) : SetStatus("Reviewed JSON saved to file. This does NOT update the database.")
             Catch ex As Exception
                 ShowError("Failed to save reviewed JSON", ex.Message)
             End Try
         End Using
     End Sub
+
+    ''' <summary>
+    ''' The reviewed rows as JSON in the wizard's own format, which OMRQuestionJsonImporter also reads.
+    ''' </summary>
+    Friend Shared Function ReviewedJson(ByVal payload As AiImportPayload) As String
+        If payload.Kind = AiImportKind.Students Then
+            Return JsonSerializer.Serialize(New With {.schemaVersion = 1, .dataType = "students", .students = payload.Students.Select(Function(student) New With {.name = student.Name}).ToArray()}, JsonOpts())
+        ElseIf payload.Kind = AiImportKind.TrueFalse Then
+            ' CorrectAnswer.Value relies on ReviewedPayload taking only Ready rows.
+            ' ValidateRows marks a true/false row Ready only when its answer has a value.
+            Return JsonSerializer.Serialize(New With {.schemaVersion = 1, .dataType = "true_false", .questions = payload.TrueFalseQuestions.Select(Function(q) New With {.text = q.QuestionText, .correctAnswer = q.CorrectAnswer.Value}).ToArray()}, JsonOpts())
+        End If
+        Dim questions = payload.StructuredQuestions.Select(Function(q) QuestionToJson(q, payload.Kind)).ToArray()
+        Return JsonSerializer.Serialize(New Dictionary(Of String, Object) From {{"schemaVersion", 1}, {"dataType", DataTypeName(payload.Kind)}, {"questions", questions}}, JsonOpts())
+    End Function
+
+    ''' <summary>
+    ''' The database importer that the main window connects: student names go to the students
+    ''' table with the batch details, and questions go through OMRQuestionJsonImporter into the
+    ''' Item Bank of the subject the teacher names.
+    ''' </summary>
+    Friend Shared Function ImportReviewedPayload(ByVal owner As Form, ByVal payload As AiImportPayload) As Boolean
+        If payload.Kind = AiImportKind.Students Then
+            For Each student In payload.Students
+                StudentRepository.AddStudent(Nothing, student.Name, Nothing, payload.GradeName, payload.ClassSection, payload.SchoolName)
+            Next
+            Return True
+        End If
+        Dim subjects = SubjectRepository.GetActiveSubjects()
+        Dim subjectName = InputBox(AiWizardLocalization.T("Subject of the imported questions:"), AiWizardLocalization.T("Add to Database"), If(subjects.Count > 0, subjects(0).SubjectName, String.Empty)).Trim()
+        Dim subject = subjects.FirstOrDefault(Function(found) String.Equals(found.SubjectName, subjectName, StringComparison.OrdinalIgnoreCase))
+        If subject Is Nothing Then Return False
+        Return OMRQuestionJsonImporter.ImportFromJson(owner, ReviewedJson(payload), subject.SubjectUID, 1D) IsNot Nothing
+    End Function
 
     Private Shared Function JsonOpts() As JsonSerializerOptions
         ' Relaxed escaping writes characters like Arabic letters and quotes-in-HTML unescaped.

@@ -923,6 +923,9 @@ Public Class FormLocalGradingServer
     ''' </summary>
     Public Async Function StartServerInBackgroundAsync(ownerDesigner As FormOMRDesigner) As Task
         _backgroundHostMode = True
+        ' The hidden window needs a handle so that InvokeRequired marshals listener-thread
+        ' refreshes and log lines to the UI thread.
+        If Not IsHandleCreated Then CreateHandle()
 
         If ownerDesigner IsNot Nothing AndAlso Not ownerDesigner.IsDisposed Then Owner = ownerDesigner
 

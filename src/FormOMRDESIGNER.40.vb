@@ -8,6 +8,7 @@ Partial Public Class FormOMRDesigner
     Private _omrDockableToolBar As OMRDockableToolBar
     Private _omrCursorButton As OMRDockableToolButton
     Private _omrObjectMultiSelectButton As OMRDockableToolButton
+    Private _omrAnswerSheetSmartFieldsButton As OMRDockableToolButton
     Private _omrObjectMultiSelectModeEnabled As Boolean
     Private _omrPanButton As OMRDockableToolButton
     Private _omrPanModeEnabled As Boolean
@@ -241,7 +242,11 @@ Partial Public Class FormOMRDesigner
         End If
 
         If _omrObjectMultiSelectButton IsNot Nothing Then
-            RemoveHandler _omrObjectMultiSelectButton.Click, AddressOf OMRAnswerSheetSmartFieldsButton_Click
+            RemoveHandler _omrObjectMultiSelectButton.Click, AddressOf OMRObjectMultiSelectButton_Click
+        End If
+
+        If _omrAnswerSheetSmartFieldsButton IsNot Nothing Then
+            RemoveHandler _omrAnswerSheetSmartFieldsButton.Click, AddressOf OMRAnswerSheetSmartFieldsButton_Click
         End If
 
         If _omrPanButton IsNot Nothing Then

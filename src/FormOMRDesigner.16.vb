@@ -403,6 +403,9 @@ Partial Public Class FormOMRDesigner
         UserControlomrPageDesigner1.SetRuntimeDesignerTool(selectedTool.ToString())
     End Sub
 
+    Private OMRGS_LocalServerWindow As FormLocalGradingServer
+    Private OMRGS_ServerButtonToolTip As ToolTip
+
     Private Sub OMRGS_ConfigureLocalGradingServerButton()
         ' The name lookup is case-insensitive and depth-first, and the first match wins. "Button4"
         ' is tried only when the named button is absent.

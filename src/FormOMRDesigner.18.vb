@@ -243,7 +243,7 @@ Partial Public Class FormOMRDesigner
             showShift = True
         End If
 
-        If Not isQuestionPaperWorkspace AndAlso _omrRulerMode <> OMRRulerAlignmentMode.None Then
+        If Not isQuestionPaperWorkspace AndAlso _omrRulerMode <> 0 Then
             showCtrl = True
         End If
 
@@ -358,6 +358,9 @@ Partial Public Class FormOMRDesigner
         Next
         OMRHintsOriginalIcons.Clear()
     End Sub
+
+    Private _multiModelGradingSessionButtonIcon As Image
+    Private _multiModelGradingSessionToolTip As ToolTip
 
     ''' <summary>
     ''' ButtonTogglePageInheritance serves as the command that opens the multi-model grading

@@ -424,9 +424,6 @@ Partial Public Class FormOMRDesigner
 
 #Region " Open Template JSON Restore Layer "
 
-    Private OMRRESTORE_CommandInstalled As Boolean
-    Private OMRRESTORE_LastObservedTemplateProject As OMRTemplateProject
-
     Private Sub OMRRESTORE_Form_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' The project present at load is the reference that later Open clicks compare against.
         OMRRESTORE_LastObservedTemplateProject = _currentTemplateProject
@@ -731,10 +728,9 @@ Partial Public Class FormOMRDesigner
     ''' The JSON of an empty page for the given sheet type, as the page surface exports it.
     ''' </summary>
     Private Function OMRTP_CreateBlankTemplateJson(sheetType As OMRTemplateSheetType) As String
-        Using blankSurface As New OMRPageSurface()
-            blankSurface.PageProfile = If(sheetType = OMRTemplateSheetType.HalfA4, OMRPageProfile.A4Half, OMRPageProfile.A4Full)
-            Return blankSurface.ExportLayoutToJson()
-        End Using
+        Dim blankSurface As New OMRPageSurface()
+        blankSurface.PageProfile = If(sheetType = OMRTemplateSheetType.HalfA4, OMRPageProfile.A4Half, OMRPageProfile.A4Full)
+        Return blankSurface.ExportLayoutToJson()
     End Function
 
     ''' <summary>
@@ -807,10 +803,9 @@ Partial Public Class FormOMRDesigner
             Return OMRTP_CreateBlankTemplateJson(OMRTemplateSheetType.FullA4)
         End If
 
-        Using validationSurface As New OMRPageSurface()
-            validationSurface.LoadLayoutFromJson(layoutJson)
-            Return validationSurface.ExportLayoutToJson()
-        End Using
+        Dim validationSurface As New OMRPageSurface()
+        validationSurface.LoadLayoutFromJson(layoutJson)
+        Return validationSurface.ExportLayoutToJson()
     End Function
 
     ''' <summary>

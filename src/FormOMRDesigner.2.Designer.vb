@@ -61,5 +61,5 @@ Partial Class FormOMRDesigner
     Friend WithEvents TableLayoutPanel2 As TableLayoutPanel
     Friend WithEvents PictureBoxctrl As PictureBox
     Friend WithEvents PictureBoxshift As PictureBox
-    Friend WithEvents PictureBoxِAlt As PictureBox
+    Friend WithEvents PictureBoxAlt As PictureBox
 End Class

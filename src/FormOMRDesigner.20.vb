@@ -13,6 +13,28 @@ Imports Microsoft.Data.Sqlite
 Partial Public Class FormOMRDesigner
     Inherits Form
 
+    ' Designer names of the print, PDF-export and correction-map buttons; the run-time bindings
+    ' look the buttons up by these names.
+    Private Const PrintCommandButtonName As String = "ButtonPrintSheet"
+    Private Const PdfExportPreferredButtonName As String = "ButtonExportToPdf"
+    Private Const CorrectionMapPdfButtonName As String = "ButtonSaveCorrectionMapPdf"
+
+    Private RuntimePdfExportButton As Control
+    Private RuntimePdfExportToolStripItem As ToolStripItem
+    Private RuntimePdfExportButtonBound As Boolean
+    Private RuntimePdfExportBindAttempts As Integer
+    Private RuntimePdfExportBindTimer As Timer
+    Private RuntimePdfExportIsRunning As Boolean
+    Private PdfExportToolTip As ToolTip
+
+    Private _printCommandButton As Control
+    Private _printCommandInstalled As Boolean
+    Private _printCommandToolTip As New ToolTip()
+
+    Private _optionalJsonExportButton As Button
+    Private _optionalJsonExportTimer As Timer
+    Private _optionalJsonExportToolTip As ToolTip
+
     Private Sub FormOMRDesigner_PdfExportBridge_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         Try
             ' Deferred so binding runs after all Shown handlers and pending layout have finished.
@@ -601,6 +623,34 @@ Partial Public Class FormOMRDesigner
         OMRLIST_NormalizeRightInspectorLayout()
         OMRLIST_RefreshLayers()
         PerformLayout()
+    End Sub
+
+    Private Sub FormOMRDesigner_OptionalJsonExport_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
+        InstallOptionalJsonExportCommand()
+    End Sub
+
+    ''' <summary>
+    ''' Wires btnSaveCorrectionMapJson once. The timer keeps the button enabled only while a
+    ''' correction map is published, since that package is what the button saves.
+    ''' </summary>
+    Private Sub InstallOptionalJsonExportCommand()
+        If _optionalJsonExportButton IsNot Nothing OrElse btnSaveCorrectionMapJson Is Nothing Then Return
+
+        _optionalJsonExportButton = btnSaveCorrectionMapJson
+        RemoveHandler _optionalJsonExportButton.Click, AddressOf OptionalJsonExport_Click
+        AddHandler _optionalJsonExportButton.Click, AddressOf OptionalJsonExport_Click
+        _optionalJsonExportToolTip = New ToolTip()
+        _optionalJsonExportToolTip.SetToolTip(_optionalJsonExportButton, OMRLanguageBridge.T("ToolTips.btnSaveCorrectionMapJson", "Save Correction Map (JSON)"))
+        _optionalJsonExportTimer = New Timer() With {.Interval = 500}
+        AddHandler _optionalJsonExportTimer.Tick, AddressOf OptionalJsonExport_RefreshEnabled
+        _optionalJsonExportTimer.Start()
+        AddHandler Me.Disposed, AddressOf OptionalJsonExport_Disposed
+        OptionalJsonExport_RefreshEnabled(Me, EventArgs.Empty)
+    End Sub
+
+    Private Sub OptionalJsonExport_RefreshEnabled(ByVal sender As Object, ByVal e As EventArgs)
+        If _optionalJsonExportButton Is Nothing OrElse _optionalJsonExportButton.IsDisposed Then Return
+        _optionalJsonExportButton.Enabled = Not String.IsNullOrWhiteSpace(OMRMultiModelGradingSessionStore.ActivePackageJson)
     End Sub
 
     Private Sub OptionalJsonExport_Click(ByVal sender As Object, ByVal e As EventArgs)

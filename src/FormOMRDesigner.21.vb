@@ -501,7 +501,7 @@ Partial Public Class FormOMRDesigner
     ''' </summary>
     Private Sub OMRLIST_DetachPropertyGridAlternatingRows()
         If OMRLIST_PropertyGridStripeHook IsNot Nothing Then
-            OMRLIST_PropertyGridStripeHook.Detach()
+            OMRLIST_PropertyGridStripeHook.ReleaseHandle()
             OMRLIST_PropertyGridStripeHook = Nothing
         End If
     End Sub

@@ -199,6 +199,8 @@ Partial Public Class FormOMRDesigner
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles ButtonAIJsonGenerator.Click
         Using dialog As New FormAIImportWizard()
+            dialog.DatabaseImporter = Function(payload) FormAIImportWizard.ImportReviewedPayload(dialog, payload)
+            For Each kind In {AiImportKind.MultipleChoice, AiImportKind.Matching, AiImportKind.FillBlank, AiImportKind.WordBank} : dialog.EnableDatabaseImportFor(kind) : Next
             dialog.ShowDialog(Me)
         End Using
     End Sub

@@ -47,13 +47,22 @@ Partial Public Class FormOMRDesigner
         _omrDockableToolBar.AddToolItem(_omrCursorButton, "Cursor - Select objects without moving or resizing them")
 
         _omrObjectMultiSelectButton = New OMRDockableToolButton With {
+            .Name = "ButtonObjectMultiSelect",
+            .AccessibleName = "Multi-Select",
+            .AccessibleDescription = "Drag a rectangle on the page to select several objects."
+        }
+        _omrObjectMultiSelectButton.ToolImage = LoadDockableToolImage(ResolveDockableToolIconPath("multi_select.png"))
+        AddHandler _omrObjectMultiSelectButton.Click, AddressOf OMRObjectMultiSelectButton_Click
+        _omrDockableToolBar.AddToolItem(_omrObjectMultiSelectButton, "Multi-Select - drag a rectangle to select several objects")
+
+        _omrAnswerSheetSmartFieldsButton = New OMRDockableToolButton With {
             .Name = "ButtonAnswerSheetSmartFields",
             .AccessibleName = "Smart Fields",
             .AccessibleDescription = "Open the shared reserved-words list and draw selected text on the answer sheet."
         }
-        _omrObjectMultiSelectButton.ToolImage = LoadDockableToolImage(ResolveDockableToolIconPath("star.png"))
-        AddHandler _omrObjectMultiSelectButton.Click, AddressOf OMRAnswerSheetSmartFieldsButton_Click
-        _omrDockableToolBar.AddToolItem(_omrObjectMultiSelectButton, "Smart Fields - Open reserved words and draw selected text")
+        _omrAnswerSheetSmartFieldsButton.ToolImage = LoadDockableToolImage(ResolveDockableToolIconPath("star.png"))
+        AddHandler _omrAnswerSheetSmartFieldsButton.Click, AddressOf OMRAnswerSheetSmartFieldsButton_Click
+        _omrDockableToolBar.AddToolItem(_omrAnswerSheetSmartFieldsButton, "Smart Fields - Open reserved words and draw selected text")
 
         _omrPanButton = New OMRDockableToolButton With {
             .Name = "ButtonScenePanHand",

@@ -102,6 +102,7 @@ Partial Public Class FormOMRDesigner
         End If
 
         OMRHIER_LoadHierarchyImages()
+        OMRHIER_InstallNewFolderHeaderButton()
 
         OMRLIST_ListViewDesignerObjects.AllowDrop = True
         AddHandler OMRLIST_ListViewDesignerObjects.SelectedIndexChanged,
@@ -136,6 +137,33 @@ Partial Public Class FormOMRDesigner
         ' as new.
         OMRHIER_ResetKnownObjectIds(OMRHIER_GetCurrentLayout())
         OMRHIER_ApplyHierarchyRows()
+    End Sub
+
+    ''' <summary>
+    ''' Adds a New Folder button beside the lock-all and hide-all buttons of the layers header.
+    ''' </summary>
+    Private Sub OMRHIER_InstallNewFolderHeaderButton()
+        Dim headerActions As TableLayoutPanel = TryCast(OMRLIST_ButtonLockAll?.Parent, TableLayoutPanel)
+        If headerActions Is Nothing OrElse headerActions.Controls.ContainsKey("ButtonLayersNewFolder") Then Return
+
+        Dim newFolderButton As New Button With {
+            .Name = "ButtonLayersNewFolder",
+            .Dock = DockStyle.Fill,
+            .FlatStyle = FlatStyle.Flat,
+            .BackColor = OMRLIST_ColorSectionHeader,
+            .BackgroundImage = OMRHIER_ImageFolderAdd,
+            .BackgroundImageLayout = ImageLayout.Zoom,
+            .Margin = New Padding(2),
+            .TabStop = False,
+            .Cursor = Cursors.Hand
+        }
+        newFolderButton.FlatAppearance.BorderSize = 0
+        headerActions.ColumnCount += 1
+        headerActions.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 25.0!))
+        headerActions.Width += 25
+        headerActions.Controls.Add(newFolderButton, headerActions.ColumnCount - 1, 0)
+        AddHandler newFolderButton.Click, AddressOf OMRHIER_NewFolderHeaderButton_Click
+        OMRLIST_LayersHeaderToolTip?.SetToolTip(newFolderButton, "New Folder (Ctrl+Shift+N)")
     End Sub
 
     Private Sub OMRHIER_LoadHierarchyImages()

@@ -158,7 +158,7 @@ Partial Public Class FormOMRDesigner
                 ' General's count includes the page border row when a border is drawn. Four
                 ' members plus a border shows as "General (5)".
                 If folderDefinition.IsGeneralFolder AndAlso layoutDefinition.Page IsNot Nothing AndAlso
-                   layoutDefinition.Page.PageBorderStyle <> OMRPrintFrameBorderStyle.None Then
+                   layoutDefinition.Page.PageBorderStyle <> QuestionPaperPageBorderStyle.None Then
                     childCount += 1
                 End If
 
@@ -185,7 +185,7 @@ Partial Public Class FormOMRDesigner
                 End If
 
                 If folderDefinition.IsGeneralFolder AndAlso layoutDefinition.Page IsNot Nothing AndAlso
-                   layoutDefinition.Page.PageBorderStyle <> OMRPrintFrameBorderStyle.None Then
+                   layoutDefinition.Page.PageBorderStyle <> QuestionPaperPageBorderStyle.None Then
                     Dim pageBorderRow As ListViewItem = OMRHIER_CreateHierarchyRow(OMRHIER_CreatePageBorderTag(layoutDefinition.Page.Id), "Frame (Page Border)", "Frame")
                     pageBorderRow.ToolTipText = "Page border in General: double-click to edit. One frame per page."
                     OMRLIST_ListViewDesignerObjects.Items.Add(pageBorderRow)
@@ -242,7 +242,7 @@ Partial Public Class FormOMRDesigner
             OMRHIER_SelectedHierarchyTag = String.Empty
             OMRLIST_SelectLayerById(selectedSurfaceObjectId, False)
         ElseIf OMRHIER_IsPageTag(targetTag) OrElse
-            (OMRHIER_IsPageBorderTag(targetTag) AndAlso layoutDefinition.Page.PageBorderStyle <> OMRPrintFrameBorderStyle.None) Then
+            (OMRHIER_IsPageBorderTag(targetTag) AndAlso layoutDefinition.Page.PageBorderStyle <> QuestionPaperPageBorderStyle.None) Then
             OMRHIER_SelectedHierarchyTag = targetTag
             OMRHIER_ShowPageProperties(layoutDefinition.Page)
         ElseIf OMRHIER_IsFolderTag(targetTag) Then

@@ -43,7 +43,7 @@ Partial Class FormOMRDesigner
         PanelBottom = New Panel()
         TableLayoutPanel1 = New TableLayoutPanel()
         TableLayoutPanel2 = New TableLayoutPanel()
-        PictureBoxِAlt = New PictureBox()
+        PictureBoxAlt = New PictureBox()
         PictureBoxctrl = New PictureBox()
         PictureBoxshift = New PictureBox()
         chkTutorialKeystrokes = New CheckBox()
@@ -78,7 +78,7 @@ Partial Class FormOMRDesigner
         PanelBottom.SuspendLayout()
         TableLayoutPanel1.SuspendLayout()
         TableLayoutPanel2.SuspendLayout()
-        CType(PictureBoxِAlt, ComponentModel.ISupportInitialize).BeginInit()
+        CType(PictureBoxAlt, ComponentModel.ISupportInitialize).BeginInit()
         CType(PictureBoxctrl, ComponentModel.ISupportInitialize).BeginInit()
         CType(PictureBoxshift, ComponentModel.ISupportInitialize).BeginInit()
         PanelLeft.SuspendLayout()
@@ -562,7 +562,7 @@ Partial Class FormOMRDesigner
         TableLayoutPanel2.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 33.3333321F))
         TableLayoutPanel2.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 15F))
         TableLayoutPanel2.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 15F))
-        TableLayoutPanel2.Controls.Add(PictureBoxِAlt, 0, 0)
+        TableLayoutPanel2.Controls.Add(PictureBoxAlt, 0, 0)
         TableLayoutPanel2.Controls.Add(PictureBoxctrl, 1, 0)
         TableLayoutPanel2.Controls.Add(PictureBoxshift, 2, 0)
         TableLayoutPanel2.Dock = DockStyle.Fill
@@ -573,16 +573,16 @@ Partial Class FormOMRDesigner
         TableLayoutPanel2.RowStyles.Add(New RowStyle(SizeType.Percent, 100F))
         TableLayoutPanel2.Size = New Size(348, 68)
         TableLayoutPanel2.TabIndex = 0
-        ' PictureBoxِAlt
-        PictureBoxِAlt.BackgroundImageLayout = ImageLayout.Zoom
-        PictureBoxِAlt.BorderStyle = BorderStyle.FixedSingle
-        PictureBoxِAlt.Dock = DockStyle.Fill
-        PictureBoxِAlt.Location = New Point(2, 2)
-        PictureBoxِAlt.Margin = New Padding(2)
-        PictureBoxِAlt.Name = "PictureBoxِAlt"
-        PictureBoxِAlt.Size = New Size(112, MaximumCustomCursorSize)
-        PictureBoxِAlt.TabIndex = 2
-        PictureBoxِAlt.TabStop = False
+        ' PictureBoxAlt
+        PictureBoxAlt.BackgroundImageLayout = ImageLayout.Zoom
+        PictureBoxAlt.BorderStyle = BorderStyle.FixedSingle
+        PictureBoxAlt.Dock = DockStyle.Fill
+        PictureBoxAlt.Location = New Point(2, 2)
+        PictureBoxAlt.Margin = New Padding(2)
+        PictureBoxAlt.Name = "PictureBoxAlt"
+        PictureBoxAlt.Size = New Size(112, MaximumCustomCursorSize)
+        PictureBoxAlt.TabIndex = 2
+        PictureBoxAlt.TabStop = False
         ' PictureBoxctrl
         PictureBoxctrl.BackgroundImageLayout = ImageLayout.Zoom
         PictureBoxctrl.BorderStyle = BorderStyle.FixedSingle
@@ -882,7 +882,7 @@ Partial Class FormOMRDesigner
         TableLayoutPanel1.ResumeLayout(False)
         TableLayoutPanel1.PerformLayout()
         TableLayoutPanel2.ResumeLayout(False)
-        CType(PictureBoxِAlt, ComponentModel.ISupportInitialize).EndInit()
+        CType(PictureBoxAlt, ComponentModel.ISupportInitialize).EndInit()
         CType(PictureBoxctrl, ComponentModel.ISupportInitialize).EndInit()
         CType(PictureBoxshift, ComponentModel.ISupportInitialize).EndInit()
         PanelLeft.ResumeLayout(False)

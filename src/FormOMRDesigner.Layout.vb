@@ -403,6 +403,9 @@ Partial Public Class FormOMRDesigner
     End Sub
 
 
+    Private OMRREP_ButtonHandlerInstalled As Boolean
+    Private OMRREP_ReportsForm As FormReports
+
     Private Sub OMRREP_Form_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         OMRREP_InstallButtonHandler()
     End Sub

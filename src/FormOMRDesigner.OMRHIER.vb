@@ -209,6 +209,8 @@ Partial Public Class FormOMRDesigner
 
                 Dim menuRename As New ToolStripMenuItem("Rename Folder") With {.ShortcutKeyDisplayString = "F2"}
                 AddHandler menuRename.Click, AddressOf OMRHIER_RenameFolderMenu_Click
+                Dim menuColor As New ToolStripMenuItem("Change Folder Color") With {.Image = OMRHIER_CloneImage(OMRHIER_ImageFolderColor), .ImageScaling = ToolStripItemImageScaling.SizeToFit}
+                AddHandler menuColor.Click, AddressOf OMRHIER_ColorFolderMenu_Click
                 Dim isFolderCollapsed As Boolean = OMRHIER_CollapsedFolderIds.Contains(OMRHIER_ContextFolderId)
                 Dim menuCollapse As New ToolStripMenuItem(If(isFolderCollapsed, "Expand Folder", "Collapse Folder")) With {.Image = OMRHIER_CloneImage(If(isFolderCollapsed, OMRHIER_ImageChevronRight, OMRHIER_ImageChevronDown)), .ImageScaling = ToolStripItemImageScaling.SizeToFit}
                 AddHandler menuCollapse.Click, AddressOf OMRHIER_CollapseFolderMenu_Click
@@ -222,6 +224,7 @@ Partial Public Class FormOMRDesigner
                 OMRHIER_ContextMenu.Items.Add(menuDefaultFolder)
                 OMRHIER_ContextMenu.Items.Add(New ToolStripSeparator())
                 OMRHIER_ContextMenu.Items.Add(menuRename)
+                OMRHIER_ContextMenu.Items.Add(menuColor)
                 OMRHIER_ContextMenu.Items.Add(menuCollapse)
                 OMRHIER_ContextMenu.Items.Add(New ToolStripSeparator())
                 OMRHIER_ContextMenu.Items.Add(menuDeleteFolder)

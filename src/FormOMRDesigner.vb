@@ -556,8 +556,11 @@ Partial Public Class FormOMRDesigner
         End If
 
         Using recoveryDialog As New FormOMRAutoSaveRecovery(availableSnapshots)
-            ' A snapshot is applied only on OK with one selected.
-            If recoveryDialog.ShowDialog(Me) = DialogResult.OK AndAlso recoveryDialog.SelectedSnapshot IsNot Nothing Then
+            ' A snapshot is applied only on OK with one selected, and only once unsaved changes of the
+            ' open template are saved or discarded. Recovery files are kept here, since the chosen
+            ' snapshot may belong to this session.
+            If recoveryDialog.ShowDialog(Me) = DialogResult.OK AndAlso recoveryDialog.SelectedSnapshot IsNot Nothing AndAlso
+               OMRTP_ConfirmCanAbandonCurrentTemplate("recovering unsaved work", False) Then
                 OMRASR_ApplyRecoveredSnapshot(recoveryDialog.SelectedSnapshot)
             End If
         End Using
@@ -594,7 +597,8 @@ Partial Public Class FormOMRDesigner
         "ButtonHighlighter",
         "ButtonHighlight",
         "ButtonPinkHighlighter",
-        "Highlighter"
+        "Highlighter",
+        "Button3"
     }
     Private Shared ReadOnly BubbleHighlighterActiveBackColor As Color = Color.FromArgb(255, 224, 235)
 

@@ -354,6 +354,15 @@ Partial Public NotInheritable Class FormOMRFloatingMagnifier
     End Property
 
 
+    ''' <summary>
+    ''' True while the magnifier window is shown and its refresh timer runs.
+    ''' </summary>
+    Public ReadOnly Property IsMagnifierActive As Boolean
+        Get
+            Return Visible AndAlso TimerMagnifierRefresh.Enabled
+        End Get
+    End Property
+
     ' ---------- PRIVATE ----------
 
     Private Sub ShowMagnifierInitializationError(messageText As String)
@@ -370,6 +379,66 @@ Partial Public NotInheritable Class FormOMRFloatingMagnifier
             OMRMessageBoxText.T("M060", "Magnifier"),
             MessageBoxButtons.OK,
             MessageBoxIcon.Error)
+    End Sub
+
+    Private Function EnsureNativeMagnifier() As Boolean
+        If _nativeMagnifierHandle <> IntPtr.Zero Then
+            Return True
+        End If
+
+        Try
+            If Not _magnifierRuntimeInitialized Then
+                If Not MagInitialize() Then
+                    ShowMagnifierInitializationError(New System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error()).Message)
+                    Return False
+                End If
+                _magnifierRuntimeInitialized = True
+            End If
+
+            ' The layered form is drawn only once its alpha is set.
+            SetLayeredWindowAttributes(Handle, 0, 255, LWA_ALPHA)
+
+            _nativeMagnifierHandle = CreateWindowEx(
+                0,
+                MagnifierWindowClassName,
+                "OMRMagnifierView",
+                WS_CHILD Or WS_VISIBLE Or MS_SHOWMAGNIFIEDCURSOR,
+                0,
+                0,
+                Math.Max(1, PanelMagnifierViewport.ClientSize.Width),
+                Math.Max(1, PanelMagnifierViewport.ClientSize.Height),
+                PanelMagnifierViewport.Handle,
+                IntPtr.Zero,
+                Marshal.GetHINSTANCE(GetType(FormOMRFloatingMagnifier).Module),
+                IntPtr.Zero)
+            If _nativeMagnifierHandle = IntPtr.Zero Then
+                ShowMagnifierInitializationError(New System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error()).Message)
+                Return False
+            End If
+
+            ' The magnifier window itself is left out of the magnified picture.
+            MagSetWindowFilterList(_nativeMagnifierHandle, MW_FILTERMODE_EXCLUDE, 1, New IntPtr() {Handle})
+            Return True
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            ' Magnification.dll exists only on Windows.
+            ShowMagnifierInitializationError(ex.Message)
+            Return False
+        End Try
+    End Function
+
+    Protected Overrides Sub OnHandleDestroyed(e As EventArgs)
+        TimerMagnifierRefresh.Stop()
+        If _nativeMagnifierHandle <> IntPtr.Zero Then
+            DestroyWindow(_nativeMagnifierHandle)
+            _nativeMagnifierHandle = IntPtr.Zero
+        End If
+
+        If _magnifierRuntimeInitialized Then
+            MagUninitialize()
+            _magnifierRuntimeInitialized = False
+        End If
+
+        MyBase.OnHandleDestroyed(e)
     End Sub
 
     Private Sub ApplyMagnificationFactor()

@@ -300,6 +300,17 @@ Partial Public Class FormProgramPreferences
         AddHandler _subscriptionRealPolicyButton.Click, AddressOf SubscriptionRealPolicy_Click
         _subscriptionActions.Controls.Add(_subscriptionRealPolicyButton)
 
+        _subscriptionImportDeviceButton = New Button() With {.Name = "ButtonSubscriptionImportDevice", .Size = New Size(178, 42), .Margin = New Padding(2, 1, 7, 5), .UseVisualStyleBackColor = True}
+        _subscriptionScenarioTestButton = New Button() With {.Name = "ButtonSubscriptionScenarioTest", .Size = New Size(178, 42), .Margin = New Padding(2, 1, 7, 5), .UseVisualStyleBackColor = True}
+        _subscriptionInvalidLicenseTestsButton = New Button() With {.Name = "ButtonSubscriptionInvalidLicenseTests", .Size = New Size(178, 42), .Margin = New Padding(2, 1, 7, 5), .UseVisualStyleBackColor = True}
+        _subscriptionReadOnlyPolicyButton = New Button() With {.Name = "ButtonSubscriptionReadOnlyPolicy", .Size = New Size(178, 42), .Margin = New Padding(2, 1, 7, 5), .UseVisualStyleBackColor = True}
+        AddHandler _subscriptionImportDeviceButton.Click, AddressOf SubscriptionImportDevice_Click
+        AddHandler _subscriptionScenarioTestButton.Click, AddressOf SubscriptionTestScenarios_Click
+        AddHandler _subscriptionInvalidLicenseTestsButton.Click, AddressOf SubscriptionNegativeLicenseTests_Click
+        AddHandler _subscriptionReadOnlyPolicyButton.Click, AddressOf SubscriptionReadOnlyPolicy_Click
+        _subscriptionActions.Controls.AddRange({_subscriptionImportDeviceButton, _subscriptionScenarioTestButton,
+                                                _subscriptionInvalidLicenseTestsButton, _subscriptionReadOnlyPolicyButton})
+
         Dim licenseLayout As TableLayoutPanel = TryCast(_subscriptionLicenseAccount.Parent, TableLayoutPanel)
         ' A billing-period row is inserted just above the account label, which is assumed to sit
         ' in the last row. The null check stops a second row from being added.

@@ -598,6 +598,14 @@ Partial Public Class FormProgramPreferences
         }
         AddHandler _updatesCheckButton.Click, AddressOf CheckForUpdates_Click
         commandPanel.Controls.Add(_updatesCheckButton)
+        Dim svgQualityTestButton As New Button() With {.Name = "ButtonSvgQualityTest", .Size = New Size(180, 36), .UseVisualStyleBackColor = True, .Margin = New Padding(8, 2, 0, 2),
+            .Text = OMRLanguageBridge.GetTranslation("FormProgramPreferences.ButtonSvgQualityTest", "SVG quality test")}
+        AddHandler svgQualityTestButton.Click, Sub()
+                                                   Using qualityTest As New FormSvgQualityTest()
+                                                       qualityTest.ShowDialog(Me)
+                                                   End Using
+                                               End Sub
+        commandPanel.Controls.Add(svgQualityTestButton)
         grid.Controls.Add(commandPanel, 0, 4)
 
         _updatesFooterLabel = CreateUpdatesLabel("LabelUpdateDownloadPolicy", 8.2F, False)

@@ -40,8 +40,11 @@ Partial Public Class FormProgramPreferences
 
         Try
             Dim responseText As String
+            ' The manifest address is the Updates/ManifestUrl setting, by default the official one.
+            Dim updateSettings As New SimpleIniFile(OMRUserStorage.IniPath("OMRSheetDesigner.ini"))
+            updateSettings.Load()
             Using response As HttpResponseMessage = Await WindowsUpdatesHttpClient.GetAsync(
-                WindowsUpdateManifestUrl,
+                updateSettings.GetString("Updates", "ManifestUrl", WindowsUpdateManifestUrl),
                 HttpCompletionOption.ResponseContentRead,
                 cancellation.Token)
                 response.EnsureSuccessStatusCode()

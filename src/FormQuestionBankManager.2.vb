@@ -94,6 +94,7 @@ Partial Public Class FormQuestionBankManager
     Private ReadOnly _savedItems As New List(Of OMRReusableQuestionItemStore.SavedItem)()
 
     Private WithEvents ButtonQuestionSymbols As New Button()
+    Private WithEvents ButtonSubjectsManager As New Button(), ButtonExamQuestionBlocks As New Button()
 
     ''' <summary>
     ''' The symbol button takes focus when clicked, so the last text box or grid cell and its caret
@@ -329,8 +330,10 @@ Partial Public Class FormQuestionBankManager
         ConfigureToolbarButton(ButtonDeleteQuestion, QbText("ButtonDeleteQuestion", "Delete"), 90)
         ConfigureToolbarButton(ButtonDeleteAllQuestions, QbText("ButtonDeleteAllQuestions", If(OMRLanguageBridge.CurrentLanguageCode.StartsWith("AR", StringComparison.OrdinalIgnoreCase), "Delete All", "Delete All")), 105)
         ConfigureToolbarButton(ButtonRefresh, QbText("ButtonRefresh", "Refresh"), 90)
+        ConfigureToolbarButton(ButtonSubjectsManager, QbText("ButtonSubjectsManager", "Subjects"), 90)
+        ConfigureToolbarButton(ButtonExamQuestionBlocks, QbText("ButtonExamQuestionBlocks", "Exam Blocks"), 105)
         ConfigureToolbarButton(ButtonCloseWindow, QbText("ButtonCloseWindow", "Close"), 90)
-        toolbar.Controls.AddRange(New Control() {ButtonNewQuestion, ButtonQuestionSymbols, ButtonSaveQuestion, ButtonDeleteQuestion, ButtonDeleteAllQuestions, ButtonRefresh, ButtonCloseWindow})
+        toolbar.Controls.AddRange(New Control() {ButtonNewQuestion, ButtonQuestionSymbols, ButtonSaveQuestion, ButtonDeleteQuestion, ButtonDeleteAllQuestions, ButtonRefresh, ButtonSubjectsManager, ButtonExamQuestionBlocks, ButtonCloseWindow})
         MyBase.Controls.Add(toolbar)
         AddHandler ButtonNewQuestion.Click, AddressOf ButtonNewQuestion_Click
         AddHandler ButtonQuestionSymbols.Click, AddressOf ButtonQuestionSymbols_Click
@@ -339,6 +342,8 @@ Partial Public Class FormQuestionBankManager
         AddHandler ButtonDeleteAllQuestions.Click, AddressOf ButtonDeleteAllQuestions_Click
         AddHandler ButtonRefresh.Click, AddressOf ButtonRefresh_Click
         AddHandler ButtonCloseWindow.Click, AddressOf ButtonCloseWindow_Click
+        AddHandler ButtonSubjectsManager.Click, AddressOf ButtonSubjectsManager_Click
+        AddHandler ButtonExamQuestionBlocks.Click, AddressOf ButtonExamQuestionBlocks_Click
     End Sub
 
     Private Shared Sub ConfigureToolbarButton(button As Button, caption As String, width As Integer)

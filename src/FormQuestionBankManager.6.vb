@@ -80,6 +80,26 @@ Partial Public Class FormQuestionBankManager
         Close()
     End Sub
 
+    ''' <summary>
+    ''' Subjects added, renamed or deactivated there are reloaded into both subject lists, and the
+    ''' editor keeps its subject while it is still active.
+    ''' </summary>
+    Private Sub ButtonSubjectsManager_Click(sender As Object, e As EventArgs)
+        Using subjectsForm As New FormSubjectsManager()
+            subjectsForm.ShowDialog(Me)
+        End Using
+        Dim subjectUid = GetSelectedSubjectUid(ComboBoxSubject)
+        LoadSubjects()
+        SelectSubject(subjectUid)
+        RefreshQuestionList(_currentQuestionId)
+    End Sub
+
+    Private Sub ButtonExamQuestionBlocks_Click(sender As Object, e As EventArgs)
+        Using blocksForm As New FormExamQuestionBlocksManager()
+            blocksForm.ShowDialog(Me)
+        End Using
+    End Sub
+
     Private Sub ButtonClearSearch_Click(sender As Object, e As EventArgs)
         TextBoxSearch.Clear()
 

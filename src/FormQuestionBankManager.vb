@@ -367,4 +367,289 @@ Partial Public Class FormQuestionBankManager
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Fills rows 4 and 5 of the answers section: the Item Bank buttons, then the filter box over
+    ''' the list of saved items for the editor's subject and type.
+    ''' </summary>
+    Private Sub BuildSavedItemsSection(host As TableLayoutPanel)
+        Dim buttons As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .AutoSize = True, .FlowDirection = FlowDirection.RightToLeft, .WrapContents = True}
+        For Each entry In {Tuple.Create(ButtonNewSavedItem, "ButtonNewSavedItem", "New Item"), Tuple.Create(ButtonImportSavedItems, "ButtonImportSavedItems", "Import Old Questions"),
+                           Tuple.Create(ButtonImportJsonSavedItems, "ButtonImportJsonSavedItems", "Import JSON"), Tuple.Create(ButtonInsertSavedItem, "ButtonInsertSavedItem", "Insert Item"),
+                           Tuple.Create(ButtonDeleteSavedItem, "ButtonDeleteSavedItem", "Delete Item"), Tuple.Create(ButtonDeleteAllSavedItems, "ButtonDeleteAllSavedItems", "Delete All Items"),
+                           Tuple.Create(ButtonEssayItems, "ButtonEssayItems", "Essay Items"), Tuple.Create(ButtonEditPartChoices, "ButtonEditPartChoices", "Part Choices")}
+            entry.Item1.Text = QbText(entry.Item2, entry.Item3) : entry.Item1.AutoSize = True
+            buttons.Controls.Add(entry.Item1)
+        Next
+        host.Controls.Add(buttons, 0, 4)
+
+        Dim listPanel As New Panel() With {.Dock = DockStyle.Fill}
+        TextBoxItemFilter.Dock = DockStyle.Top
+        ListViewSavedItems.Dock = DockStyle.Fill : ListViewSavedItems.View = View.Details : ListViewSavedItems.FullRowSelect = True
+        ListViewSavedItems.MultiSelect = False : ListViewSavedItems.HideSelection = False : ListViewSavedItems.RightToLeft = RightToLeft.Yes : ListViewSavedItems.RightToLeftLayout = True
+        ListViewSavedItems.Columns.Add(QbText("ColumnSavedItem", "Saved item"), 330, HorizontalAlignment.Right)
+        ListViewSavedItems.Columns.Add(QbText("ColumnSavedItemAnswer", "Answer"), 160, HorizontalAlignment.Right)
+        listPanel.Controls.Add(ListViewSavedItems) : listPanel.Controls.Add(TextBoxItemFilter)
+        host.Controls.Add(listPanel, 0, 5)
+
+        AddHandler TextBoxItemFilter.TextChanged, Sub() RefreshSavedItems()
+        AddHandler ListViewSavedItems.DoubleClick, AddressOf ButtonInsertSavedItem_Click
+        AddHandler ButtonNewSavedItem.Click, AddressOf ButtonNewSavedItem_Click
+        AddHandler ButtonImportSavedItems.Click, AddressOf ButtonImportSavedItems_Click
+        AddHandler ButtonImportJsonSavedItems.Click, AddressOf ButtonImportJsonSavedItems_Click
+        AddHandler ButtonInsertSavedItem.Click, AddressOf ButtonInsertSavedItem_Click
+        AddHandler ButtonDeleteSavedItem.Click, AddressOf ButtonDeleteSavedItem_Click
+        AddHandler ButtonDeleteAllSavedItems.Click, AddressOf ButtonDeleteAllSavedItems_Click
+        AddHandler ButtonEssayItems.Click, AddressOf OpenEssayItemBank
+        AddHandler ButtonEditPartChoices.Click, AddressOf ButtonEditPartChoices_Click
+    End Sub
+
+    ''' <summary>
+    ''' Lists the saved items of the editor's subject and type whose text contains the filter,
+    ''' ignoring case. A True/False statement is shown after its answer mark.
+    ''' </summary>
+    Private Sub RefreshSavedItems()
+        Try
+            _savedItems.Clear()
+            Dim filter = TextBoxItemFilter.Text.Trim()
+            _savedItems.AddRange(OMRReusableQuestionItemStore.GetItems(GetSelectedSubjectUid(ComboBoxSubject), GetSelectedLookupValue(ComboBoxQuestionType)).
+                Where(Function(item) filter.Length = 0 OrElse item.Text.IndexOf(filter, StringComparison.CurrentCultureIgnoreCase) >= 0))
+            ListViewSavedItems.BeginUpdate()
+            Try
+                ListViewSavedItems.Items.Clear()
+                For Each item In _savedItems
+                    Dim text = If(item.TypeCode = "TrueFalse", If(item.AnswerCode = "T", "✔ ", "✖ ") & item.Text, item.Text)
+                    Dim row As New ListViewItem(text) With {.Tag = item}
+                    row.SubItems.Add(item.AnswerText)
+                    ListViewSavedItems.Items.Add(row)
+                Next
+            Finally
+                ListViewSavedItems.EndUpdate()
+            End Try
+        Catch ex As Exception
+            SetStatus(ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Adds the selected saved item to the editor as a new part, with its options prepared by
+    ''' PrepareLibraryOptions and its answer chosen. An empty first part is replaced.
+    ''' </summary>
+    Private Sub ButtonInsertSavedItem_Click(sender As Object, e As EventArgs)
+        If ListViewSavedItems.SelectedItems.Count = 0 Then Return
+        Dim item = DirectCast(ListViewSavedItems.SelectedItems(0).Tag, OMRReusableQuestionItemStore.SavedItem)
+        Try
+            DataGridViewParts.EndEdit()
+            Dim answerValue = PrepareLibraryOptions(item)
+            RefreshCorrectAnswerChoices()
+            Dim partNumber = 1
+            For Each row As DataGridViewRow In DataGridViewParts.Rows
+                Dim number As Integer
+                If Not row.IsNewRow AndAlso Integer.TryParse(CellText(row, "PartNumber"), number) Then partNumber = Math.Max(partNumber, number + 1)
+            Next
+            If DataGridViewParts.Rows.Count > 0 AndAlso Not DataGridViewParts.Rows(0).IsNewRow AndAlso String.IsNullOrWhiteSpace(CellText(DataGridViewParts.Rows(0), "PartText")) AndAlso
+               String.IsNullOrWhiteSpace(CellText(DataGridViewParts.Rows(0), "CorrectAnswerChoice")) Then
+                DataGridViewParts.Rows.RemoveAt(0)
+                partNumber = 1
+            End If
+            Dim score = If(item.Score, NumericDefaultScore.Value)
+            DataGridViewParts.Rows.Add(partNumber, item.Text, answerValue, "", score.ToString(CultureInfo.InvariantCulture))
+            UpdateAnswerMapTagPreview()
+            SetStatus(QbText("StatusSavedItemInserted", "Item inserted as a new part. Save the question to keep it."))
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, OMRMessageBoxText.T("M094", "Item Bank"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        End Try
+    End Sub
+
+    Private Sub ButtonDeleteSavedItem_Click(sender As Object, e As EventArgs)
+        If ListViewSavedItems.SelectedItems.Count = 0 Then Return
+        Dim item = DirectCast(ListViewSavedItems.SelectedItems(0).Tag, OMRReusableQuestionItemStore.SavedItem)
+        If MessageBox.Show(Me, QbText("ConfirmDeleteSavedItem", "Delete the selected item from the Item Bank?"), OMRMessageBoxText.T("M094", "Item Bank"),
+                           MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Return
+        Try
+            OMRReusableQuestionItemStore.DeleteItem(item.Id)
+            RefreshSavedItems()
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, OMRMessageBoxText.T("M094", "Item Bank"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
+    End Sub
+
+    Private Sub ButtonDeleteAllSavedItems_Click(sender As Object, e As EventArgs)
+        Try
+            Dim total = OMRReusableQuestionItemStore.CountAllItems()
+            If total <= 0 Then
+                SetStatus(QbText("BulkNoSavedItems", "The Item Bank is empty."))
+                Return
+            End If
+            If MessageBox.Show(Me, String.Format(QbText("BulkDeleteSavedItemsConfirm", "Delete all {0} items from the Item Bank? A full database backup will be saved first."), total),
+                               OMRMessageBoxText.T("M094", "Item Bank"), MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Return
+            Dim receipt = OMRReusableQuestionItemStore.DeleteAllItems()
+            RefreshSavedItems()
+            SetStatus(String.Format(QbText("BulkSavedItemsDone", "Removed {0} items. Backup: {1}"), receipt.Count, receipt.BackupPath))
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, OMRMessageBoxText.T("M094", "Item Bank"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Edits the option texts that the current MultipleChoice part shows, under the question's own
+    ''' numbers and codes. The list rides in the row Tag, which CollectEditorData saves as the
+    ''' part's ChoiceOptions. Leaving every text empty removes the part's own list.
+    ''' </summary>
+    Private Sub ButtonEditPartChoices_Click(sender As Object, e As EventArgs)
+        Dim partRow = DataGridViewParts.CurrentRow
+        If partRow Is Nothing OrElse partRow.IsNewRow Then Return
+        Dim current = TryCast(partRow.Tag, List(Of QuestionBankRepository.QuestionOptionData))
+        Using editor As New Form() With {.Text = QbText("PartChoicesTitle", "Part Choices"), .StartPosition = FormStartPosition.CenterParent, .Size = New Size(560, 400), .RightToLeft = RightToLeft.Yes, .RightToLeftLayout = True}
+            Dim grid As New DataGridView() With {.Dock = DockStyle.Fill, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .RowHeadersVisible = False}
+            grid.Columns.Add("OptionNumber", QbText("ColumnOptionNumber", "Option Number")) : grid.Columns.Add("OptionCode", QbText("ColumnOptionCode", "Code"))
+            grid.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "OptionText", .HeaderText = QbText("ColumnOptionText", "Option Text"), .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill})
+            grid.Columns("OptionNumber").ReadOnly = True : grid.Columns("OptionCode").ReadOnly = True
+            For Each optionRow As DataGridViewRow In DataGridViewOptions.Rows
+                If optionRow.IsNewRow Then Continue For
+                Dim number = CellText(optionRow, "OptionNumber")
+                Dim saved = If(current, New List(Of QuestionBankRepository.QuestionOptionData)()).FirstOrDefault(Function(o) o.OptionNumber.ToString(CultureInfo.InvariantCulture) = number)
+                grid.Rows.Add(number, CellText(optionRow, "OptionCode"), If(saved Is Nothing, String.Empty, saved.OptionText))
+            Next
+            Dim okButton As New Button() With {.Text = QbText("ButtonOk", "OK"), .Dock = DockStyle.Bottom, .DialogResult = DialogResult.OK}
+            editor.Controls.Add(grid) : editor.Controls.Add(okButton) : editor.AcceptButton = okButton
+            If editor.ShowDialog(Me) <> DialogResult.OK Then Return
+            grid.EndEdit()
+            Dim choices As New List(Of QuestionBankRepository.QuestionOptionData)()
+            For Each row As DataGridViewRow In grid.Rows
+                Dim number As Integer
+                If Integer.TryParse(CellText(row, "OptionNumber"), number) AndAlso Not String.IsNullOrWhiteSpace(CellText(row, "OptionText")) Then
+                    choices.Add(New QuestionBankRepository.QuestionOptionData() With {.OptionNumber = number, .OptionCode = CellText(row, "OptionCode"), .OptionText = CellText(row, "OptionText")})
+                End If
+            Next
+            partRow.Tag = If(choices.Count > 0, choices, Nothing)
+        End Using
+        RefreshPartSpecificChoiceLabels()
+    End Sub
+
+    ''' <summary>
+    ''' Gives each MultipleChoice part that carries its own choices a list whose labels show those
+    ''' texts. The values stay the question's option codes, so the selection is kept.
+    ''' </summary>
+    Private Sub RefreshPartSpecificChoiceLabels()
+        Dim column = TryCast(DataGridViewParts.Columns("CorrectAnswerChoice"), DataGridViewComboBoxColumn)
+        Dim choices = If(column Is Nothing, Nothing, TryCast(column.DataSource, List(Of CorrectAnswerChoiceItem)))
+        If choices Is Nothing OrElse GetSelectedLookupValue(ComboBoxQuestionType) <> "MultipleChoice" Then Return
+        For Each row As DataGridViewRow In DataGridViewParts.Rows
+            Dim partChoices = TryCast(row.Tag, List(Of QuestionBankRepository.QuestionOptionData))
+            Dim cell = TryCast(row.Cells("CorrectAnswerChoice"), DataGridViewComboBoxCell)
+            If row.IsNewRow OrElse partChoices Is Nothing OrElse cell Is Nothing Then Continue For
+            Dim labels = choices.Select(Function(choice) New CorrectAnswerChoiceItem() With {
+                .Value = choice.Value, .Code = choice.Code,
+                .AnswerText = If(partChoices.FirstOrDefault(Function(o) String.Equals(o.OptionCode, choice.Code, StringComparison.OrdinalIgnoreCase))?.OptionText, choice.AnswerText)}).ToList()
+            cell.DisplayMember = "Display" : cell.ValueMember = "Value" : cell.DataSource = labels
+        Next
+    End Sub
+
+    Private Sub SetDateControlsEnabled(sender As Object, e As EventArgs)
+        DateTimeQuestionDate.Enabled = CheckBoxQuestionDate.Checked
+    End Sub
+
+    Private Sub UpdateValidFromState()
+        DateTimeValidFrom.Enabled = CheckBoxValidFrom.Checked
+    End Sub
+
+    Private Sub UpdateValidUntilState()
+        DateTimeValidUntil.Enabled = CheckBoxValidUntil.Checked
+    End Sub
+
+    Private _editorDefaults As QuestionEditorDefaults
+
+    Private Shared ReadOnly Property EditorDefaultsPath As String
+        Get
+            Return OMRUserStorage.IniPath("question_editor_defaults.json")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Loads the saved editor defaults, applies them to the new question, and saves the editor's
+    ''' choices again 600 ms after each change.
+    ''' </summary>
+    Private Sub InitializeEditorDefaults()
+        _editorDefaults = New QuestionEditorDefaults()
+        Try
+            If IO.File.Exists(EditorDefaultsPath) Then _editorDefaults = If(System.Text.Json.JsonSerializer.Deserialize(Of QuestionEditorDefaults)(IO.File.ReadAllText(EditorDefaultsPath)), _editorDefaults)
+        Catch ex As Exception
+            SetStatus(ex.Message)
+        End Try
+        AddHandler _defaultsSaveTimer.Tick, AddressOf SaveEditorDefaults
+        For Each combo In {ComboBoxSubject, ComboBoxQuestionType, ComboBoxDifficulty, ComboBoxStatus}
+            AddHandler combo.SelectedIndexChanged, AddressOf EditorDefaultsChanged
+        Next
+        AddHandler NumericDefaultScore.ValueChanged, AddressOf EditorDefaultsChanged
+        AddHandler CheckBoxQuestionDate.CheckedChanged, AddressOf EditorDefaultsChanged
+        AddHandler DateTimeQuestionDate.ValueChanged, AddressOf EditorDefaultsChanged
+        AddHandler TextBoxQuestionText.TextChanged, AddressOf EditorDefaultsChanged
+        AddHandler DataGridViewOptions.CellValueChanged, AddressOf EditorDefaultsChanged
+        PrepareNewQuestion()
+    End Sub
+
+    ''' <summary>
+    ''' Records the text and options typed for the active type, then restarts the save delay.
+    ''' </summary>
+    Private Sub EditorDefaultsChanged(sender As Object, e As EventArgs)
+        If _loadingEditor OrElse _editorDefaults Is Nothing OrElse _currentQuestionId > 0 Then Return
+        Dim typeCode = GetSelectedLookupValue(ComboBoxQuestionType)
+        If typeCode.Length > 0 AndAlso String.Equals(typeCode, _activeEditorTypeCode, StringComparison.OrdinalIgnoreCase) Then
+            _editorDefaults.TextByType(typeCode) = TextBoxQuestionText.Text
+            _editorDefaults.OptionsByType(typeCode) = DataGridViewOptions.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).
+                Select(Function(r) New EditorOptionDefault() With {.Number = CellText(r, "OptionNumber"), .Code = CellText(r, "OptionCode"), .Text = CellText(r, "OptionText")}).ToList()
+        End If
+        _defaultsSaveTimer.Stop()
+        _defaultsSaveTimer.Start()
+    End Sub
+
+    Private Sub SaveEditorDefaults(sender As Object, e As EventArgs)
+        _defaultsSaveTimer.Stop()
+        If _editorDefaults Is Nothing Then Return
+        _editorDefaults.SubjectUid = GetSelectedSubjectUid(ComboBoxSubject)
+        _editorDefaults.TypeCode = GetSelectedLookupValue(ComboBoxQuestionType)
+        _editorDefaults.Difficulty = GetSelectedDifficultyLevel()
+        _editorDefaults.Score = NumericDefaultScore.Value
+        _editorDefaults.Status = GetSelectedTextValue(ComboBoxStatus)
+        _editorDefaults.HasDate = CheckBoxQuestionDate.Checked
+        _editorDefaults.QuestionDate = DateTimeQuestionDate.Value.Date
+        Try
+            IO.File.WriteAllText(EditorDefaultsPath, System.Text.Json.JsonSerializer.Serialize(_editorDefaults))
+        Catch ex As Exception
+            SetStatus(ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Puts the saved subject, type, difficulty, score, status and date into the new question.
+    ''' </summary>
+    Private Sub ApplyEditorDefaults()
+        If _editorDefaults Is Nothing Then Return
+        If _subjectNameByUid.ContainsKey(_editorDefaults.SubjectUid) Then SelectSubject(_editorDefaults.SubjectUid)
+        SelectLookup(ComboBoxQuestionType, _editorDefaults.TypeCode)
+        SelectDifficulty(_editorDefaults.Difficulty)
+        NumericDefaultScore.Value = Math.Min(NumericDefaultScore.Maximum, Math.Max(NumericDefaultScore.Minimum, _editorDefaults.Score))
+        SelectTextValue(ComboBoxStatus, _editorDefaults.Status)
+        CheckBoxQuestionDate.Checked = _editorDefaults.HasDate
+        DateTimeQuestionDate.Value = If(_editorDefaults.HasDate, _editorDefaults.QuestionDate, Date.Today)
+    End Sub
+
+    ''' <summary>
+    ''' Brings back the options last typed for the newly selected type of an unsaved question, and
+    ''' its text when the text box is empty. True/False keeps its fixed options.
+    ''' </summary>
+    Private Sub RestoreTextAndOptionsForSelectedType()
+        Dim typeCode = GetSelectedLookupValue(ComboBoxQuestionType)
+        If _editorDefaults Is Nothing OrElse _currentQuestionId > 0 OrElse typeCode.Length = 0 Then Return
+        Dim savedText As String = Nothing
+        If TextBoxQuestionText.TextLength = 0 AndAlso _editorDefaults.TextByType.TryGetValue(typeCode, savedText) Then TextBoxQuestionText.Text = savedText
+        Dim savedOptions As List(Of EditorOptionDefault) = Nothing
+        If typeCode = "TrueFalse" OrElse Not _editorDefaults.OptionsByType.TryGetValue(typeCode, savedOptions) OrElse savedOptions.Count = 0 Then Return
+        DataGridViewOptions.Rows.Clear()
+        For Each item In savedOptions
+            DataGridViewOptions.Rows.Add(item.Number, item.Code, item.Text)
+        Next
+        RefreshCorrectAnswerChoices()
+    End Sub
+
 End Class

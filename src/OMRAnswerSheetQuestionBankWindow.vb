@@ -411,9 +411,9 @@ Partial Friend NotInheritable Class OMRAnswerSheetQuestionBankWindow
             ' started flag to False.
             Dim questionId As Integer = QuestionDragQuestionId
             Dim wasDragging As Boolean = QuestionDragStarted
-            ' Holding Shift when the button is released asks for the existing question to be
-            ' replaced.
-            Dim replaceExistingQuestion As Boolean = (ModifierKeys And Keys.Shift) = Keys.Shift
+            ' Holding Shift when the button is released asks for the answer bubble grid to be
+            ' created with the question.
+            Dim createAnswerAutomation As Boolean = (ModifierKeys And Keys.Shift) = Keys.Shift
 
             StopQuestionDrag()
 
@@ -421,7 +421,7 @@ Partial Friend NotInheritable Class OMRAnswerSheetQuestionBankWindow
             ' raises no drop.
             If wasDragging Then
                 ' The point is in screen coordinates. A font size of 0 means "Default".
-                RaiseEvent QuestionDropRequested(Me, New OMRAnswerSheetQuestionDropEventArgs(questionId, screenPoint, replaceExistingQuestion, QuestionFontSizePt))
+                RaiseEvent QuestionDropRequested(Me, New OMRAnswerSheetQuestionDropEventArgs(questionId, screenPoint, createAnswerAutomation, QuestionFontSizePt))
             End If
 
             Return

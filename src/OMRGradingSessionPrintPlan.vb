@@ -169,8 +169,8 @@ Public NotInheritable Class OMRGradingSessionPrintPlan
     End Function
 
     ''' <summary>
-    ''' Rehashes every model file and throws on the first missing or changed one. ToHexString always
-    ''' yields uppercase, so an ordinal compare matches equal hashes.
+    ''' Rehashes every model file and throws on the first missing or changed one. The hex text is always
+    ''' uppercase, so an ordinal compare matches equal hashes.
     ''' </summary>
     Public Sub VerifySourceFilesUnchanged()
         For Each snapshot In _modelSnapshots

@@ -860,7 +860,8 @@ Friend NotInheritable Class OMRLicenseLeaseClient
     Private Shared Function ReadRsaSubjectPublicKeyInfo(der As Byte()) As RSAParameters
         Dim position As Integer = 0
         ReadDerHeader(der, position, &H30)
-        position += ReadDerHeader(der, position, &H30)
+        Dim algorithmLength As Integer = ReadDerHeader(der, position, &H30)
+        position += algorithmLength
         ReadDerHeader(der, position, &H3)
         position += 1
         ReadDerHeader(der, position, &H30)

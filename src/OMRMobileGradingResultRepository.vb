@@ -39,6 +39,14 @@ Public NotInheritable Class OMRMobileGradingResultRepository
             Throw New InvalidOperationException(OMRLicenseOperationMonitor.BlockExplanation)
         End If
 
+        Return StoreIncomingResultJson(safeJson)
+    End Function
+
+    ''' <summary>
+    ''' The part of SaveIncomingResultJson behind the licence check: parses the trimmed, non-empty
+    ''' body and writes it to the inbox.
+    ''' </summary>
+    Friend Shared Function StoreIncomingResultJson(safeJson As String) As String
         ' Malformed JSON throws from Parse. Every JsonElement read below belongs to this
         ' document and is only valid inside this Using.
         Using document As JsonDocument = JsonDocument.Parse(safeJson)

@@ -12,7 +12,78 @@ Public NotInheritable Class OMRReusableQuestionItemStore
         Public Property Code As String = String.Empty
         Public Property Text As String = String.Empty
         Public Property IsCorrect As Boolean
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(number As Integer, code As String, text As String, isCorrect As Boolean)
+            Me.Number = number : Me.Code = code : Me.Text = text : Me.IsCorrect = isCorrect
+        End Sub
     End Class
+
+    ''' <summary>
+    ''' One reviewed item waiting to be saved by SaveItems.
+    ''' </summary>
+    Public NotInheritable Class StagingItem
+        Public ReadOnly Property SubjectUid As String
+        Public ReadOnly Property TypeCode As String
+        Public ReadOnly Property Text As String
+        Public ReadOnly Property Answer As String
+        Public ReadOnly Property Options As List(Of SavedOption)
+
+        Public Sub New(subjectUid As String, typeCode As String, text As String, answer As String, options As List(Of SavedOption))
+            Me.SubjectUid = subjectUid : Me.TypeCode = typeCode : Me.Text = text : Me.Answer = answer : Me.Options = options
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' The item list shows a True/False statement after its answer mark ("✔ " or "✖ "). This
+    ''' removes that mark and trims the statement.
+    ''' </summary>
+    Public Shared Function StatementFromDisplayPrefix(value As String) As String
+        Return If(value, String.Empty).Trim().TrimStart("✔"c, "✖"c).Trim()
+    End Function
+
+    ''' <summary>
+    ''' Saves one item with the given options. Returns 1 when inserted, or 0 for a duplicate.
+    ''' </summary>
+    Public Shared Function SaveItem(subjectUid As String, typeCode As String, text As String, options As List(Of SavedOption)) As Integer
+        Dim item As New SavedItem() With {.SubjectUid = subjectUid, .TypeCode = typeCode, .Text = text}
+        item.Options.AddRange(options)
+        Dim correct = options.FirstOrDefault(Function(o) o.IsCorrect)
+        If correct IsNot Nothing Then item.AnswerCode = correct.Code : item.AnswerText = correct.Text
+        Return SaveStandalone(item)
+    End Function
+
+    ''' <summary>
+    ''' Saves one item from its answer alone. A True/False answer ("T", "F", "True" or "False") gets
+    ''' the options T and F. A Matching or WordBank answer becomes the single correct option.
+    ''' </summary>
+    Public Shared Function SaveItem(subjectUid As String, typeCode As String, text As String, answer As String) As Integer
+        Dim answerValue = Canonical(answer)
+        If String.Equals(typeCode, "TrueFalse", StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(answerValue, "True", StringComparison.OrdinalIgnoreCase) Then answerValue = "T"
+            If String.Equals(answerValue, "False", StringComparison.OrdinalIgnoreCase) Then answerValue = "F"
+            Return SaveItem(subjectUid, typeCode, text, New List(Of SavedOption) From {New SavedOption(1, "T", "T", answerValue = "T"), New SavedOption(2, "F", "F", answerValue = "F")})
+        End If
+        If answerValue.Length = 0 Then Throw New InvalidOperationException("Enter the correct answer before saving the item.")
+        Return SaveItem(subjectUid, typeCode, text, New List(Of SavedOption) From {New SavedOption(1, If(String.Equals(typeCode, "WordBank", StringComparison.OrdinalIgnoreCase), "1", "A"), answerValue, True)})
+    End Function
+
+    ''' <summary>
+    ''' Saves each staged item in turn and returns how many were inserted.
+    ''' </summary>
+    Public Shared Function SaveItems(items As IEnumerable(Of StagingItem)) As Integer
+        Dim added = 0
+        For Each item In items
+            If item.Options IsNot Nothing AndAlso item.Options.Count > 0 Then
+                added += SaveItem(item.SubjectUid, item.TypeCode, item.Text, item.Options)
+            Else
+                added += SaveItem(item.SubjectUid, item.TypeCode, item.Text, item.Answer)
+            End If
+        Next
+        Return added
+    End Function
 
     Public NotInheritable Class SavedItem
         Public Property Id As Long

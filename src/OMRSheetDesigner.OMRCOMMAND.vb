@@ -24,6 +24,7 @@ Partial Public Class FormOMRDesigner
             InstallOpenTemplateCommand()
             ConfigureUndoRedoCommands()
             ConfigureDesignerEditCommands()
+            ConfigurePageInheritanceCommand()
             ConfigureMultiModelGradingSessionCommand()
             ' Add any initialization after the InitializeComponent() call.
             InitializeSettingsStorage()

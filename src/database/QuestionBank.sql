@@ -64,7 +64,7 @@ CREATE TABLE Questions (
 CREATE TABLE QuestionOptions (
     Question_Option_ID INTEGER PRIMARY KEY AUTOINCREMENT,
     Question_Option_UID TEXT NOT NULL UNIQUE,
-    Question_ID INTEGER NOT NULL REFERENCES Questions(Question_ID),
+    Question_ID INTEGER NOT NULL REFERENCES Questions(Question_ID) ON DELETE CASCADE,
     Option_Number INTEGER NOT NULL,
     Option_Code TEXT,
     Option_Text TEXT,
@@ -77,7 +77,7 @@ CREATE TABLE QuestionOptions (
 CREATE TABLE QuestionParts (
     Question_Part_ID INTEGER PRIMARY KEY AUTOINCREMENT,
     Question_Part_UID TEXT NOT NULL UNIQUE,
-    Question_ID INTEGER NOT NULL REFERENCES Questions(Question_ID),
+    Question_ID INTEGER NOT NULL REFERENCES Questions(Question_ID) ON DELETE CASCADE,
     Part_Number INTEGER NOT NULL,
     Part_Text TEXT,
     Score_Value REAL NOT NULL DEFAULT 1,
@@ -91,8 +91,8 @@ CREATE TABLE QuestionParts (
 );
 
 CREATE TABLE QuestionPartCorrectOptions (
-    Question_Part_ID INTEGER NOT NULL REFERENCES QuestionParts(Question_Part_ID),
-    Question_Option_ID INTEGER NOT NULL REFERENCES QuestionOptions(Question_Option_ID),
+    Question_Part_ID INTEGER NOT NULL REFERENCES QuestionParts(Question_Part_ID) ON DELETE CASCADE,
+    Question_Option_ID INTEGER NOT NULL REFERENCES QuestionOptions(Question_Option_ID) ON DELETE CASCADE,
     PRIMARY KEY (Question_Part_ID, Question_Option_ID)
 );
 
@@ -108,7 +108,7 @@ CREATE TABLE AcademicPeriods (
 );
 
 CREATE TABLE QuestionAllowedPeriods (
-    Question_ID INTEGER NOT NULL REFERENCES Questions(Question_ID),
+    Question_ID INTEGER NOT NULL REFERENCES Questions(Question_ID) ON DELETE CASCADE,
     Academic_Period_ID INTEGER NOT NULL REFERENCES AcademicPeriods(Academic_Period_ID),
     PRIMARY KEY (Question_ID, Academic_Period_ID)
 );
@@ -121,7 +121,7 @@ CREATE TABLE QuestionUsageHistory (
 );
 
 CREATE TABLE QuestionUsageSummary (
-    Question_ID INTEGER PRIMARY KEY REFERENCES Questions(Question_ID),
+    Question_ID INTEGER PRIMARY KEY REFERENCES Questions(Question_ID) ON DELETE CASCADE,
     Usage_Count INTEGER NOT NULL DEFAULT 0,
     Last_Used_At TEXT
 );

@@ -1,0 +1,161 @@
+Imports System.Reflection
+
+''' <summary>
+''' Main window, part 2: hierarchy folders, keystroke overlay, native menu, magnifier, key hints and
+''' the panels the window builds when it is shown.
+''' </summary>
+Public Class MainWindowPanelsTests
+
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
+
+    Private Shared Function CallMember(target As Object, name As String, ParamArray args As Object()) As Object
+        Dim method = target.GetType().GetMethods(Flags).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length)
+        Return method.Invoke(target, args)
+    End Function
+
+    Private Shared Function GetField(target As Object, name As String) As Object
+        Return target.GetType().GetField(name, Flags).GetValue(target)
+    End Function
+
+    Private Shared Sub SetField(target As Object, name As String, value As Object)
+        target.GetType().GetField(name, Flags).SetValue(target, value)
+    End Sub
+
+    Private Shared Function IsFullScreen(form As FormOMRDesigner) As Boolean
+        Return CBool(GetType(FormOMRDesigner).GetProperty("IsWorkspaceFullScreen", Flags).GetValue(form))
+    End Function
+
+    Private Shared Sub PumpUntil(condition As Func(Of Boolean), Optional timeoutMs As Integer = 8000)
+        Dim watch = Stopwatch.StartNew()
+        While Not condition() AndAlso watch.ElapsedMilliseconds < timeoutMs
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    Private Shared Function KeyMessage(msg As Integer, key As Keys) As Message
+        Return Message.Create(IntPtr.Zero, msg, New IntPtr(CInt(key)), IntPtr.Zero)
+    End Function
+
+    <Fact>
+    Public Sub HierarchyFolderAndAssignment_SurviveLayoutJsonRoundTrip()
+        Dim surface As New OMRPageSurface()
+        Dim layout As OMRTemplateLayoutDefinition = OMRPageSurface.CreateBlankLayoutDefinition()
+        Dim text As New OMRTextLayoutItem() With {.Name = "Student name"}
+        layout.Texts.Add(text)
+        Dim folder As OMRDesignGroupLayoutItem = OMRDesignHierarchy.CreateFolder(layout, "Header texts", 0, OMRDesignHierarchy.GetObjectTypeKey(layout, text.Id))
+        Assert.True(OMRDesignHierarchy.SetObjectParentGroup(layout, text.Id, folder.Id))
+
+        surface.LoadLayout(layout)
+        surface.LoadLayoutFromJson(surface.ExportLayoutToJson())
+
+        Dim reloaded As OMRTemplateLayoutDefinition = surface.CurrentLayout
+        Dim reloadedFolder As OMRDesignGroupLayoutItem = OMRDesignHierarchy.FindGroupById(reloaded, folder.Id)
+        Assert.NotNull(reloadedFolder)
+        Assert.Equal("Header texts", reloadedFolder.Name)
+        Assert.Equal(folder.Id, OMRDesignHierarchy.GetObjectParentGroupId(reloaded, text.Id))
+        Assert.Contains(text.Id, OMRDesignHierarchy.GetGroupMemberObjectIds(reloaded, folder.Id))
+    End Sub
+
+    <Fact>
+    Public Sub KeystrokeOverlay_ShowsTheKeysItIsSent_AndHidesWhenUnchecked()
+        Using owner As New Form() With {.ClientSize = New Size(800, 500)}, toggle As New CheckBox()
+            owner.Controls.Add(toggle)
+            owner.Show()
+            toggle.Checked = True
+            Dim controller As New TutorialKeystrokesController(owner, toggle)
+            Dim overlay = DirectCast(GetField(controller, "overlay"), FrmTutorialKeystrokes)
+            Assert.True(overlay.Visible)
+            Assert.True(owner.ClientRectangle.Contains(overlay.Bounds))
+
+            Dim filter As IMessageFilter = controller
+            filter.PreFilterMessage(KeyMessage(&H100, Keys.ControlKey))
+            Assert.Equal("Ctrl", GetField(overlay, "currentKeys"))
+            filter.PreFilterMessage(KeyMessage(&H100, Keys.ShiftKey))
+            filter.PreFilterMessage(KeyMessage(&H100, Keys.S))
+            Assert.Equal("Ctrl + Shift + S", GetField(overlay, "currentKeys"))
+            ' Releasing the modifiers leaves the combination on screen until its delay ends.
+            filter.PreFilterMessage(KeyMessage(&H101, Keys.ShiftKey))
+            filter.PreFilterMessage(KeyMessage(&H101, Keys.ControlKey))
+            Assert.Equal("Ctrl + Shift + S", GetField(overlay, "currentKeys"))
+            filter.PreFilterMessage(KeyMessage(&H100, Keys.D7))
+            Assert.Equal("7", GetField(overlay, "currentKeys"))
+
+            toggle.Checked = False
+            Assert.False(overlay.Visible)
+            Assert.Equal(String.Empty, GetField(overlay, "currentKeys"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NativeMenu_InstallsWhereUser32HasMenus_AndRoutesItsCommands()
+        Using form As New FormOMRDesigner()
+            Dim handle As IntPtr = form.Handle
+            ' Mono's Windows Forms has no user32 menu functions: installing must not throw, and
+            ' the menu counts as installed only when a root menu was created.
+            CallMember(form, "OMRNM_InstallNativeMainMenu")
+            Assert.Equal(CType(GetField(form, "OMRNM_RootMenu"), IntPtr) <> IntPtr.Zero, CBool(GetField(form, "OMRNM_MenuInstalled")))
+
+            ' WM_COMMAND from the menu reaches the form's command table through the message window.
+            Dim windowType As Type = GetType(FormOMRDesigner).GetNestedType("NativeMainMenuMessageWindow", Flags)
+            Dim messageWindow As Object = Activator.CreateInstance(windowType, Flags, Nothing, New Object() {form}, Nothing)
+            Dim wndProc As MethodInfo = windowType.GetMethod("WndProc", Flags)
+            Dim before As Boolean = IsFullScreen(form)
+            wndProc.Invoke(messageWindow, New Object() {Message.Create(handle, &H111, New IntPtr(29697), IntPtr.Zero)})
+            Assert.NotEqual(before, IsFullScreen(form))
+
+            Assert.False(CBool(CallMember(form, "OMRNM_HandleNativeMenuCommand", 12345)))
+            Assert.True(CBool(CallMember(form, "OMRNM_HandleNativeMenuCommand", 29697)))
+            Assert.Equal(before, IsFullScreen(form))
+            CallMember(form, "OMRNM_RemoveNativeMainMenu")
+            Assert.False(CBool(GetField(form, "OMRNM_MenuInstalled")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FloatingMagnifier_WithoutNativeMagnifier_HidesAgainAndRaisesHidden()
+        Using owner As New Form(), magnifier As New FormOMRFloatingMagnifier()
+            owner.Show()
+            ' The failure box is shown once per window; it is marked shown so no modal box waits here.
+            SetField(magnifier, "_initializationErrorShown", True)
+            Dim hiddenCount As Integer = 0
+            AddHandler magnifier.MagnifierHidden, Sub() hiddenCount += 1
+            Dim nativeAvailable As Boolean = Environment.OSVersion.Platform = PlatformID.Win32NT
+
+            magnifier.ShowMagnifier(owner)
+
+            Assert.Equal(nativeAvailable, magnifier.IsMagnifierActive)
+            Assert.Equal(If(nativeAvailable, 0, 1), hiddenCount)
+            Assert.False(magnifier.IsDisposed)
+            magnifier.HideMagnifier()
+            Assert.False(magnifier.IsMagnifierActive)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MainWindow_WhenShown_CreatesAndJoinsItsPanels()
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
+        Using form As New FormOMRDesigner()
+            form.Show()
+            PumpUntil(Function() GetField(form, "RuntimeBlenderSidePanel") IsNot Nothing AndAlso GetField(form, "OMRHintsTimer") IsNot Nothing)
+
+            ' Blender side panel and its tab, opened and closed from the tab.
+            Assert.NotNull(GetField(form, "RuntimeBlenderSideTab"))
+            Dim expanded As Boolean = CBool(GetField(form, "RuntimeBlenderSidePanelExpanded"))
+            CallMember(form, "SetRuntimeBlenderSidePanelExpanded", Not expanded)
+            Assert.NotEqual(expanded, CBool(GetField(form, "RuntimeBlenderSidePanelExpanded")))
+
+            ' Key hint badges find all three designer pictures, Alt included.
+            Assert.Same(form.PictureBoxAlt, GetField(form, "OMRHintsAltPicture"))
+            Assert.Same(form.PictureBoxctrl, GetField(form, "OMRHintsCtrlPicture"))
+
+            ' Layers header carries the New Folder button; the bubble highlighter is bound to its button.
+            Assert.NotEmpty(form.Controls.Find("ButtonLayersNewFolder", True))
+            Assert.Same(form.Button3, GetField(form, "BubbleHighlighterButtonControl"))
+            Assert.NotEmpty(form.Controls.Find("ButtonObjectMultiSelect", True))
+            Assert.NotNull(form.Icon)
+            form.Close()
+        End Using
+    End Sub
+
+End Class

@@ -1,0 +1,265 @@
+Imports System.Reflection
+Imports System.Text.RegularExpressions
+Imports System.Threading
+Imports Microsoft.Web.WebView2.WinForms
+
+''' <summary>
+''' The answer-sheet designer hosted in a shown form, as the main window hosts it. Page messages go
+''' through the WebView2 stand-in to the designer's own message handler.
+''' </summary>
+Public Class PageDesignerTests
+    Implements IDisposable
+
+    Private ReadOnly _host As Form
+    Private ReadOnly _designer As UserControlOMRPageDesigner
+
+    Public Sub New()
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
+        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        _designer = New UserControlOMRPageDesigner() With {.Dock = DockStyle.Fill}
+        _host = New Form() With {.Width = 900, .Height = 700, .ShowInTaskbar = False}
+        _host.Controls.Add(_designer)
+        _host.Show()
+        Dim deadline As DateTime = DateTime.UtcNow.AddSeconds(15)
+        Do Until _designer.IsWebViewReady OrElse DateTime.UtcNow > deadline
+            Application.DoEvents()
+            Thread.Sleep(5)
+        Loop
+        Assert.True(_designer.IsWebViewReady)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _host.Close()
+        _host.Dispose()
+    End Sub
+
+    Private Sub Post(json As String)
+        Dim web = DirectCast(GetType(UserControlOMRPageDesigner).GetField("_webView", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(_designer), WebView2)
+        web.CoreWebView2.RaiseWebMessage(json)
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Sub Click(target As Object, handlerName As String)
+        target.GetType().GetMethod(handlerName, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, New Object() {Nothing, EventArgs.Empty})
+    End Sub
+
+    Private ReadOnly Property Layout As OMRTemplateLayoutDefinition
+        Get
+            Return _designer.PageSurface.CurrentLayout
+        End Get
+    End Property
+
+    Private Function PageHtml() As String
+        Return _designer.PageSurface.BuildHtmlDocument()
+    End Function
+
+    Private Shared Function CountOf(text As String, fragment As String) As Integer
+        Return Regex.Matches(text, Regex.Escape(fragment)).Count
+    End Function
+
+    Private Function PlaceTableFromDesigner() As OMRTableLayoutItem
+        Dim template As OMRTableLayoutItem
+        Using form As New FormOMRTableDesigner(Nothing, _designer.GetTableBubbleGridRowMatchOptions(Nothing))
+            Click(form, "ButtonDrawOnPage_Click")
+            template = form.RequestedTableTemplate
+            _designer.ArmTableForDrawing(template, form.RequestedBubbleGridMatchId)
+        End Using
+        _designer.SetRuntimeDesignerTool("Table")
+        Post("{""type"":""runtimeDesignerTable"",""eventName"":""create"",""x"":100,""y"":150}")
+        Return Layout.Tables.Single()
+    End Function
+
+    ' J23: a preset from the preset designer, placed through the page's create message.
+    <Fact>
+    Public Sub BubbleGridPresetFromDesignerIsPlacedAndRenderedWithItsBubbles()
+        Dim preset As OMRBubbleGridPreset
+        Using form As New FormBubbleGridPresetDesigner()
+            Click(form, "DrawOnPage_Click")
+            preset = form.RequestedPreset
+        End Using
+        Assert.NotNull(preset)
+        _designer.ArmBubbleGridPresetForDrawing(preset)
+        Post("{""type"":""runtimeDesignerBubbleGrid"",""eventName"":""create"",""x"":100,""y"":150}")
+
+        Dim grid As OMRBubbleGridLayoutItem = Layout.BubbleGrids.Single()
+        Assert.Equal(preset.ColumnCount, grid.ColumnCount)
+        Dim html As String = PageHtml()
+        Assert.Contains("data-runtime-object=""bubble-grid"" data-object-id=""" & grid.Id & """", html)
+        Assert.Equal(grid.RowCount * grid.ColumnCount, CountOf(html, "data-runtime-object=""bubble"" "))
+        Assert.True(_designer.CanUndo)
+    End Sub
+
+    ' J24: a table from the table designer, placed through the page's create message.
+    <Fact>
+    Public Sub TableFromDesignerIsPlacedAndRenderedWithItsGridLines()
+        Dim table As OMRTableLayoutItem = PlaceTableFromDesigner()
+        Dim html As String = PageHtml()
+        Dim start As Integer = html.IndexOf("data-runtime-object=""table"" data-object-id=""" & table.Id & """", StringComparison.Ordinal)
+        Assert.True(start >= 0)
+        Dim group As String = html.Substring(start, html.IndexOf("</g>", start, StringComparison.Ordinal) - start)
+        Assert.Equal(table.RowCount - 1 + table.ColumnCount - 1, CountOf(group, "<line "))
+    End Sub
+
+    ' J25: a rich text block from the editor, placed where the page reports the click.
+    <Fact>
+    Public Sub TextBlockFromEditorIsPlacedAndRendered()
+        Dim item As OMRTextLayoutItem
+        Using form As New FormOMRTextBlockEditor(Nothing)
+            DirectCast(GetType(FormOMRTextBlockEditor).GetField("Editor", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form), RichTextBox).Text = "Name of the student"
+            Click(form, "ConfirmTextBlock")
+            item = form.CreatedItem
+        End Using
+        _designer.BeginPersistentTextBlockPlacement(item)
+        Post("{""type"":""omrRichTextBlockPlace"",""x"":40,""y"":60}")
+
+        Dim placed As OMRTextLayoutItem = Layout.Texts.Single()
+        Assert.True(placed.IsTextBlock)
+        Assert.Contains("Name of the student", PageHtml())
+    End Sub
+
+    ' J21: a QR code placed by the page, then switched to Code 128; both render as SVG paths.
+    <Fact>
+    Public Sub MachineCodeRendersQrAndCode128AsSvgPaths()
+        Post("{""type"":""runtimeDesignerMachineCode"",""eventName"":""create"",""x"":50,""y"":50}")
+        Dim code As OMRMachineCodeLayoutItem = Layout.MachineCodes.Single()
+        Assert.Equal(OMRMachineCodeType.QRCode, code.CodeType)
+        Assert.Matches("data-code-type=""QRCode""[^>]*>\s*(<rect[^>]*>\s*)?<path d=""M", PageHtml())
+
+        code.CodeType = OMRMachineCodeType.Code128
+        code.WidthMm = 60
+        code.HeightMm = 15
+        code.DataSource = OMRMachineCodeDataSource.FixedText
+        code.FixedText = "EXAM-2026"
+        _designer.PageSurface.NotifyLayoutChanged()
+        Assert.Matches("data-code-type=""Code128""[^>]*>\s*(<rect[^>]*>\s*)?<path d=""M", PageHtml())
+    End Sub
+
+    <Fact>
+    Public Sub Code128RejectsNonAsciiTextButQrTakesIt()
+        Dim code As New OMRMachineCodeLayoutItem() With {.CodeType = OMRMachineCodeType.Code128}
+        Assert.Throws(Of ArgumentException)(Function() OMRMachineCodeSvgEncoder.Encode(code, "طالب"))
+        code.CodeType = OMRMachineCodeType.QRCode
+        Assert.NotEmpty(OMRMachineCodeSvgEncoder.Encode(code, "طالب").PathData)
+    End Sub
+
+    ' The layout's JSON keeps every kind of object the designer places.
+    <Fact>
+    Public Sub LayoutJsonRoundTripKeepsEveryKindOfObject()
+        Post("{""type"":""runtimeDesignerText"",""eventName"":""create"",""objectId"":""t1"",""left"":20,""top"":20,""width"":50}")
+        Post("{""type"":""runtimeDesignerLine"",""eventName"":""draw-end"",""objectId"":""l1"",""x1"":10,""y1"":100,""x2"":80,""y2"":100}")
+        Post("{""type"":""runtimeDesignerShape"",""eventName"":""draw-end"",""objectId"":""s1"",""left"":100,""top"":20,""width"":30,""height"":20}")
+        Post("{""type"":""runtimeDesignerBubbleGrid"",""eventName"":""create"",""x"":60,""y"":200}")
+        Post("{""type"":""runtimeDesignerRegistrationMark"",""eventName"":""create"",""x"":10,""y"":10}")
+        Post("{""type"":""runtimeDesignerMachineCode"",""eventName"":""create"",""x"":170,""y"":40}")
+        PlaceTableFromDesigner()
+        Layout.Frames.Add(New OMRFrameLayoutItem() With {.Id = "f1", .LeftMm = 5, .TopMm = 5, .WidthMm = 200, .HeightMm = 287})
+        Layout.Images.Add(New OMRImageLayoutItem() With {.Id = "i1", .LeftMm = 150, .TopMm = 250, .WidthMm = 20, .HeightMm = 20, .ImageDataBase64 = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="})
+        _designer.PageSurface.NotifyLayoutChanged()
+
+        Dim json As String = _designer.PageSurface.ExportLayoutToJson()
+        Dim reloaded As New OMRPageSurface()
+        reloaded.LoadLayoutFromJson(json)
+        Dim copy As OMRTemplateLayoutDefinition = reloaded.CurrentLayout
+        Assert.Equal(1, copy.Texts.Count)
+        Assert.Equal(1, copy.Lines.Count)
+        Assert.Equal(1, copy.Shapes.Count)
+        Assert.Equal(1, copy.BubbleGrids.Count)
+        Assert.Equal(1, copy.RegistrationMarks.Count)
+        Assert.Equal(1, copy.MachineCodes.Count)
+        Assert.Equal(1, copy.Tables.Count)
+        Assert.Equal(1, copy.Frames.Count)
+        Assert.Equal(1, copy.Images.Count)
+        Assert.Equal(json, reloaded.ExportLayoutToJson())
+    End Sub
+
+    ' J06 on the answer sheet: undo removes a placed object, redo brings it back.
+    <Fact>
+    Public Sub UndoAndRedoRestoreAPlacedObject()
+        Post("{""type"":""runtimeDesignerRegistrationMark"",""eventName"":""create"",""x"":10,""y"":10}")
+        Dim markId As String = Layout.RegistrationMarks.Single().Id
+
+        Assert.True(_designer.Undo())
+        Assert.Empty(Layout.RegistrationMarks)
+        Assert.True(_designer.CanRedo)
+        Assert.True(_designer.Redo())
+        Assert.Equal(markId, Layout.RegistrationMarks.Single().Id)
+        Assert.False(_designer.Redo())
+    End Sub
+
+    <Fact>
+    Public Sub NewDesignerStartsAtTheDefaultZoomWithEmptyHistory()
+        Assert.Equal(100, _designer.ZoomPercent)
+        Assert.False(_designer.CanUndo)
+        Assert.False(_designer.Undo())
+    End Sub
+
+    <Fact>
+    Public Sub LayoutJsonWithNullCollectionsLoadsAsEmptyLists()
+        Dim surface As New OMRPageSurface()
+        surface.LoadLayoutFromJson("{""SchemaVersion"":24,""Lines"":null,""Texts"":null,""Tables"":null,""BubbleGrids"":null}")
+        Assert.NotNull(surface.CurrentLayout.Lines)
+        Assert.NotNull(surface.CurrentLayout.Texts)
+        Assert.NotNull(surface.CurrentLayout.Tables)
+        Assert.NotNull(surface.CurrentLayout.BubbleGrids)
+        Assert.Contains("<svg", surface.BuildHtmlDocument())
+    End Sub
+
+    ' The page's edit-request on a table, like the layers list, asks the host to open the table designer.
+    <Fact>
+    Public Sub TableEditRequestFromThePageAsksForTheTableDesignerUnlessLocked()
+        Dim table As OMRTableLayoutItem = PlaceTableFromDesigner()
+        Dim requested As New List(Of String)()
+        AddHandler _designer.RuntimeDesignerTableEditRequested, Sub(sender, e) requested.Add(e.ObjectId)
+        Dim message As String = "{""type"":""runtimeDesignerTable"",""eventName"":""edit-request"",""objectId"":""" & table.Id & """}"
+
+        Post(message)
+        Assert.Equal(New String() {table.Id}, requested.ToArray())
+
+        table.IsLocked = True
+        Post(message)
+        Assert.Single(requested)
+    End Sub
+
+    <Fact>
+    Public Sub BubbleGridEditRequestFromLayersCarriesTheGridPreset()
+        Post("{""type"":""runtimeDesignerBubbleGrid"",""eventName"":""create"",""x"":60,""y"":200}")
+        Dim grid As OMRBubbleGridLayoutItem = Layout.BubbleGrids.Single()
+        Dim snapshot As OMRBubbleGridPreset = Nothing
+        AddHandler _designer.RuntimeDesignerBubbleGridEditRequested, Sub(sender, e) snapshot = e.PresetSnapshot
+
+        _designer.RequestBubbleGridDesignerEditFromLayers(grid.Id)
+        Assert.NotNull(snapshot)
+        Assert.Equal(grid.ColumnCount, snapshot.ColumnCount)
+    End Sub
+
+    ' The editor's physical Left/Right choice maps to Start/End by direction, and reopening keeps it.
+    <Theory>
+    <InlineData(0, 0)>
+    <InlineData(0, 2)>
+    <InlineData(1, 0)>
+    <InlineData(1, 2)>
+    Public Sub TextBlockAlignmentSurvivesReopeningTheEditor(directionIndex As Integer, alignIndex As Integer)
+        Dim first As OMRTextLayoutItem = EditTextBlock(Nothing, directionIndex, alignIndex)
+        Dim isRightToLeft As Boolean = directionIndex = 0
+        Dim physicalRight As Boolean = alignIndex = 0
+        Assert.Equal(If(isRightToLeft = physicalRight, OMRTextAlignment.Start, OMRTextAlignment.End), first.TextAlignment)
+
+        Dim reopened As OMRTextLayoutItem = EditTextBlock(first, -1, -1)
+        Assert.Equal(first.TextAlignment, reopened.TextAlignment)
+    End Sub
+
+    Private Shared Function EditTextBlock(existing As OMRTextLayoutItem, directionIndex As Integer, alignIndex As Integer) As OMRTextLayoutItem
+        Using form As New FormOMRTextBlockEditor(existing)
+            Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+            If existing Is Nothing Then
+                DirectCast(GetType(FormOMRTextBlockEditor).GetField("Editor", flags).GetValue(form), RichTextBox).Text = "Class"
+                DirectCast(GetType(FormOMRTextBlockEditor).GetField("DirectionChooser", flags).GetValue(form), ComboBox).SelectedIndex = directionIndex
+                DirectCast(GetType(FormOMRTextBlockEditor).GetField("AlignChooser", flags).GetValue(form), ComboBox).SelectedIndex = alignIndex
+            Else
+                GetType(FormOMRTextBlockEditor).GetMethod("LoadExistingBlock", flags).Invoke(form, Nothing)
+            End If
+            Click(form, "ConfirmTextBlock")
+            Return form.CreatedItem
+        End Using
+    End Function
+End Class

@@ -1,0 +1,244 @@
+Imports System.Reflection
+Imports System.Text.Json
+Imports Microsoft.Data.Sqlite
+
+''' <summary>
+''' The question bank manager, its item bank, the AI import wizard, subjects and exam question
+''' blocks, each through the program's own members on the seeded QuestionBank.db and working
+''' database in the test's storage folder.
+''' </summary>
+Public Class QuestionBankTests
+
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
+
+    Private Shared Function Member(target As Object, name As String) As Object
+        Dim field = target.GetType().GetField(name, Flags)
+        If field IsNot Nothing Then Return field.GetValue(target)
+        Return target.GetType().GetProperty(name, Flags).GetValue(target)
+    End Function
+
+    Private Shared Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
+        Try
+            Return target.GetType().GetMethod(name, Flags).Invoke(target, args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    Private Shared Function CallShared(type As Type, name As String, ParamArray args As Object()) As Object
+        Try
+            Return type.GetMethod(name, Flags).Invoke(Nothing, args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    ''' <summary>Answers every message box that opens while the caller runs, and lists their texts.</summary>
+    Private Shared Function AnswerMessageBoxes(answer As DialogResult, seen As List(Of String)) As Timer
+        Dim timer As New Timer() With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                       seen.Add(box.Text)
+                                       box.DialogResult = answer
+                                   Next
+                               End Sub
+        timer.Start()
+        Return timer
+    End Function
+
+    Private Shared Function FirstSubjectUid() As String
+        SubjectRepository.EnsureCommonSubjects()
+        Return SubjectRepository.GetActiveSubjects().First().SubjectUID
+    End Function
+
+    Private Shared Function NewQuestion(subjectUid As String, text As String) As QuestionBankRepository.QuestionEditData
+        Dim data As New QuestionBankRepository.QuestionEditData With {
+            .BankQuestionNumber = QuestionBankRepository.GetNextBankQuestionNumber(), .SubjectUid = subjectUid, .QuestionTypeCode = "TrueFalse",
+            .QuestionText = text, .DifficultyLevel = 3, .DefaultScore = 1D, .QuestionStatus = "Ready", .UsagePolicy = "AlwaysAllowed"}
+        data.Options.Add(New QuestionBankRepository.QuestionOptionData With {.OptionNumber = 1, .OptionCode = "T", .OptionText = "T"})
+        data.Options.Add(New QuestionBankRepository.QuestionOptionData With {.OptionNumber = 2, .OptionCode = "F", .OptionText = "F"})
+        Dim part As New QuestionBankRepository.QuestionPartData With {.PartNumber = 1, .PartText = text, .CorrectAnswerCode = "T", .CorrectText = "T", .ScoreValue = 1D}
+        part.CorrectOptionNumbers.Add(1)
+        data.Parts.Add(part)
+        Return data
+    End Function
+
+    Private Shared Sub SelectType(form As FormQuestionBankManager, typeCode As String)
+        Dim combo = DirectCast(Member(form, "ComboBoxQuestionType"), ComboBox)
+        combo.SelectedItem = combo.Items.Cast(Of QuestionBankRepository.LookupItem)().Single(Function(item) item.Value = typeCode)
+    End Sub
+
+    <Fact>
+    Public Sub MultipleChoiceQuestionWithOptionsAndPartSavedAndSearchedBack()
+        Dim text As String = "Capital of Italy " & Guid.NewGuid().ToString("N")
+        Using form As New FormQuestionBankManager()
+            form.Show()
+            SelectType(form, "MultipleChoice")
+            DirectCast(Member(form, "TextBoxQuestionText"), TextBox).Text = text
+            Dim options = DirectCast(Member(form, "DataGridViewOptions"), DataGridView)
+            Dim addOption = DirectCast(Member(form, "ButtonAddOption"), Button)
+            addOption.PerformClick() : addOption.PerformClick()
+            options.Rows(0).Cells("OptionCode").Value = "A" : options.Rows(0).Cells("OptionText").Value = "Paris"
+            options.Rows(1).Cells("OptionCode").Value = "B" : options.Rows(1).Cells("OptionText").Value = "Rome"
+            Dim part = DirectCast(Member(form, "DataGridViewParts"), DataGridView).Rows(0)
+            part.Cells("PartText").Value = text
+            part.Cells("CorrectAnswerChoice").Value = "B"
+
+            Dim seen As New List(Of String)()
+            Using AnswerMessageBoxes(DialogResult.OK, seen)
+                DirectCast(Member(form, "ButtonSaveQuestion"), Button).PerformClick()
+            End Using
+            Assert.Empty(seen)
+
+            Dim found = QuestionBankRepository.SearchQuestions(text, "", "MultipleChoice", Nothing).Single()
+            Assert.Equal("A: Paris / B: Rome", found.OptionSummary)
+            Assert.StartsWith("P01:B", found.CorrectAnswerSummary)
+            Assert.Equal(1, found.PartCount)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeleteArchivesAUsedQuestionAndDeletesAnUnusedOne()
+        Dim subjectUid = FirstSubjectUid()
+        Dim usedId = QuestionBankRepository.SaveQuestion(NewQuestion(subjectUid, "Used " & Guid.NewGuid().ToString("N")))
+        Dim unusedId = QuestionBankRepository.SaveQuestion(NewQuestion(subjectUid, "Unused " & Guid.NewGuid().ToString("N")))
+        Using connection = QuestionBankRepository.OpenConnection(), command = connection.CreateCommand()
+            command.CommandText = "INSERT INTO QuestionUsageHistory (Question_ID, Exam_UID) VALUES ($id, 'exam-1');"
+            command.Parameters.AddWithValue("$id", usedId)
+            command.ExecuteNonQuery()
+        End Using
+
+        QuestionBankRepository.DeleteOrArchiveQuestion(usedId)
+        QuestionBankRepository.DeleteOrArchiveQuestion(unusedId)
+
+        Using connection = QuestionBankRepository.OpenConnection(), command = connection.CreateCommand()
+            command.CommandText = "SELECT Question_Status || ':' || Is_Active FROM Questions WHERE Question_ID=$id;"
+            command.Parameters.AddWithValue("$id", usedId)
+            Assert.Equal("Archived:0", CStr(command.ExecuteScalar()))
+            command.Parameters("$id").Value = unusedId
+            Assert.Null(command.ExecuteScalar())
+            command.CommandText = "SELECT COUNT(*) FROM QuestionOptions WHERE Question_ID=$id;"
+            Assert.Equal(0L, CLng(command.ExecuteScalar()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReusableItemSavedListedAndInsertedAsAPart()
+        Dim statement As String = "Water boils at 100 C " & Guid.NewGuid().ToString("N")
+        Using form As New FormQuestionBankManager()
+            form.Show()
+            SelectType(form, "TrueFalse")
+            Dim subjectUid = CStr(CallPrivate(form, "GetSelectedSubjectUid", Member(form, "ComboBoxSubject")))
+            ' A saved question's parts enter the item bank after its save.
+            Assert.Equal(1, OMRReusableQuestionItemStore.CaptureQuestion(NewQuestion(subjectUid, statement)))
+            CallPrivate(form, "RefreshSavedItems")
+
+            Dim list = DirectCast(Member(form, "ListViewSavedItems"), ListView)
+            Dim row = list.Items.Cast(Of ListViewItem)().Single(Function(item) item.Text = "✔ " & statement)
+            row.Selected = True
+            DirectCast(Member(form, "ButtonInsertSavedItem"), Button).PerformClick()
+
+            Dim parts = DirectCast(Member(form, "DataGridViewParts"), DataGridView).Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).ToList()
+            Assert.Equal(statement, CStr(parts.Single().Cells("PartText").Value))
+            Assert.Equal("T", CStr(parts.Single().Cells("CorrectAnswerChoice").Value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AiJsonFileParsedEditedSavedAndAddedToTheItemBank()
+        Dim unique As String = Guid.NewGuid().ToString("N")
+        Dim file As String = Path.Combine(Path.GetTempPath(), unique & ".json")
+        IO.File.WriteAllText(file, "{""schemaVersion"":1,""dataType"":""multiple_choice"",""questions"":[" &
+            "{""text"":""2+2?"",""options"":[{""code"":""A"",""text"":""3""},{""code"":""B"",""text"":""4""}],""correctAnswer"":""B""}," &
+            "{""text"":""3+3?"",""options"":[{""code"":""A"",""text"":""6""},{""code"":""B"",""text"":""7""}],""correctAnswer"":""A""}]}")
+        Dim payload = AiJsonParser.Parse(IO.File.ReadAllBytes(file), AiImportKind.MultipleChoice)
+        Assert.Equal(2, payload.StructuredQuestions.Count)
+        payload.StructuredQuestions(0).QuestionText = "Edited " & unique
+
+        Dim reviewed = FormAIImportWizard.ReviewedJson(payload)
+        IO.File.WriteAllText(file, reviewed)
+
+        ' OMRQuestionJsonImporter reads the saved file; its candidates enter the item bank through
+        ' the store's insert that follows the licence check.
+        Dim subjectUid = FirstSubjectUid()
+        Using document = JsonDocument.Parse(IO.File.ReadAllText(file))
+            Assert.Equal("multiple_choice", document.RootElement.GetProperty("dataType").GetString())
+            For Each question In document.RootElement.GetProperty("questions").EnumerateArray()
+                Dim candidate = CallShared(GetType(OMRQuestionJsonImporter), "ParseQuestion", question, "multiple_choice", "MultipleChoice", subjectUid, 1D)
+                OMRReusableQuestionItemStore.CaptureQuestion(DirectCast(Member(candidate, "Data"), QuestionBankRepository.QuestionEditData))
+            Next
+        End Using
+        Dim saved = OMRReusableQuestionItemStore.GetItems(subjectUid, "MultipleChoice").Single(Function(item) item.Text = "Edited " & unique)
+        Assert.Equal("B", saved.AnswerCode)
+        Assert.Equal(2, saved.Options.Count)
+    End Sub
+
+    <Fact>
+    Public Sub SubjectAddedThroughTheSubjectsManager()
+        Dim name As String = "Astronomy " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Using form As New FormSubjectsManager()
+            form.Show()
+            DirectCast(Member(form, "TextBoxSubjectName"), TextBox).Text = name
+            Dim seen As New List(Of String)()
+            Using AnswerMessageBoxes(DialogResult.OK, seen)
+                DirectCast(Member(form, "ButtonAddSubject"), Button).PerformClick()
+            End Using
+            Assert.Single(SubjectRepository.GetActiveSubjects(), Function(s) s.SubjectName = name)
+            Assert.Contains(DirectCast(Member(form, "DataGridViewSubjects"), DataGridView).Rows.Cast(Of DataGridViewRow)(),
+                            Function(r) r.Cells.Cast(Of DataGridViewCell)().Any(Function(c) CStr(c.Value) = name))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExamQuestionBlockSavedAndReadBack()
+        Dim unique As String = Guid.NewGuid().ToString("N")
+        Dim subjectId As Integer = SubjectRepository.AddSubject("Blocks " & unique, Nothing, Nothing)
+        Dim examId, templateId As Integer
+        ' Exams and templates are written only with a lease, so they are put in directly.
+        Using connection = OMRDatabaseManager.OpenConnection(), command = connection.CreateCommand()
+            command.CommandText = "INSERT INTO Exams (Exam_UID, Subject_ID, Exam_Title, Exam_Type, Maximum_Score) VALUES ($uid, $subject, 'Blocks exam', 'Quiz', 20) RETURNING Exam_ID;"
+            command.Parameters.AddWithValue("$uid", unique)
+            command.Parameters.AddWithValue("$subject", subjectId)
+            examId = Convert.ToInt32(command.ExecuteScalar())
+            command.CommandText = "INSERT INTO AnswerSheetTemplates (Template_UID, Template_Name, Page_Profile, Logical_Width_Mm, Logical_Height_Mm, Layout_Definition_JSON, Template_Status) VALUES ($uid, 'A4', 'A4', 210, 297, '{}', 'Ready') RETURNING Template_ID;"
+            templateId = Convert.ToInt32(command.ExecuteScalar())
+        End Using
+        Dim versionId = ExamSheetVersionRepository.InsertVersionFromTemplate(examId, templateId, "A", "Draft", False, False)
+
+        Dim blockId = ExamQuestionBlockRepository.InsertBlock(versionId, 1, " Part one ", "MultipleChoice", 1, 10, 4, 5, 10, 20, 80, 60, "{""shuffle"":true}")
+
+        Dim block = ExamQuestionBlockRepository.GetBlocksForVersion(versionId).Single()
+        Assert.Equal(blockId, block.QuestionBlockID)
+        Assert.Equal("Part one", block.BlockTitle)
+        Assert.Equal(10, block.QuestionCount)
+        Assert.Equal(80.0R, block.WidthMm)
+        Assert.Equal("Blocks " & unique, block.SubjectName)
+    End Sub
+
+    <Fact>
+    Public Sub ParserRefusesEmptyOversizedAndWrongKindInput()
+        Assert.ThrowsAny(Of JsonException)(Function() AiJsonParser.Parse("", AiImportKind.TrueFalse))
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() AiJsonParser.Parse(New Byte(AiPromptTemplateService.MaxJsonBytes) {}, AiImportKind.TrueFalse))
+        Dim wrongKind = Assert.Throws(Of FormatException)(Function() AiJsonParser.Parse("{""schemaVersion"":1,""dataType"":""true_false"",""questions"":[]}", AiImportKind.MultipleChoice))
+        Assert.Equal("JSON dataType is 'true_false'. The selected type requires 'multiple_choice'.", wrongKind.Message)
+        Assert.Equal(AiImportKind.Students, AiJsonParser.Parse("{""schemaVersion"":1,""dataType"":""students"",""students"":[{""name"":""Ali""}]}", AiImportKind.Students).Kind)
+    End Sub
+
+    <Fact>
+    Public Sub ValidityDatesAreCheckedOnSaveAndOnUse()
+        Dim subjectUid = FirstSubjectUid()
+        Dim reversed = NewQuestion(subjectUid, "Reversed dates " & Guid.NewGuid().ToString("N"))
+        reversed.ValidFrom = "2026-06-01" : reversed.ValidUntil = "2026-05-01"
+        Assert.Equal("Valid From cannot be after Valid Until.", Assert.Throws(Of InvalidOperationException)(Function() QuestionBankRepository.SaveQuestion(reversed)).Message)
+
+        Dim ranged = NewQuestion(subjectUid, "Dated " & Guid.NewGuid().ToString("N"))
+        ranged.UsagePolicy = "DateRangeOnly" : ranged.ValidFrom = "2026-05-01" : ranged.ValidUntil = "2026-06-01"
+        Dim id = QuestionBankRepository.SaveQuestion(ranged)
+        Dim reason As String = Nothing
+        Assert.False(QuestionBankRepository.IsQuestionAllowed(id, "", "", "", New Date(2026, 4, 30), reason))
+        Assert.Equal("Question is before its allowed date range.", reason)
+        Assert.True(QuestionBankRepository.IsQuestionAllowed(id, "", "", "", New Date(2026, 6, 1), reason))
+        Assert.False(QuestionBankRepository.IsQuestionAllowed(id, "", "", "", New Date(2026, 6, 2), reason))
+        Assert.Equal("Question is after its allowed date range.", reason)
+    End Sub
+End Class

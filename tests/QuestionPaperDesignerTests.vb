@@ -1,0 +1,179 @@
+Imports System.Reflection
+Imports System.Text.Json
+Imports Microsoft.Web.WebView2.WinForms
+
+''' <summary>
+''' Question paper designer, host side: pages, question bank drop, page settings, geometry drawing
+''' and the print HTML, each through the designer's own members.
+''' </summary>
+Public Class QuestionPaperDesignerTests
+
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
+
+    Private Shared Function CallMember(target As Object, name As String, ParamArray args As Object()) As Object
+        Dim type As Type = If(TypeOf target Is Type, DirectCast(target, Type), target.GetType())
+        Dim method = type.GetMethods(Flags).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length)
+        Return method.Invoke(If(TypeOf target Is Type, Nothing, target), args)
+    End Function
+
+    Private Shared Function GetField(target As Object, name As String) As Object
+        Return target.GetType().GetField(name, Flags).GetValue(target)
+    End Function
+
+    Private Shared Function NewDesigner() As UserControlQuestionPaperDesigner
+        Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)))
+        Return New UserControlQuestionPaperDesigner()
+    End Function
+
+    Private Shared Function ExportedPageCount(json As String) As Integer
+        Using document = JsonDocument.Parse(json)
+            Return document.RootElement.GetProperty("Pages").GetArrayLength()
+        End Using
+    End Function
+
+    ''' <summary>The page script's editorChanged message, handed to the designer through WebView2.</summary>
+    Private Shared Sub PostEditorChanged(designer As UserControlQuestionPaperDesigner, pageIndex As Integer, html As String)
+        Dim webView = DirectCast(GetField(designer, "WebViewDocument"), WebView2)
+        webView.CoreWebView2.RaiseWebMessage(JsonSerializer.Serialize(New With {.type = "editorChanged", .pageIndex = pageIndex, .html = html}))
+    End Sub
+
+    <Fact>
+    Public Sub PagesAddedAndDeletedChangeModelAndExportedJson()
+        Using designer = NewDesigner()
+            designer.AddNewPage()
+            designer.AddNewPage()
+            Assert.Equal(3, designer.DocumentModel.Pages.Count)
+            Assert.Equal(2, designer.CurrentPageIndex)
+            Assert.Equal(3, ExportedPageCount(designer.ExportDocumentJson()))
+
+            designer.SelectPage(0)
+            designer.DeleteCurrentPage()
+            Assert.Equal(2, ExportedPageCount(designer.ExportDocumentJson()))
+            Assert.Equal(New Integer() {1, 2}, designer.DocumentModel.Pages.Select(Function(p) p.PageNumber).ToArray())
+
+            ' The last page is never deleted.
+            designer.DeleteCurrentPage()
+            designer.DeleteCurrentPage()
+            Assert.Equal(1, designer.DocumentModel.Pages.Count)
+            Assert.True(designer.CanUndo)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BankQuestionDroppedForAnswerSheetNeedsOneBubbleRowPerPart()
+        Dim data As New QuestionBankRepository.QuestionEditData With {
+            .BankQuestionNumber = QuestionBankRepository.GetNextBankQuestionNumber(),
+            .SubjectUid = "SUBJ-QP-TEST",
+            .QuestionTypeCode = "Matching",
+            .QuestionText = "Match each capital with its country."
+        }
+        For number = 1 To 3
+            data.Options.Add(New QuestionBankRepository.QuestionOptionData With {.OptionNumber = number, .OptionCode = ChrW(64 + number), .OptionText = "Country " & number})
+            data.Parts.Add(New QuestionBankRepository.QuestionPartData With {.PartNumber = number, .PartText = "Capital " & number, .CorrectOptionNumbers = New List(Of Integer) From {number}})
+        Next
+        Dim stored = QuestionBankRepository.LoadQuestion(QuestionBankRepository.SaveQuestion(data))
+        Dim html = QuestionPaperQuestionBankHtmlRenderer.BuildHtml(stored, True, False, "", "", True)
+        Assert.Contains("qp-question-bank-matching-b", html)
+
+        Using designer = NewDesigner()
+            Dim modeType = GetType(UserControlQuestionPaperDesigner).GetNestedType("QuestionBankDropAutomationMode", Flags)
+            Dim answerSheetHtml = CStr(CallMember(GetType(UserControlQuestionPaperDesigner), "ApplyQuestionBankAutomationTarget", html, [Enum].ToObject(modeType, 1)))
+            PostEditorChanged(designer, 0, answerSheetHtml)
+            Dim requirements = DirectCast(CallMember(designer, "BuildAutomaticQuestionBubbleGridRequirements"), IReadOnlyList(Of OMRQuestionBubbleGridRequirement))
+            Dim grid = Assert.Single(requirements)
+            Assert.Equal("Matching", grid.QuestionTypeCode)
+            Assert.Equal(3, grid.RowCount)
+            Assert.Equal(3, grid.OptionLabels.Count)
+
+            ' Dropped as a plain question, it asks for no grid.
+            Dim questionOnlyHtml = CStr(CallMember(GetType(UserControlQuestionPaperDesigner), "ApplyQuestionBankAutomationTarget", html, [Enum].ToObject(modeType, 0)))
+            PostEditorChanged(designer, 0, questionOnlyHtml)
+            Assert.Empty(DirectCast(CallMember(designer, "BuildAutomaticQuestionBubbleGridRequirements"), IReadOnlyList(Of OMRQuestionBubbleGridRequirement)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BorderBackgroundAndWatermarkSurviveExportAndLoad()
+        Dim exported As String
+        Using designer = NewDesigner()
+            designer.DocumentModel.PageBorderSettings.CopyFrom(New QuestionPaperPageBorderSettings With {
+                .Style = QuestionPaperPageBorderStyle.DoubleLine,
+                .ColorArgb = Color.DarkBlue.ToArgb(),
+                .LineThicknessMm = 0.8R,
+                .DistanceFromPageEdgeMm = 12R,
+                .TopMarginMm = 22R, .RightMarginMm = 18R, .BottomMarginMm = 25R, .LeftMarginMm = 19R})
+            designer.DocumentPageBackgroundColor = Color.FromArgb(250, 240, 200)
+            CallMember(designer, "ApplyQuestionPaperAnswerWatermarkSettings", New QuestionPaperAnswerWatermarkSettings With {
+                .ShowAnswersInDesign = False,
+                .ShowAnswersWhenPrinting = True,
+                .ShowWatermark = True,
+                .WatermarkText = "Teacher copy",
+                .WatermarkPlacement = QuestionPaperWatermarkPlacement.Center,
+                .WatermarkFontSizePt = 60D,
+                .WatermarkOpacityPercent = 30})
+            exported = designer.ExportDocumentJson()
+        End Using
+
+        Using reloaded = NewDesigner()
+            reloaded.LoadDocumentJson(exported)
+            Assert.Equal(exported, reloaded.ExportDocumentJson())
+            Assert.Equal(QuestionPaperPageBorderStyle.DoubleLine, reloaded.DocumentModel.PageBorderSettings.Style)
+            Assert.Equal(Color.FromArgb(250, 240, 200).ToArgb(), reloaded.DocumentPageBackgroundColor.ToArgb())
+
+            ' A document without pages is refused and leaves the open paper as it was.
+            Assert.Throws(Of InvalidDataException)(Sub() reloaded.LoadDocumentJson("{""Pages"":[]}"))
+            Assert.Equal(exported, reloaded.ExportDocumentJson())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LegacyBottomMarginIsMigratedOnlyForVersionOneFiles()
+        Dim legacyJson = "{""FileVersion"":1,""Pages"":[{""EditorHtml"":""<p>x</p>""}],""PageBorderSettings"":{""TopMarginMm"":15,""RightMarginMm"":15,""BottomMarginMm"":20,""LeftMarginMm"":15,""DistanceFromPageEdgeMm"":2}}"
+        Using designer = NewDesigner()
+            designer.LoadDocumentJson(legacyJson)
+            Assert.Equal(15R, designer.DocumentModel.PageBorderSettings.BottomMarginMm)
+            ' The border distance is raised to the printer-safe minimum in every version.
+            Assert.True(designer.DocumentModel.PageBorderSettings.DistanceFromPageEdgeMm > 2R)
+
+            designer.LoadDocumentJson(legacyJson.Replace("""FileVersion"":1", """FileVersion"":2"))
+            Assert.Equal(20R, designer.DocumentModel.PageBorderSettings.BottomMarginMm)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GeometryDrawingIsInsertedAsPngDataUri()
+        Using dialog As New QuestionPaperGeometryDrawingDialog()
+            dialog.Size = New Size(800, 600)
+            dialog.PerformLayout()
+            CallMember(dialog, "DrawingCanvas_MouseDown", Nothing, New MouseEventArgs(MouseButtons.Left, 1, 60, 60, 0))
+            CallMember(dialog, "DrawingCanvas_MouseMove", Nothing, New MouseEventArgs(MouseButtons.Left, 0, 200, 140, 0))
+            CallMember(dialog, "DrawingCanvas_MouseUp", Nothing, New MouseEventArgs(MouseButtons.Left, 1, 200, 140, 0))
+            CallMember(dialog, "InsertButton_Click", Nothing, EventArgs.Empty)
+
+            Assert.Equal(DialogResult.OK, dialog.DialogResult)
+            Const prefix As String = "data:image/png;base64,"
+            Assert.StartsWith(prefix, dialog.DrawingDataUri)
+            Using stream As New MemoryStream(Convert.FromBase64String(dialog.DrawingDataUri.Substring(prefix.Length)))
+                Using image = System.Drawing.Image.FromStream(stream)
+                    Assert.Equal(dialog.DrawingPixelWidth, image.Width)
+                    Assert.Equal(dialog.DrawingPixelHeight, image.Height)
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PrintHtmlBlanksAnswersUnlessShowAnswersIsOn()
+        Const answerPage As String = "<p>Q1 <span class=""qp-question-bank-true-false-correct-mark"">SECRET-ANSWER</span></p>"
+        Using designer = NewDesigner()
+            PostEditorChanged(designer, 0, answerPage)
+            Dim studentCopy = designer.BuildQuestionPaperPrintPreviewHtml()
+            Assert.Contains("qp-question-bank-true-false-correct-mark", studentCopy)
+            Assert.DoesNotContain("SECRET-ANSWER", studentCopy)
+
+            CallMember(designer, "ApplyQuestionPaperAnswerWatermarkSettings", New QuestionPaperAnswerWatermarkSettings With {.ShowAnswersWhenPrinting = True})
+            Assert.Contains("SECRET-ANSWER", designer.BuildQuestionPaperPrintPreviewHtml())
+        End Using
+    End Sub
+
+End Class
