@@ -65,6 +65,7 @@ Partial Class FormExamSheetVersionsManager
     Private ReadOnly ButtonUpdateVersion As New Button()
     Private ReadOnly ButtonArchiveVersion As New Button()
     Private ReadOnly ButtonClear As New Button()
+    Private ReadOnly ButtonTemplates As New Button()
     Private ReadOnly ButtonClose As New Button()
 
     Private ReadOnly DataGridViewVersions As New DataGridView()

@@ -318,6 +318,7 @@ Public Class FormExamSheetVersionsManager
         ConfigureCommandButton(ButtonUpdateVersion, "ButtonUpdateVersion", "Update", 120)
         ConfigureCommandButton(ButtonArchiveVersion, "ButtonArchiveVersion", "Archive", 130)
         ConfigureCommandButton(ButtonClear, "ButtonClear", "Clear", 120)
+        ConfigureCommandButton(ButtonTemplates, "ButtonTemplates", "Templates...", 130)
         ConfigureCommandButton(ButtonClose, "ButtonClose", "Close", 120)
 
         ButtonAddVersion.BackColor = Color.Honeydew
@@ -328,6 +329,7 @@ Public Class FormExamSheetVersionsManager
         FlowLayoutPanelCommands.Controls.Add(ButtonUpdateVersion)
         FlowLayoutPanelCommands.Controls.Add(ButtonArchiveVersion)
         FlowLayoutPanelCommands.Controls.Add(ButtonClear)
+        FlowLayoutPanelCommands.Controls.Add(ButtonTemplates)
         FlowLayoutPanelCommands.Controls.Add(ButtonClose)
         TableLayoutPanelMain.Controls.Add(FlowLayoutPanelCommands, 0, 3)
     End Sub
@@ -474,6 +476,7 @@ Public Class FormExamSheetVersionsManager
         AddHandler ButtonUpdateVersion.Click, AddressOf ButtonUpdateVersion_Click
         AddHandler ButtonArchiveVersion.Click, AddressOf ButtonArchiveVersion_Click
         AddHandler ButtonClear.Click, AddressOf ButtonClear_Click
+        AddHandler ButtonTemplates.Click, AddressOf ButtonTemplates_Click
         AddHandler ButtonClose.Click, AddressOf ButtonClose_Click
         AddHandler DataGridViewVersions.SelectionChanged, AddressOf DataGridViewVersions_SelectionChanged
         AddHandler DataGridViewVersions.CellDoubleClick, AddressOf DataGridViewVersions_CellDoubleClick
@@ -738,6 +741,18 @@ Public Class FormExamSheetVersionsManager
                                   e As EventArgs)
         ResetEditor()
         SetStatusMessage("Editor cleared. New-version mode is active.")
+    End Sub
+
+    ''' <summary>
+    ''' Versions are created from active answer-sheet templates, so their manager opens from here and
+    ''' the template list is reloaded when it closes.
+    ''' </summary>
+    Private Sub ButtonTemplates_Click(sender As Object,
+                                      e As EventArgs)
+        Using templatesForm As New FormAnswerSheetTemplatesManager()
+            templatesForm.ShowDialog(Me)
+        End Using
+        FormExamSheetVersionsManager_Load(Me, EventArgs.Empty)
     End Sub
 
     Private Sub ButtonClose_Click(sender As Object,

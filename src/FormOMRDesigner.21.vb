@@ -392,14 +392,16 @@ Partial Public Class FormOMRDesigner
             .BackColor = OMRLIST_ColorPropertiesBackground,
             .ViewBackColor = OMRLIST_ColorPropertiesBackground,
             .ViewForeColor = OMRLIST_ColorBodyText,
-            .ViewBorderColor = OMRLIST_ColorSplitter,
             .CategoryForeColor = OMRLIST_ColorBodyText,
-            .CategorySplitterColor = OMRLIST_ColorSplitter,
-            .SelectedItemWithFocusBackColor = OMRLIST_ColorSelectedLayerFill,
-            .SelectedItemWithFocusForeColor = OMRLIST_ColorBodyText,
             .LineColor = Color.FromArgb(BlenderSidePanelLogicalWidth, BlenderSidePanelLogicalWidth, BlenderSidePanelLogicalWidth),
             .Visible = False
         }
+        ' These four colours came with .NET Framework 4.7.1 and Mono's PropertyGrid has none of them, so
+        ' they are set through reflection where the running framework has them.
+        For Each colorSetting As (Name As String, Value As Color) In {("ViewBorderColor", OMRLIST_ColorSplitter), ("CategorySplitterColor", OMRLIST_ColorSplitter),
+                                  ("SelectedItemWithFocusBackColor", OMRLIST_ColorSelectedLayerFill), ("SelectedItemWithFocusForeColor", OMRLIST_ColorBodyText)}
+            GetType(PropertyGrid).GetProperty(colorSetting.Name)?.SetValue(OMRLIST_PropertyGrid, colorSetting.Value)
+        Next
         AddHandler OMRLIST_PropertyGrid.PropertyValueChanged, AddressOf OMRLIST_PropertyGrid_PropertyValueChanged
         ' The stripes are installed when the grid gets a handle and detached when that handle is
         ' destroyed. This way the hook never stays on a view whose handle is gone.

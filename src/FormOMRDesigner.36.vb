@@ -5,7 +5,7 @@ Partial Public Class FormOMRDesigner
 
 #Region " OMR Designer Startup Recovery Window "
 
-    Private ReadOnly RuntimeBlenderViewportButtons As List(Of OMRBlenderViewportFloatingButton)
+    Private ReadOnly RuntimeBlenderViewportButtons As New List(Of OMRBlenderViewportFloatingButton)
     Private WorkspaceFullscreenExpandImage As Image
     Private WorkspaceFullscreenRestoreImage As Image
     Private FloatingButtonToolTip As System.Windows.Forms.ToolTip

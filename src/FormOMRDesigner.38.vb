@@ -17,7 +17,7 @@ Partial Public Class FormOMRDesigner
     Inherits System.Windows.Forms.Form
 
 #Region "Fields - OMRSheetDesigner"
-    Private ReadOnly _omrMoveCursorDataUriByFileName As Dictionary(Of String, String)
+    Private ReadOnly _omrMoveCursorDataUriByFileName As New Dictionary(Of String, String)
     Private _omrBubbleSelectionCount As Integer
     Private _omrSelectedBubbleOwnerId As String
     Private _omrRulerMode As Integer

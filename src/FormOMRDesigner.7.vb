@@ -17,11 +17,11 @@ Partial Public Class FormOMRDesigner
     ' Tracks the selected synthetic page/folder tag.
     Private OMRHIER_SelectedHierarchyTag As String
     ' Stores folder IDs collapsed in the hierarchy tab.
-    Private ReadOnly OMRHIER_CollapsedFolderIds As HashSet(Of String)
+    Private ReadOnly OMRHIER_CollapsedFolderIds As New HashSet(Of String)
     ' Supports the leading badge for children of Empty Objects.
     Private OMRHIER_ImageChildBadge As Image
     ' Maps object IDs to parent Empty Object names.
-    Private ReadOnly OMRHIER_EmptyParentNameByObjectId As Dictionary(Of String, String)
+    Private ReadOnly OMRHIER_EmptyParentNameByObjectId As New Dictionary(Of String, String)
     ' Bypasses the base property grid while the hierarchy owns its own adapters.
     Private OMRHIER_SuppressNextBasePropertyGridChange As Boolean
     ' Tracks whether a single deferred commit is already queued.
@@ -39,7 +39,7 @@ Partial Public Class FormOMRDesigner
     Private Const OMRLIST_StateLocked As String = "locked"
     Private Const OMRLIST_TypeShape As String = "shape"
     Private OMRLIST_IsSynchronizingSelection As Boolean
-    Private ReadOnly OMRLIST_MultiSelectionSecondaryObjectIds As HashSet(Of String)
+    Private ReadOnly OMRLIST_MultiSelectionSecondaryObjectIds As New HashSet(Of String)
     Private OMRLIST_MultiSelectionAnchorIndex As Integer
     Private OMRLIST_MultiSelectionCursorIndex As Integer
 

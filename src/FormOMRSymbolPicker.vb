@@ -4,8 +4,8 @@ Imports System.Runtime.InteropServices
 Partial Public NotInheritable Class FormOMRSymbolPicker
     Inherits Form
 
-    <DllImport("user32.dll", CharSet:=CharSet.Unicode)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As String) As IntPtr
+    <DllImport("user32.dll")>
+    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
     End Function
 
     Private Shared Function TR(ByVal key As String, ByVal englishFallback As String) As String
@@ -121,7 +121,10 @@ Partial Public NotInheritable Class FormOMRSymbolPicker
         }
         _search.Dock = DockStyle.Fill
         _search.Margin = New Padding(9, 12, 9, 12)
-        SendMessage(_search.Handle, &H1501, New IntPtr(1), TR("SearchPlaceholder", "Search a symbol or category..."))
+        ' EM_SETCUEBANNER shows the grey hint of the empty box.
+        Dim hintPointer As IntPtr = Marshal.StringToHGlobalUni(TR("SearchPlaceholder", "Search a symbol or category..."))
+        SendMessage(_search.Handle, &H1501, New IntPtr(1), hintPointer)
+        Marshal.FreeHGlobal(hintPointer)
         searchLayout.Controls.Add(instructionLabel, 0, 0)
         searchLayout.Controls.Add(_search, 1, 0)
         rootLayout.Controls.Add(searchLayout, 0, 0)

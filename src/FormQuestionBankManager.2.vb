@@ -94,7 +94,7 @@ Partial Public Class FormQuestionBankManager
     Private ReadOnly _savedItems As New List(Of OMRReusableQuestionItemStore.SavedItem)()
 
     Private WithEvents ButtonQuestionSymbols As New Button()
-    Private WithEvents ButtonSubjectsManager As New Button(), ButtonExamQuestionBlocks As New Button()
+    Private WithEvents ButtonSubjectsManager As New Button(), ButtonExamQuestionBlocks As New Button(), ButtonExamSheetVersions As New Button()
 
     ''' <summary>
     ''' The symbol button takes focus when clicked, so the last text box or grid cell and its caret
@@ -332,8 +332,9 @@ Partial Public Class FormQuestionBankManager
         ConfigureToolbarButton(ButtonRefresh, QbText("ButtonRefresh", "Refresh"), 90)
         ConfigureToolbarButton(ButtonSubjectsManager, QbText("ButtonSubjectsManager", "Subjects"), 90)
         ConfigureToolbarButton(ButtonExamQuestionBlocks, QbText("ButtonExamQuestionBlocks", "Exam Blocks"), 105)
+        ConfigureToolbarButton(ButtonExamSheetVersions, QbText("ButtonExamSheetVersions", "Sheet Versions"), 115)
         ConfigureToolbarButton(ButtonCloseWindow, QbText("ButtonCloseWindow", "Close"), 90)
-        toolbar.Controls.AddRange(New Control() {ButtonNewQuestion, ButtonQuestionSymbols, ButtonSaveQuestion, ButtonDeleteQuestion, ButtonDeleteAllQuestions, ButtonRefresh, ButtonSubjectsManager, ButtonExamQuestionBlocks, ButtonCloseWindow})
+        toolbar.Controls.AddRange(New Control() {ButtonNewQuestion, ButtonQuestionSymbols, ButtonSaveQuestion, ButtonDeleteQuestion, ButtonDeleteAllQuestions, ButtonRefresh, ButtonSubjectsManager, ButtonExamQuestionBlocks, ButtonExamSheetVersions, ButtonCloseWindow})
         MyBase.Controls.Add(toolbar)
         AddHandler ButtonNewQuestion.Click, AddressOf ButtonNewQuestion_Click
         AddHandler ButtonQuestionSymbols.Click, AddressOf ButtonQuestionSymbols_Click
@@ -344,6 +345,11 @@ Partial Public Class FormQuestionBankManager
         AddHandler ButtonCloseWindow.Click, AddressOf ButtonCloseWindow_Click
         AddHandler ButtonSubjectsManager.Click, AddressOf ButtonSubjectsManager_Click
         AddHandler ButtonExamQuestionBlocks.Click, AddressOf ButtonExamQuestionBlocks_Click
+        AddHandler ButtonExamSheetVersions.Click, Sub()
+                                                      Using versionsForm As New FormExamSheetVersionsManager()
+                                                          versionsForm.ShowDialog(Me)
+                                                      End Using
+                                                  End Sub
     End Sub
 
     Private Shared Sub ConfigureToolbarButton(button As Button, caption As String, width As Integer)

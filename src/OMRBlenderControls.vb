@@ -451,7 +451,7 @@ Friend Class OMRBlenderSideTabControl
         End If
 
         ' Stroke scales with DPI: 1.35 at 96 dpi and about 2.03 at 144 dpi, never below 1.2.
-        Using pen As New Pen(chevronColor, Math.Max(1.2F, DeviceDpi / 96.0F * 1.35F))
+        Using pen As New Pen(chevronColor, Math.Max(1.2F, DeviceDpiOf(Me) / 96.0F * 1.35F))
             pen.StartCap = LineCap.Round
             pen.EndCap = LineCap.Round
             pen.LineJoin = LineJoin.Round

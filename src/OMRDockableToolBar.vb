@@ -1000,9 +1000,9 @@ Partial Public NotInheritable Class OMRDockableToolBar
         Dim dpiValue As Integer = 96
 
         If _hostForm IsNot Nothing AndAlso Not _hostForm.IsDisposed Then
-            dpiValue = _hostForm.DeviceDpi
+            dpiValue = DeviceDpiOf(_hostForm)
         ElseIf IsHandleCreated Then
-            dpiValue = DeviceDpi
+            dpiValue = DeviceDpiOf(Me)
         End If
 
         Return Math.Max(1, CInt(Math.Round(logicalValue * (dpiValue / 96.0R), MidpointRounding.AwayFromZero)))

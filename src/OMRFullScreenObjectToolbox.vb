@@ -854,7 +854,7 @@ Friend NotInheritable Class OMRFullScreenObjectToolbox
     ''' even value 2.
     ''' </summary>
     Private Function ScaleLogical(logicalValue As Integer) As Integer
-        Dim scale As Integer = Math.Max(96, DeviceDpi)
+        Dim scale As Integer = Math.Max(96, DeviceDpiOf(Me))
         Return Math.Max(1, CInt(logicalValue * scale / 96.0))
     End Function
 

@@ -301,7 +301,7 @@ Friend NotInheritable Class OMRInspectorFloatingToolWindow
     Private Function ScaleLogical(value As Integer) As Integer
         ' DPI below 96 counts as 96, so sizes never shrink. At 120 DPI, 11 becomes 13.75 and
         ' rounds to 14.
-        Dim effectiveDpi As Integer = Math.Max(96, DeviceDpi)
+        Dim effectiveDpi As Integer = Math.Max(96, DeviceDpiOf(Me))
         Return Math.Max(1, CInt(Math.Round(value * effectiveDpi / 96.0R)))
     End Function
 

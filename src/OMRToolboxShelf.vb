@@ -1351,7 +1351,7 @@ Friend NotInheritable Class OMRToolboxShelf
     Private Function ScaleLogical(value As Integer) As Integer
         Dim currentDpi =
             Math.Max(96,
-                     DeviceDpi)
+                     DeviceDpiOf(Me))
         Return Math.Max(1,
                         CInt(value *
                              currentDpi /

@@ -149,7 +149,7 @@ Friend NotInheritable Class OMRVectorRenderer
         For questionOffset As Integer = 0 To questionCount - 1
             Dim flowColumn As Integer
             Dim flowRow As Integer
-            ' ColumnFirst fills down a column before moving right. With 10 rows, offset 23 is
+            ' DownThenAcross fills down a column before moving right. With 10 rows, offset 23 is
             ' column 2, row 3. Row-first with 3 columns puts offset 23 at column 2, row 7.
             If block.FlowDirection = OMRQuestionFlowDirection.DownThenAcross Then
                 flowColumn = questionOffset \ rowCount

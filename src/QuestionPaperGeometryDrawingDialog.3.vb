@@ -50,7 +50,7 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
 
     Private Sub GeometryDialog_Shown(sender As Object, e As EventArgs)
         LineToolButton.Size = New Size(40, 30)
-        ' Scaling runs once the form is shown, so DeviceDpi reflects the display the form is on.
+        ' Scaling runs once the form is shown, so the current scale reflects the display the form is on.
         LineIconDisplay = ScaleIconForButton(LineIcon, 24)
         HorizontalIconDisplay = ScaleIconForButton(HorizontalIcon, 24)
         VerticalIconDisplay = ScaleIconForButton(VerticalIcon, 24)
@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
         ' high-DPI screens and never grow. The result is at least 16. For a 24-pixel request: 144
         ' DPI gives 24*96/144 = 16; 192 DPI gives 12, which is raised to 16; 96 DPI or lower keeps
         ' 24.
-        Return Math.Max(16, CInt(physicalPixels * 96.0R / Math.Max(96, DeviceDpi)))
+        Return Math.Max(16, CInt(physicalPixels * 96.0R / Math.Max(96, CInt(CurrentAutoScaleDimensions.Width))))
     End Function ' LogicalPixels
 
     Private Function ScaleIconForButton(source As Image, physicalPixels As Integer) As Image
@@ -498,7 +498,7 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
         actionButton.BackColor = Color.FromArgb(73, 76, 81)
         actionButton.ForeColor = Color.WhiteSmoke
         actionButton.UseVisualStyleBackColor = False
-        ' The icon is scaled by DeviceDpi at the time of the call.
+        ' The icon is scaled by the form's current DPI at the time of the call.
         actionButton.Image = ScaleIconForButton(buttonIcon, 24)
         actionButton.ImageAlign = ContentAlignment.MiddleCenter
         actionButton.FlatAppearance.BorderColor = Color.FromArgb(105, 108, 112)

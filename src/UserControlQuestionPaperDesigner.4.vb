@@ -4,12 +4,6 @@ Imports System.Text.Json
 Partial Public Class UserControlQuestionPaperDesigner
     Inherits UserControl
 
-    ' EM_SETCUEBANNER (&H1501) shows the search box's grey hint text, as TextBox.PlaceholderText
-    ' does on newer .NET.
-    <Runtime.InteropServices.DllImport("user32.dll", CharSet:=Runtime.InteropServices.CharSet.Unicode)>
-    Private Shared Function SendMessage(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As String) As IntPtr
-    End Function
-
     Public Sub ApplyLocalizedToolTips()
         ApplyQuestionPaperToolStripToolTip(TextFrameInspectorFillButton, "ButtonQuestionPaperTextFrameFill", "Fill color")
         ApplyQuestionPaperToolStripToolTip(TextFrameInspectorNoFillButton, "ButtonQuestionPaperTextFrameNoFill", "No Fill / restore fill")
@@ -66,7 +60,6 @@ Partial Public Class UserControlQuestionPaperDesigner
     Public Sub ApplyLocalizedText()
         If LabelPagesTitle IsNot Nothing Then LabelPagesTitle.Text = OMRLanguageBridge.T("QuestionPaper.LabelQuestionPaperPagesTitle", "Question Pages")
         If LabelQuestionBankTitle IsNot Nothing Then LabelQuestionBankTitle.Text = OMRLanguageBridge.T("QuestionPaper.LabelQuestionPaperQuestionBankTitle", "Question Bank")
-        If TextBoxQuestionBankSearch IsNot Nothing Then SendMessage(TextBoxQuestionBankSearch.Handle, &H1501, New IntPtr(1), OMRLanguageBridge.T("QuestionPaper.TextBoxQuestionPaperQuestionBankSearch", "Search questions..."))
 
         ApplyQuestionPaperMenuText(TextFormatInspectorCopyMenuItem, "MenuQuestionPaperTextCopy", "Copy")
         ApplyQuestionPaperMenuText(TextFormatInspectorCutMenuItem, "MenuQuestionPaperTextCut", "Cut")

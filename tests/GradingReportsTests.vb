@@ -213,9 +213,10 @@ Public Class GradingServerTests
 
     Private Shared ReadOnly PhoneNamespace As String = Environment.GetEnvironmentVariable("OMR_PHONE_NETNS")
 
-    Private Shared Function Curl(method As String, url As String, Optional body As String = Nothing, Optional token As String = Nothing) As Tuple(Of Integer, String)
+    Private Shared Function Curl(method As String, url As String, Optional body As String = Nothing, Optional token As String = Nothing, Optional source As String = Nothing) As Tuple(Of Integer, String)
         Dim arguments As String = "netns exec " & PhoneNamespace & " curl -s -m 10 -X " & method & " -w ""\n%{http_code}"""
         If token IsNot Nothing Then arguments &= " -H ""Authorization: Bearer " & token & """"
+        If source IsNot Nothing Then arguments &= " --interface " & source
         If body IsNot Nothing Then
             Dim bodyPath As String = Path.GetTempFileName()
             File.WriteAllText(bodyPath, body)
@@ -242,6 +243,8 @@ Public Class GradingServerTests
             Dim status = Curl("GET", baseUrl & "/api/status")
             Assert.Equal(200, status.Item1)
             Assert.Contains("""pairingRequired"":true", status.Item2)
+            ' The phone's second address lies outside the server's subnet.
+            Assert.Equal(403, Curl("GET", baseUrl & "/api/status", source:="192.168.78.2").Item1)
 
             Dim wrongPin As String = If(server.CurrentPin = "000000", "111111", "000000")
             Assert.Equal(401, Curl("POST", baseUrl & "/api/pair", "{""pin"":""" & wrongPin & """,""deviceName"":""Phone"",""deviceId"":""p1""}").Item1)

@@ -33,6 +33,18 @@ Public Class MainWindowPanelsTests
         End While
     End Sub
 
+    ''' <summary>Closes the diagnostic boxes the window raises for icon files this checkout does not ship.</summary>
+    Private Shared Function DismissMessageBoxes() As Timer
+        Dim timer As New Timer() With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                       box.DialogResult = DialogResult.OK
+                                   Next
+                               End Sub
+        timer.Start()
+        Return timer
+    End Function
+
     Private Shared Function KeyMessage(msg As Integer, key As Keys) As Message
         Return Message.Create(IntPtr.Zero, msg, New IntPtr(CInt(key)), IntPtr.Zero)
     End Function
@@ -89,7 +101,7 @@ Public Class MainWindowPanelsTests
 
     <Fact>
     Public Sub NativeMenu_InstallsWhereUser32HasMenus_AndRoutesItsCommands()
-        Using form As New FormOMRDesigner()
+        Using DismissMessageBoxes(), form As New FormOMRDesigner()
             Dim handle As IntPtr = form.Handle
             ' Mono's Windows Forms has no user32 menu functions: installing must not throw, and
             ' the menu counts as installed only when a root menu was created.
@@ -135,7 +147,7 @@ Public Class MainWindowPanelsTests
     <Fact>
     Public Sub MainWindow_WhenShown_CreatesAndJoinsItsPanels()
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
-        Using form As New FormOMRDesigner()
+        Using DismissMessageBoxes(), form As New FormOMRDesigner()
             form.Show()
             PumpUntil(Function() GetField(form, "RuntimeBlenderSidePanel") IsNot Nothing AndAlso GetField(form, "OMRHintsTimer") IsNot Nothing)
 

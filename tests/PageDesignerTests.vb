@@ -186,6 +186,19 @@ Public Class PageDesignerTests
         Assert.False(_designer.Redo())
     End Sub
 
+    ' J33: a double page border draws two lines; undo takes it away again.
+    <Fact>
+    Public Sub AnswerSheetPageBorderDrawsItsLinesAndUndoes()
+        Dim settings As QuestionPaperPageBorderSettings = _designer.GetAnswerSheetPageBorderSettings()
+        settings.Style = QuestionPaperPageBorderStyle.DoubleLine
+        _designer.ApplyAnswerSheetPageBorderSettings(settings)
+        Assert.Equal(2, CountOf(PageHtml(), "data-answer-sheet-page-border=""true"""))
+
+        Assert.True(_designer.Undo())
+        Assert.Equal(QuestionPaperPageBorderStyle.None, Layout.Page.PageBorderStyle)
+        Assert.Equal(0, CountOf(PageHtml(), "data-answer-sheet-page-border=""true"""))
+    End Sub
+
     <Fact>
     Public Sub NewDesignerStartsAtTheDefaultZoomWithEmptyHistory()
         Assert.Equal(100, _designer.ZoomPercent)
@@ -220,16 +233,27 @@ Public Class PageDesignerTests
         Assert.Single(requested)
     End Sub
 
+    ' J23 edit: the layers list asks for the grid's preset, the preset designer changes it, the grid follows.
     <Fact>
-    Public Sub BubbleGridEditRequestFromLayersCarriesTheGridPreset()
+    Public Sub BubbleGridEditedThroughThePresetDesignerChangesTheGrid()
         Post("{""type"":""runtimeDesignerBubbleGrid"",""eventName"":""create"",""x"":60,""y"":200}")
         Dim grid As OMRBubbleGridLayoutItem = Layout.BubbleGrids.Single()
         Dim snapshot As OMRBubbleGridPreset = Nothing
         AddHandler _designer.RuntimeDesignerBubbleGridEditRequested, Sub(sender, e) snapshot = e.PresetSnapshot
-
         _designer.RequestBubbleGridDesignerEditFromLayers(grid.Id)
-        Assert.NotNull(snapshot)
         Assert.Equal(grid.ColumnCount, snapshot.ColumnCount)
+
+        Dim edited As OMRBubbleGridPreset
+        Using form As New FormBubbleGridPresetDesigner(snapshot)
+            DirectCast(GetType(FormBubbleGridPresetDesigner).GetField("NumericColumns", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form), NumericUpDown).Value = grid.ColumnCount + 1
+            Click(form, "DrawOnPage_Click")
+            edited = form.RequestedPreset
+        End Using
+        Dim columnsBefore As Integer = grid.ColumnCount
+        Assert.True(_designer.ApplyBubbleGridDesignerEdits(grid.Id, edited))
+        Dim after As OMRBubbleGridLayoutItem = Layout.BubbleGrids.Single()
+        Assert.Equal(columnsBefore + 1, after.ColumnCount)
+        Assert.Equal(after.RowCount * after.ColumnCount, CountOf(PageHtml(), "data-runtime-object=""bubble"" "))
     End Sub
 
     ' The editor's physical Left/Right choice maps to Start/End by direction, and reopening keeps it.

@@ -126,7 +126,11 @@ Public Class QuestionBankTests
     Public Sub ReusableItemSavedListedAndInsertedAsAPart()
         Dim statement As String = "Water boils at 100 C " & Guid.NewGuid().ToString("N")
         Using form As New FormQuestionBankManager()
-            form.Show()
+            Dim seenAtLoad As New List(Of String)()
+            Using AnswerMessageBoxes(DialogResult.OK, seenAtLoad)
+                form.Show()
+            End Using
+            Assert.Empty(seenAtLoad)
             SelectType(form, "TrueFalse")
             Dim subjectUid = CStr(CallPrivate(form, "GetSelectedSubjectUid", Member(form, "ComboBoxSubject")))
             ' A saved question's parts enter the item bank after its save.
@@ -151,11 +155,19 @@ Public Class QuestionBankTests
         IO.File.WriteAllText(file, "{""schemaVersion"":1,""dataType"":""multiple_choice"",""questions"":[" &
             "{""text"":""2+2?"",""options"":[{""code"":""A"",""text"":""3""},{""code"":""B"",""text"":""4""}],""correctAnswer"":""B""}," &
             "{""text"":""3+3?"",""options"":[{""code"":""A"",""text"":""6""},{""code"":""B"",""text"":""7""}],""correctAnswer"":""A""}]}")
-        Dim payload = AiJsonParser.Parse(IO.File.ReadAllBytes(file), AiImportKind.MultipleChoice)
-        Assert.Equal(2, payload.StructuredQuestions.Count)
-        payload.StructuredQuestions(0).QuestionText = "Edited " & unique
-
-        Dim reviewed = FormAIImportWizard.ReviewedJson(payload)
+        Dim reviewed As String
+        Using wizard As New FormAIImportWizard()
+            DirectCast(Member(wizard, "cboType"), ComboBox).SelectedIndex = CInt(AiImportKind.MultipleChoice)
+            CallPrivate(wizard, "LoadJsonText", IO.File.ReadAllText(file))
+            Dim rows = DirectCast(Member(wizard, "lstPreview"), ListView).Items
+            Assert.Equal(2, rows.Count)
+            ' The row editor parses the edited record and puts it in the row's Tag.
+            Using edited = JsonDocument.Parse("{""text"":""Edited " & unique & """,""options"":[{""code"":""A"",""text"":""3""},{""code"":""B"",""text"":""4""}],""correctAnswer"":""B""}")
+                rows(0).Tag = FormAIImportWizard.ParseStructuredQuestion(edited.RootElement, AiImportKind.MultipleChoice)
+            End Using
+            CallPrivate(wizard, "ValidateRows")
+            reviewed = FormAIImportWizard.ReviewedJson(DirectCast(CallPrivate(wizard, "ReviewedPayload"), AiImportPayload))
+        End Using
         IO.File.WriteAllText(file, reviewed)
 
         ' OMRQuestionJsonImporter reads the saved file; its candidates enter the item bank through
@@ -221,7 +233,7 @@ Public Class QuestionBankTests
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() AiJsonParser.Parse(New Byte(AiPromptTemplateService.MaxJsonBytes) {}, AiImportKind.TrueFalse))
         Dim wrongKind = Assert.Throws(Of FormatException)(Function() AiJsonParser.Parse("{""schemaVersion"":1,""dataType"":""true_false"",""questions"":[]}", AiImportKind.MultipleChoice))
         Assert.Equal("JSON dataType is 'true_false'. The selected type requires 'multiple_choice'.", wrongKind.Message)
-        Assert.Equal(AiImportKind.Students, AiJsonParser.Parse("{""schemaVersion"":1,""dataType"":""students"",""students"":[{""name"":""Ali""}]}", AiImportKind.Students).Kind)
+        Assert.Equal(AiImportKind.Students, AiJsonParser.Parse("{""schemaVersion"":1,""dataType"":""students"",""school"":"""",""grade"":"""",""classSection"":"""",""students"":[{""name"":""Ali""}]}", AiImportKind.Students).Kind)
     End Sub
 
     <Fact>

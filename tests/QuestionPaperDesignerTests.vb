@@ -51,11 +51,16 @@ Public Class QuestionPaperDesignerTests
             Assert.Equal(2, ExportedPageCount(designer.ExportDocumentJson()))
             Assert.Equal(New Integer() {1, 2}, designer.DocumentModel.Pages.Select(Function(p) p.PageNumber).ToArray())
 
+            ' Undo and redo step the page list back and forth.
+            Assert.True(designer.Undo())
+            Assert.Equal(3, ExportedPageCount(designer.ExportDocumentJson()))
+            Assert.True(designer.Redo())
+            Assert.Equal(2, designer.DocumentModel.Pages.Count)
+
             ' The last page is never deleted.
             designer.DeleteCurrentPage()
             designer.DeleteCurrentPage()
             Assert.Equal(1, designer.DocumentModel.Pages.Count)
-            Assert.True(designer.CanUndo)
         End Using
     End Sub
 
@@ -69,7 +74,7 @@ Public Class QuestionPaperDesignerTests
         }
         For number = 1 To 3
             data.Options.Add(New QuestionBankRepository.QuestionOptionData With {.OptionNumber = number, .OptionCode = ChrW(64 + number), .OptionText = "Country " & number})
-            data.Parts.Add(New QuestionBankRepository.QuestionPartData With {.PartNumber = number, .PartText = "Capital " & number, .CorrectOptionNumbers = New List(Of Integer) From {number}})
+            data.Parts.Add(New QuestionBankRepository.QuestionPartData With {.PartNumber = number, .PartText = "Capital " & number, .ScoreValue = 1D, .CorrectOptionNumbers = New List(Of Integer) From {number}})
         Next
         Dim stored = QuestionBankRepository.LoadQuestion(QuestionBankRepository.SaveQuestion(data))
         Dim html = QuestionPaperQuestionBankHtmlRenderer.BuildHtml(stored, True, False, "", "", True)
@@ -160,6 +165,19 @@ Public Class QuestionPaperDesignerTests
                 End Using
             End Using
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub CustomNumberingCharactersAreSavedAndSplitIntoMarkers()
+        Dim designerType = GetType(UserControlQuestionPaperDesigner)
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
+        CallMember(designerType, "SaveCustomNumberingCharacters", "أ، ب، ج")
+        Dim saved = CStr(CallMember(designerType, "LoadSavedCustomNumberingCharacters"))
+        Assert.Equal("أ، ب، ج", saved)
+        Assert.Equal(New String() {"أ", "ب", "ج"}, DirectCast(CallMember(designerType, "ParseCustomNumberingMarkers", saved), List(Of String)).ToArray())
+        ' Without separators every character is one marker; blank text gives none.
+        Assert.Equal(New String() {"A", "B", "C"}, DirectCast(CallMember(designerType, "ParseCustomNumberingMarkers", "ABC"), List(Of String)).ToArray())
+        Assert.Empty(DirectCast(CallMember(designerType, "ParseCustomNumberingMarkers", "   "), List(Of String)))
     End Sub
 
     <Fact>

@@ -80,7 +80,7 @@ CREATE TABLE QuestionParts (
     Question_ID INTEGER NOT NULL REFERENCES Questions(Question_ID) ON DELETE CASCADE,
     Part_Number INTEGER NOT NULL,
     Part_Text TEXT,
-    Score_Value REAL NOT NULL DEFAULT 1,
+    Score_Value REAL,
     Correct_Text TEXT,
     Is_Active INTEGER NOT NULL DEFAULT 1,
     Created_At TEXT NOT NULL DEFAULT CURRENT_TIMESTAMP,
