@@ -101,7 +101,7 @@ Public Class MainWindowPanelsTests
 
     <Fact>
     Public Sub NativeMenu_InstallsWhereUser32HasMenus_AndRoutesItsCommands()
-        Using DismissMessageBoxes(), form As New FormOMRDesigner()
+        Using boxCloser As Timer = DismissMessageBoxes(), form As New FormOMRDesigner()
             Dim handle As IntPtr = form.Handle
             ' Mono's Windows Forms has no user32 menu functions: installing must not throw, and
             ' the menu counts as installed only when a root menu was created.
@@ -147,7 +147,7 @@ Public Class MainWindowPanelsTests
     <Fact>
     Public Sub MainWindow_WhenShown_CreatesAndJoinsItsPanels()
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
-        Using DismissMessageBoxes(), form As New FormOMRDesigner()
+        Using boxCloser As Timer = DismissMessageBoxes(), form As New FormOMRDesigner()
             form.Show()
             PumpUntil(Function() GetField(form, "RuntimeBlenderSidePanel") IsNot Nothing AndAlso GetField(form, "OMRHintsTimer") IsNot Nothing)
 
