@@ -749,9 +749,9 @@ Partial Public Class FormOMRDesigner
             OMRNM_MessageWindow = Nothing
         End If
 
-        ' The window menu is detached only while a handle exists. The install flags are reset
-        ' either way.
-        If IsHandleCreated Then
+        ' The window menu is detached only while a handle exists and a menu was installed. The
+        ' install flags are reset either way.
+        If IsHandleCreated AndAlso OMRNM_MenuInstalled Then
             OMRNM_SetMenu(Handle, IntPtr.Zero)
             OMRNM_MenuAttached = False
             OMRNM_DrawMenuBar(Handle)

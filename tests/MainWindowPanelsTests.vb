@@ -22,7 +22,7 @@ Public Class MainWindowPanelsTests
     End Sub
 
     Private Shared Function IsFullScreen(form As FormOMRDesigner) As Boolean
-        Return CBool(GetType(FormOMRDesigner).GetProperty("IsWorkspaceFullScreen", Flags).GetValue(form))
+        Return CBool(GetField(form, "IsWorkspaceFullScreen"))
     End Function
 
     Private Shared Sub PumpUntil(condition As Func(Of Boolean), Optional timeoutMs As Integer = 8000)
