@@ -91,8 +91,8 @@ Partial Public Class FormQuestionBankManager
             TextBoxPeriodName.Clear()
             DataGridViewAllowedPeriods.Rows.Clear()
             TextBoxNotes.Clear()
-            DataGridViewOptions.Rows.Clear()
-            DataGridViewParts.Rows.Clear()
+            ClearGridRows(DataGridViewOptions)
+            ClearGridRows(DataGridViewParts)
             ' ApplyEditorDefaults runs before seeding. The seeded part then takes its score from
             ' NumericDefaultScore as it stands at that point.
             ApplyEditorDefaults()
@@ -140,7 +140,7 @@ Partial Public Class FormQuestionBankManager
             SetPickerDate(DateTimeValidUntil, question.ValidUntil)
             TextBoxNotes.Text = question.Notes
 
-            DataGridViewOptions.Rows.Clear()
+            ClearGridRows(DataGridViewOptions)
             ' True/False options are always rebuilt as the fixed pair 1/T and 2/F, whatever rows
             ' were stored. CollectEditorData accepts only this pair.
             If question.QuestionTypeCode = "TrueFalse" Then
@@ -153,7 +153,7 @@ Partial Public Class FormQuestionBankManager
             End If
             RefreshCorrectAnswerChoices()
 
-            DataGridViewParts.Rows.Clear()
+            ClearGridRows(DataGridViewParts)
             For Each partItem In question.Parts
                 Dim resolvedCorrectValue = partItem.CorrectAnswerCode
                 ' Stored option numbers take priority over the stored answer code. The code is

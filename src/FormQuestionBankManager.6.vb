@@ -172,8 +172,8 @@ Partial Public Class FormQuestionBankManager
         _loadingEditor = True
 
         Try
-            DataGridViewOptions.Rows.Clear()
-            DataGridViewParts.Rows.Clear()
+            ClearGridRows(DataGridViewOptions)
+            ClearGridRows(DataGridViewParts)
 
             ApplyQuestionTypeLayout()
             SeedDefaultsForSelectedType()
@@ -561,6 +561,17 @@ Partial Public Class FormQuestionBankManager
     ''' Does nothing when there is no current row or the current row is the empty new-row
     ''' placeholder.
     ''' </summary>
+    ''' <summary>
+    ''' Leaves the current cell before clearing. Under Mono the grid otherwise moves its current
+    ''' cell onto the placeholder new row during Clear and keeps a cell that no longer belongs to
+    ''' the grid, so the next Clear throws.
+    ''' </summary>
+    Private Shared Sub ClearGridRows(grid As DataGridView)
+        grid.CancelEdit()
+        grid.CurrentCell = Nothing
+        grid.Rows.Clear()
+    End Sub
+
     Private Shared Sub RemoveCurrentGridRow(grid As DataGridView)
         If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.IsNewRow Then
             Return

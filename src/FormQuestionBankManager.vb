@@ -37,7 +37,7 @@ Partial Public Class FormQuestionBankManager
             ' The grid is replaced with the saved options only when every row has blank text and
             ' no part has text, so nothing the user typed is lost.
             If isDefaultOptionGrid AndAlso Not hasPartsContent Then
-                DataGridViewOptions.Rows.Clear()
+                ClearGridRows(DataGridViewOptions)
                 For Each savedOption In item.Options
                     DataGridViewOptions.Rows.Add(savedOption.Number, savedOption.Code, savedOption.Text)
                 Next
@@ -448,6 +448,7 @@ Partial Public Class FormQuestionBankManager
             Next
             If DataGridViewParts.Rows.Count > 0 AndAlso Not DataGridViewParts.Rows(0).IsNewRow AndAlso String.IsNullOrWhiteSpace(CellText(DataGridViewParts.Rows(0), "PartText")) AndAlso
                String.IsNullOrWhiteSpace(CellText(DataGridViewParts.Rows(0), "CorrectAnswerChoice")) Then
+                DataGridViewParts.CurrentCell = Nothing
                 DataGridViewParts.Rows.RemoveAt(0)
                 partNumber = 1
             End If
@@ -645,7 +646,7 @@ Partial Public Class FormQuestionBankManager
         If TextBoxQuestionText.TextLength = 0 AndAlso _editorDefaults.TextByType.TryGetValue(typeCode, savedText) Then TextBoxQuestionText.Text = savedText
         Dim savedOptions As List(Of EditorOptionDefault) = Nothing
         If typeCode = "TrueFalse" OrElse Not _editorDefaults.OptionsByType.TryGetValue(typeCode, savedOptions) OrElse savedOptions.Count = 0 Then Return
-        DataGridViewOptions.Rows.Clear()
+        ClearGridRows(DataGridViewOptions)
         For Each item In savedOptions
             DataGridViewOptions.Rows.Add(item.Number, item.Code, item.Text)
         Next

@@ -33,18 +33,6 @@ Public Class MainWindowPanelsTests
         End While
     End Sub
 
-    ''' <summary>Closes the diagnostic boxes the window raises for icon files this checkout does not ship.</summary>
-    Private Shared Function DismissMessageBoxes() As Timer
-        Dim timer As New Timer() With {.Interval = 50}
-        AddHandler timer.Tick, Sub()
-                                   For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                                       box.DialogResult = DialogResult.OK
-                                   Next
-                               End Sub
-        timer.Start()
-        Return timer
-    End Function
-
     Private Shared Function KeyMessage(msg As Integer, key As Keys) As Message
         Return Message.Create(IntPtr.Zero, msg, New IntPtr(CInt(key)), IntPtr.Zero)
     End Function
@@ -67,6 +55,26 @@ Public Class MainWindowPanelsTests
         Assert.Equal("Header texts", reloadedFolder.Name)
         Assert.Equal(folder.Id, OMRDesignHierarchy.GetObjectParentGroupId(reloaded, text.Id))
         Assert.Contains(text.Id, OMRDesignHierarchy.GetGroupMemberObjectIds(reloaded, folder.Id))
+    End Sub
+
+    <Fact>
+    Public Sub AnswerKeyMarks_SaveToObjectLibrary_OnlyWithRegistrationAndHighlightMarks()
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
+        Dim layout As OMRTemplateLayoutDefinition = OMRPageSurface.CreateBlankLayoutDefinition()
+        Dim mark As New OMRRegistrationMarkLayoutItem()
+        layout.RegistrationMarks.Add(mark)
+        Dim savedPath As String = Nothing
+        Dim savedCount As Integer
+
+        ' The code behind the licence check in SaveSemanticMarkPackage.
+        Assert.False(OMRObjectLibraryService.SaveSelection(layout, {mark.Id}, OMRObjectLibrarySaveFilter.AnswerKeyMarks, "Key", savedPath, savedCount))
+        Assert.Equal(String.Empty, savedPath)
+
+        layout.Shapes.Add(New OMRShapeLayoutItem() With {.Id = "bubblehighlight_1", .WidthMm = 4, .HeightMm = 4})
+        Assert.True(OMRObjectLibraryService.SaveSelection(layout, {mark.Id}, OMRObjectLibrarySaveFilter.AnswerKeyMarks, "Key", savedPath, savedCount))
+        Assert.Equal(2, savedCount)
+        Assert.True(File.Exists(savedPath))
+        Assert.StartsWith(OMRObjectLibraryService.LibraryRootFolder, savedPath)
     End Sub
 
     <Fact>
@@ -101,7 +109,7 @@ Public Class MainWindowPanelsTests
 
     <Fact>
     Public Sub NativeMenu_InstallsWhereUser32HasMenus_AndRoutesItsCommands()
-        Using boxCloser As Timer = DismissMessageBoxes(), form As New FormOMRDesigner()
+        Using form As New FormOMRDesigner()
             Dim handle As IntPtr = form.Handle
             ' Mono's Windows Forms has no user32 menu functions: installing must not throw, and
             ' the menu counts as installed only when a root menu was created.
@@ -147,9 +155,10 @@ Public Class MainWindowPanelsTests
     <Fact>
     Public Sub MainWindow_WhenShown_CreatesAndJoinsItsPanels()
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
-        Using boxCloser As Timer = DismissMessageBoxes(), form As New FormOMRDesigner()
+        Using form As New FormOMRDesigner()
             form.Show()
-            PumpUntil(Function() GetField(form, "RuntimeBlenderSidePanel") IsNot Nothing AndAlso GetField(form, "OMRHintsTimer") IsNot Nothing)
+            PumpUntil(Function() GetField(form, "RuntimeBlenderSidePanel") IsNot Nothing AndAlso GetField(form, "OMRHintsTimer") IsNot Nothing AndAlso
+                                 GetField(form, "RuntimeMeasurementGuidesControl") IsNot Nothing AndAlso GetField(form, "_omrObjectSnapButton") IsNot Nothing)
 
             ' Blender side panel and its tab, opened and closed from the tab.
             Assert.NotNull(GetField(form, "RuntimeBlenderSideTab"))
@@ -165,6 +174,11 @@ Public Class MainWindowPanelsTests
             Assert.NotEmpty(form.Controls.Find("ButtonLayersNewFolder", True))
             Assert.Same(form.Button3, GetField(form, "BubbleHighlighterButtonControl"))
             Assert.NotEmpty(form.Controls.Find("ButtonObjectMultiSelect", True))
+            Assert.NotEmpty(form.Controls.Find("LabelPageInheritanceStatus", True))
+            ' Measurement guides sit in the side panel; the object snap button in the dockable toolbar.
+            Dim guides = DirectCast(GetField(form, "RuntimeMeasurementGuidesControl"), Control)
+            Assert.Same(GetField(form, "RuntimeBlenderSidePanel"), guides.Parent)
+            Assert.NotNull(DirectCast(GetField(form, "_omrObjectSnapButton"), Control).Parent)
             Assert.NotNull(form.Icon)
             form.Close()
         End Using

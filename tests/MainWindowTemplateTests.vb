@@ -30,6 +30,20 @@ Public Class MainWindowTemplateTests
         Return layout
     End Function
 
+    ''' <summary>
+    ''' Acts on the next modal dialog of type T once its message loop runs.
+    ''' </summary>
+    Private Shared Sub WhenDialogOpens(Of T As Form)(act As Action(Of T))
+        Dim timer As New Timer() With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                                   If dialog Is Nothing Then Return
+                                   timer.Stop()
+                                   act(dialog)
+                               End Sub
+        timer.Start()
+    End Sub
+
     Private Shared Function TempFile(extension As String) As String
         Return Path.Combine(Path.GetTempPath(), "omr-h3-" & Guid.NewGuid().ToString("N") & extension)
     End Function
@@ -44,17 +58,42 @@ Public Class MainWindowTemplateTests
             surface.LoadLayout(LayoutWithBubbleGrid())
             Dim savedPaper As String = paper.ExportDocumentJson()
             Dim savedLayout As String = surface.ExportLayoutToJson()
-            Dim templatePath As String = TempFile(OMRTemplateStorage.TemplateFileExtension)
+            Dim templatePath As String = OMRTemplateStorage.BuildTemplateFilePath("Round trip " & Guid.NewGuid().ToString("N"))
 
             CallPrivate(form, "OMRTP_WriteTemplateFile", templatePath)
             paper.ResetToNewDocument()
             surface.ClearPage()
-            CallPrivate(form, "OMRTP_OpenTemplateProject", OMRTemplateStorage.LoadTemplate(templatePath), templatePath)
+            WhenDialogOpens(Of FormOpenTemplate)(
+                Sub(gallery)
+                    Dim card As Control = gallery.Controls.Find("PanelTemplateCard", True).First(Function(c) String.Equals(CStr(c.Tag.GetType().GetProperty("FilePath").GetValue(c.Tag)), templatePath))
+                    GetType(FormOpenTemplate).GetMethod("TemplateCard_DoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(gallery, {card, EventArgs.Empty})
+                End Sub)
+            CallPrivate(form, "OMRTP_OpenTemplate_Click", form.ButtonOpenTemplate, EventArgs.Empty)
 
             Assert.Equal(savedPaper, paper.ExportDocumentJson())
             Assert.Equal(savedLayout, surface.ExportLayoutToJson())
             Assert.False(CBool(CallPrivate(form, "OMRTP_IsCurrentTemplateDirty")))
             Assert.Equal("OMR Sheet Designer - Round trip [Question Paper]", form.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveAs_WithoutLeaseIsRefusedAndKeepsTheTemplateName()
+        Using form As New FormOMRDesigner()
+            Dim project As New OMRTemplateProject() With {.TemplateName = "Before"}
+            SetPrivate(form, "_currentTemplateProject", project)
+            Dim newName As String = "After " & Guid.NewGuid().ToString("N")
+            WhenDialogOpens(Of FormSaveAsTemplate)(
+                Sub(dialog)
+                    dialog.Controls.Find("TextBoxTemplateName", True)(0).Text = newName
+                    DirectCast(dialog.Controls.Find("ButtonSaveTemplateName", True)(0), Button).PerformClick()
+                End Sub)
+
+            Dim thrown = Assert.Throws(Of TargetInvocationException)(Sub() CallPrivate(form, "OMRTP_SaveTemplateAs", False))
+
+            Assert.IsType(Of InvalidOperationException)(thrown.InnerException)
+            Assert.Equal("Before", project.TemplateName)
+            Assert.False(File.Exists(OMRTemplateStorage.BuildTemplateFilePath(newName)))
         End Using
     End Sub
 
@@ -69,6 +108,68 @@ Public Class MainWindowTemplateTests
 
             Assert.IsType(Of InvalidDataException)(thrown.InnerException)
             Assert.Same(current, GetType(FormOMRDesigner).GetField("_currentTemplateProject", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NewTemplate_CommitsBlankLayoutAsUnsavedCleanDocument()
+        Using form As New FormOMRDesigner()
+            SetPrivate(form, "_currentTemplateProject", New OMRTemplateProject() With {.TemplateName = "Fresh", .SheetType = OMRTemplateSheetType.HalfA4})
+            form.UserControlomrPageDesigner1.PageSurface.LoadLayout(LayoutWithBubbleGrid())
+
+            CallPrivate(form, "OMRTP_CommitNewTemplateDocument", String.Empty, CallPrivate(form, "OMRTP_CreateBlankTemplateJson", OMRTemplateSheetType.HalfA4))
+            CallPrivate(form, "ApplyActiveTemplateToDesigner")
+            CallPrivate(form, "OMRTP_UpdateWindowTitle")
+
+            Assert.Empty(form.UserControlomrPageDesigner1.PageSurface.CurrentLayout.BubbleGrids)
+            Assert.False(CBool(CallPrivate(form, "OMRTP_IsCurrentTemplateDirty")))
+            Assert.Equal("OMR Sheet Designer - Fresh [Bubble Answer Sheet]", form.Text)
+            form.UserControlomrPageDesigner1.PageSurface.LoadLayout(LayoutWithBubbleGrid())
+            Assert.Equal("OMR Sheet Designer - Fresh [Bubble Answer Sheet *]", form.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WorkspaceButtons_SwitchBetweenQuestionPaperAndAnswerSheet()
+        Using form As New FormOMRDesigner()
+            CallPrivate(form, "ButtonQuestionPaper_Click", form.ButtonQuestionPaper, EventArgs.Empty)
+            Assert.Same(form.TabPageSheetDesigner, form.TabControlWorkspacePages.SelectedTab)
+            CallPrivate(form, "Button4_Click", form.ButtonAnswerSheet, EventArgs.Empty)
+            Assert.Same(form.TabPageAnswerKey, form.TabControlWorkspacePages.SelectedTab)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditButtons_DuplicateAndCopyPasteTheSelectedObject()
+        Using form As New FormOMRDesigner()
+            Dim designer As UserControlOMRPageDesigner = form.UserControlomrPageDesigner1
+            designer.PageSurface.LoadLayout(LayoutWithBubbleGrid())
+            Dim gridId As String = designer.PageSurface.CurrentLayout.BubbleGrids(0).Id
+
+            designer.SelectRuntimeDesignerObject(gridId)
+            CallPrivate(form, "RuntimeButtonDuplicate_Click", form.ButtonDuplicate, EventArgs.Empty)
+            designer.SelectRuntimeDesignerObject(gridId)
+            CallPrivate(form, "RuntimeButtonCopy_Click", form.ButtonCopy, EventArgs.Empty)
+            CallPrivate(form, "RuntimeButtonPaste_Click", form.ButtonPaste, EventArgs.Empty)
+
+            Assert.Equal(3, designer.PageSurface.CurrentLayout.BubbleGrids.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UndoAndRedoButtons_StepTheAnswerSheetHistory()
+        Using form As New FormOMRDesigner()
+            Dim designer As UserControlOMRPageDesigner = form.UserControlomrPageDesigner1
+            designer.PageSurface.LoadLayout(LayoutWithBubbleGrid())
+            designer.ResetUndoRedoHistory()
+            form.TabControlWorkspacePages.SelectedTab = form.TabPageAnswerKey
+            designer.SelectRuntimeDesignerObject(designer.PageSurface.CurrentLayout.BubbleGrids(0).Id)
+            CallPrivate(form, "RuntimeButtonDuplicate_Click", form.ButtonDuplicate, EventArgs.Empty)
+
+            CallPrivate(form, "RuntimeButtonUndo_Click", form.ButtonUndo, EventArgs.Empty)
+            Assert.Single(designer.PageSurface.CurrentLayout.BubbleGrids)
+            CallPrivate(form, "RuntimeButtonRedo_Click", form.ButtonRedo, EventArgs.Empty)
+            Assert.Equal(2, designer.PageSurface.CurrentLayout.BubbleGrids.Count)
         End Using
     End Sub
 
