@@ -578,6 +578,7 @@ Partial Public Class FormQuestionBankManager
             SetStatus(ex.Message)
         End Try
         AddHandler _defaultsSaveTimer.Tick, AddressOf SaveEditorDefaults
+        AddHandler Disposed, Sub() _defaultsSaveTimer.Dispose()
         For Each combo In {ComboBoxSubject, ComboBoxQuestionType, ComboBoxDifficulty, ComboBoxStatus}
             AddHandler combo.SelectedIndexChanged, AddressOf EditorDefaultsChanged
         Next

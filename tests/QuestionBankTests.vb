@@ -77,7 +77,9 @@ Public Class QuestionBankTests
             DirectCast(Member(form, "TextBoxQuestionText"), TextBox).Text = text
             Dim options = DirectCast(Member(form, "DataGridViewOptions"), DataGridView)
             Dim addOption = DirectCast(Member(form, "ButtonAddOption"), Button)
-            addOption.PerformClick() : addOption.PerformClick()
+            While options.Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow) < 2
+                addOption.PerformClick()
+            End While
             options.Rows(0).Cells("OptionCode").Value = "A" : options.Rows(0).Cells("OptionText").Value = "Paris"
             options.Rows(1).Cells("OptionCode").Value = "B" : options.Rows(1).Cells("OptionText").Value = "Rome"
             Dim part = DirectCast(Member(form, "DataGridViewParts"), DataGridView).Rows(0)
