@@ -234,7 +234,7 @@ Partial Public Class FormOMRDesigner
         Dim temporaryPath As String = Path.Combine(directoryPath, Path.GetFileName(fullPath) & ".tmp." & Guid.NewGuid().ToString("N"))
         Try
             OMRTemplateStorage.SaveTemplate(templateProject, temporaryPath)
-            ' With overwrite set to True an existing template is replaced in one step. Readers see
+            ' File.Replace swaps an existing template in one step. Readers see
             ' either the old file or the complete new one.
             If File.Exists(fullPath) Then File.Replace(temporaryPath, fullPath, Nothing) Else File.Move(temporaryPath, fullPath)
         Finally

@@ -381,8 +381,8 @@ Public NotInheritable Class OMRAutoSaveRecoveryService
     End Function
 
     Private Shared Sub WriteTextAtomically(filePath As String, text As String)
-        ' The unique suffix keeps overlapping writes from sharing a temp file. Move with overwrite
-        ' replaces any existing destination.
+        ' The unique suffix keeps overlapping writes from sharing a temp file. Replace (or Move when
+        ' there is none) takes the place of any existing destination.
         Dim tempPath As String = filePath & ".tmp." & Guid.NewGuid().ToString("N")
 
         Try

@@ -578,7 +578,7 @@ Partial Public Class UserControlOMRPageDesigner
         script.AppendLine("        const geometry = currentGeometry(active.visual);")
         script.AppendLine("        if (mode === 'move-pending') {")
         script.AppendLine("            window.__omrRuntimeDesignerOverlapLastClick = active.overlap;")
-        script.AppendLine("            if (active.clickMessage) { post(active.clickMessage); }")
+        script.AppendLine("            if (active.clickMessage) { setSelection(active.clickMessage.objectId, []); post(active.clickMessage); }")
         script.AppendLine("            return;")
         script.AppendLine("        }")
         script.AppendLine("        if (mode === 'move') {")
