@@ -254,6 +254,22 @@ Public Class PageScriptTests
     End Sub
 
     <Fact>
+    Public Sub DraggingABubbleMovesItsGridAndClickingItSelectsIt()
+        Post("{""type"":""runtimeDesignerBubbleGrid"",""eventName"":""create"",""x"":30,""y"":40}")
+        Dim grid As OMRBubbleGridLayoutItem = Layout.BubbleGrids.Single()
+        Dim bubble As OMRBubbleLayoutItem = grid.BubbleItems.First()
+        Dim gridStart As Double() = {grid.LeftMm, grid.TopMm}
+        Dim center As String = bubble.CenterXMm.ToString(Globalization.CultureInfo.InvariantCulture) & "," & bubble.CenterYMm.ToString(Globalization.CultureInfo.InvariantCulture)
+        Dim selected As New List(Of String)()
+        AddHandler _designer.RuntimeDesignerObjectSelected, Sub(s, e) selected.Add(e.ObjectType & " " & e.ObjectId)
+
+        PlayAndDeliver("const c=[" & center & "];drag(c[0],c[1],c[0]+10,c[1]+10);click(c[0]+10,c[1]+10);")
+
+        Assert.Equal({"Bubble Grid " & grid.Id, "Bubble " & bubble.Id}, selected)
+        Assert.Equal({gridStart(0) + 10, gridStart(1) + 10}, {grid.LeftMm, grid.TopMm})
+    End Sub
+
+    <Fact>
     Public Sub PageScriptsDefineEveryFunctionTheHostCalls()
         Dim names As String() = {"setOmrRuntimeDesignerTool", "selectOmrRuntimeDesignerObject", "clearOmrRuntimeDesignerObjectSelection",
             "setOmrRuntimeDesignerObjectSelectionSet", "previewOmrRuntimeDesignerFrameNumericProperty", "previewOmrRuntimeDesignerShapeNumericProperties",

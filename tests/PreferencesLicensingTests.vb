@@ -211,6 +211,28 @@ Public Class PreferencesLicensingTests
     End Sub
 
     <Fact>
+    Public Sub ResetRefusesASeedHoldingRecordsAndLeavesTheDatabaseUntouched()
+        Dim uid = AddStudent()
+        Dim seed = Path.Combine(Application.StartupPath, "Backup", "OMRSheetDesigner.db")
+        Dim original = File.ReadAllBytes(seed)
+        Dim rescueZip = Path.Combine(Path.GetTempPath(), "OMR_BeforeReset_" & Guid.NewGuid().ToString("N") & ".zip")
+        Try
+            Using connection As New SqliteConnection("Data Source=" & seed & ";Pooling=False"), command = connection.CreateCommand()
+                connection.Open()
+                command.CommandText = "INSERT INTO Students (Student_UID, Student_Name) VALUES ('seed-record', 'Old record')"
+                command.ExecuteNonQuery()
+            End Using
+            Dim refused = Assert.Throws(Of TargetInvocationException)(
+                Sub() CallMember(GetType(FormProgramPreferences), "MaintenanceResetWithSafety", New String() {"OMRSheetDesigner.db"}, rescueZip))
+            Assert.IsType(Of InvalidDataException)(refused.InnerException)
+            Assert.False(File.Exists(rescueZip))
+            Assert.Equal(1L, CountStudents(OMRDatabaseManager.WorkingDatabasePath, uid))
+        Finally
+            File.WriteAllBytes(seed, original)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WithoutALeaseThePolicyIsBankOnlyAndBlocksExportAndPrint()
         RemoveLicensingFiles()
         Assert.Equal(OMRLicenseReadOnlyPolicy.AccessMode.BankOnlyAccess, OMRLicenseReadOnlyPolicy.EvaluateCurrent().Mode)
