@@ -4,10 +4,6 @@ Imports System.Runtime.InteropServices
 Partial Public NotInheritable Class FormOMRSymbolPicker
     Inherits Form
 
-    <DllImport("user32.dll")>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
-    End Function
-
     Private Shared Function TR(ByVal key As String, ByVal englishFallback As String) As String
         Return OMRLanguageBridge.T("FormOMRSymbolPicker." & key, englishFallback)
     End Function
@@ -122,9 +118,7 @@ Partial Public NotInheritable Class FormOMRSymbolPicker
         _search.Dock = DockStyle.Fill
         _search.Margin = New Padding(9, 12, 9, 12)
         ' EM_SETCUEBANNER shows the grey hint of the empty box.
-        Dim hintPointer As IntPtr = Marshal.StringToHGlobalUni(TR("SearchPlaceholder", "Search a symbol or category..."))
-        SendMessage(_search.Handle, &H1501, New IntPtr(1), hintPointer)
-        Marshal.FreeHGlobal(hintPointer)
+        SetCueBanner(_search, TR("SearchPlaceholder", "Search a symbol or category..."))
         searchLayout.Controls.Add(instructionLabel, 0, 0)
         searchLayout.Controls.Add(_search, 1, 0)
         rootLayout.Controls.Add(searchLayout, 0, 0)

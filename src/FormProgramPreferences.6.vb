@@ -22,23 +22,6 @@ Imports System.Net.NetworkInformation
 Partial Public Class FormProgramPreferences
     Inherits System.Windows.Forms.Form
 
-    <Runtime.InteropServices.DllImport("user32.dll")>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
-    End Function
-
-    ''' <summary>
-    ''' EM_SETCUEBANNER (&amp;H1501) shows the grey hint of an empty box, as TextBox.PlaceholderText
-    ''' does on newer .NET.
-    ''' </summary>
-    Private Shared Sub SetCueBanner(box As TextBox, hint As String)
-        Dim hintPointer As IntPtr = Runtime.InteropServices.Marshal.StringToHGlobalUni(hint)
-        Try
-            SendMessage(box.Handle, &H1501, New IntPtr(1), hintPointer)
-        Finally
-            Runtime.InteropServices.Marshal.FreeHGlobal(hintPointer)
-        End Try
-    End Sub
-
     Private Sub RefreshSubscriptionTabLanguage()
         ' Controls are created elsewhere, and until then the fields this method writes are not
         ' set.

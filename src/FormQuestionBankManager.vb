@@ -3,10 +3,6 @@ Imports System.Globalization
 Partial Public Class FormQuestionBankManager
     Inherits Form
 
-    <Runtime.InteropServices.DllImport("user32.dll", CharSet:=Runtime.InteropServices.CharSet.Unicode)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As String) As IntPtr
-    End Function
-
     ''' <summary>
     ''' Works out the answer value to put in the editor for a saved item and fits the options grid
     ''' to it. The shape of the value depends on the type: a normalized True/False value, an option
@@ -190,7 +186,7 @@ Partial Public Class FormQuestionBankManager
                 layout.Controls.Add(trueFalseCombo, 0, 3)
             ElseIf typeCode = "MultipleChoice" Then
                 Dim mcPanel As New Panel() With {.Dock = DockStyle.Fill}
-                SendMessage(answerTextBox.Handle, &H1501, New IntPtr(1), "Correct answer code (matching an option)")
+                SetCueBanner(answerTextBox, "Correct answer code (matching an option)")
                 ' Starts with four empty options, A to D, in code|text form.
                 optionLinesTextBox.Text = "A|" & Environment.NewLine & "B|" & Environment.NewLine & "C|" & Environment.NewLine & "D|"
                 optionLinesTextBox.Dock = DockStyle.Fill

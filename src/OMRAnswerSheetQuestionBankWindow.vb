@@ -2,10 +2,6 @@ Imports OMRSheetDesigner.QuestionBankRepository
 
 Partial Friend NotInheritable Class OMRAnswerSheetQuestionBankWindow
 
-    <Runtime.InteropServices.DllImport("user32.dll", CharSet:=Runtime.InteropServices.CharSet.Unicode)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As String) As IntPtr
-    End Function
-
     Private Shared ReadOnly HeaderBackColor As Color = Color.FromArgb(61, 61, 61)
     Private Shared ReadOnly QuestionBackColor As Color = Color.FromArgb(205, 205, 205)
     Private Shared ReadOnly CardBorderColor As Color = Color.FromArgb(30, 30, 30)
@@ -56,7 +52,7 @@ Partial Friend NotInheritable Class OMRAnswerSheetQuestionBankWindow
 
         Text = OMRLanguageBridge.T("QuestionBank.AnswerSheetWindowTitle", "Question Bank")
         HeaderLabel.Text = OMRLanguageBridge.T("QuestionBank.AnswerSheetHeader", "Question Bank")
-        SendMessage(TextBoxSearch.Handle, &H1501, New IntPtr(1), OMRLanguageBridge.T("QuestionBank.AnswerSheetSearchPlaceholder", "Search questions..."))
+        SetCueBanner(TextBoxSearch, OMRLanguageBridge.T("QuestionBank.AnswerSheetSearchPlaceholder", "Search questions..."))
 
         For Each item As QuestionTypeItem In ComboBoxQuestionType.Items.OfType(Of QuestionTypeItem)()
             item.DisplayName = OMRLanguageBridge.T("QuestionBank.Type." & item.Code, GetEnglishQuestionTypeCaption(item.Code))
@@ -110,7 +106,7 @@ Partial Friend NotInheritable Class OMRAnswerSheetQuestionBankWindow
         TextBoxSearch.BorderStyle = BorderStyle.FixedSingle
 
         TextBoxSearch.Font = New Font("Segoe UI", 10.5F, FontStyle.Regular)
-        SendMessage(TextBoxSearch.Handle, &H1501, New IntPtr(1), OMRLanguageBridge.T("QuestionBank.AnswerSheetSearchPlaceholder", "Search questions..."))
+        SetCueBanner(TextBoxSearch, OMRLanguageBridge.T("QuestionBank.AnswerSheetSearchPlaceholder", "Search questions..."))
 
         PanelSearchAndFontSize.Dock = DockStyle.Top
         PanelSearchAndFontSize.Height = 32

@@ -64,6 +64,7 @@ Partial Public NotInheritable Class QuestionPaperQuestionBankInsertDialog
 
             .Controls.Add(NewLabel("Search"), 2, 0)
             TextBoxSearch.Dock = DockStyle.Fill
+            SetCueBanner(TextBoxSearch, "Question number or text")
             .Controls.Add(TextBoxSearch, 3, 0)
 
             Dim hintLabel As New Label()

@@ -60,6 +60,7 @@ Partial Public Class UserControlQuestionPaperDesigner
     Public Sub ApplyLocalizedText()
         If LabelPagesTitle IsNot Nothing Then LabelPagesTitle.Text = OMRLanguageBridge.T("QuestionPaper.LabelQuestionPaperPagesTitle", "Question Pages")
         If LabelQuestionBankTitle IsNot Nothing Then LabelQuestionBankTitle.Text = OMRLanguageBridge.T("QuestionPaper.LabelQuestionPaperQuestionBankTitle", "Question Bank")
+        If TextBoxQuestionBankSearch IsNot Nothing Then SetCueBanner(TextBoxQuestionBankSearch, OMRLanguageBridge.T("QuestionPaper.TextBoxQuestionPaperQuestionBankSearch", "Search questions..."))
 
         ApplyQuestionPaperMenuText(TextFormatInspectorCopyMenuItem, "MenuQuestionPaperTextCopy", "Copy")
         ApplyQuestionPaperMenuText(TextFormatInspectorCutMenuItem, "MenuQuestionPaperTextCut", "Cut")
