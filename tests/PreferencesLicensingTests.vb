@@ -130,30 +130,20 @@ Public Class PreferencesLicensingTests
         settings.SetString("Updates", "ManifestUrl", "http://127.0.0.1:" & port & "/Updates/windows.json")
         settings.Save()
 
-        Dim manifest As String = String.Empty
-        Using listener As New HttpListener()
-            listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
-            listener.Start()
-            Dim serving = Task.Run(Sub()
-                                       While listener.IsListening
-                                           Try
-                                               Dim context = listener.GetContext()
-                                               Dim body = Encoding.UTF8.GetBytes(manifest)
-                                               context.Response.ContentType = "application/json"
-                                               context.Response.OutputStream.Write(body, 0, body.Length)
-                                               context.Response.Close()
-                                           Catch
-                                               Exit While
-                                           End Try
-                                       End While
-                                   End Sub)
+        ' The update-server stand-in of stubs/ serves the manifest file; each check reads it anew.
+        Dim manifestFile = Path.Combine(Path.GetTempPath(), "omr-manifest-" & Guid.NewGuid().ToString("N") & ".json")
+        File.WriteAllText(manifestFile, String.Empty)
+        Dim serverExe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OMRUpdateServer.exe")
+        Using server = Process.Start(New ProcessStartInfo("mono", """" & serverExe & """ " & port & " """ & manifestFile & """") With {
+                .UseShellExecute = False, .RedirectStandardOutput = True})
+            server.StandardOutput.ReadLine() ' "Serving ..." once it listens
             Using form As New FormProgramPreferences()
                 form.Show()
                 Try
                     Dim installed = CStr(CallMember(GetType(FormProgramPreferences), "GetInstalledUpdatesVersion"))
                     Dim major = Integer.Parse(installed.Split("."c)(0))
                     Dim check = Function(body As String) As String
-                                    manifest = body
+                                    File.WriteAllText(manifestFile, body)
                                     CallMember(form, "CheckForUpdates_Click", Nothing, EventArgs.Empty)
                                     PumpUntil(Function() GetField(form, "_updatesCheckCancellation") Is Nothing)
                                     Return GetField(form, "_updatesState").ToString()
@@ -166,7 +156,7 @@ Public Class PreferencesLicensingTests
                     Assert.Equal("InvalidManifest", check(template.Replace("VERSION", "one.two")))
                 Finally
                     form.Close()
-                    listener.Stop()
+                    server.Kill()
                     settings.Load()
                     settings.SetString("Updates", "ManifestUrl", originalUrl)
                     settings.Save()
