@@ -1,5 +1,4 @@
 Imports System.Diagnostics
-Imports System.Reflection
 Imports System.Text.Json
 Imports Microsoft.Data.Sqlite
 
@@ -8,12 +7,6 @@ Imports Microsoft.Data.Sqlite
 ''' CSV and the grading-session print plan, each through the program's own members.
 ''' </summary>
 Public Class GradingReportsTests
-
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
-
-    Private Shared Function GetField(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, Flags).GetValue(target)
-    End Function
 
     Private Shared Function Scalar(sql As String, ParamArray values As Object()) As Integer
         Using connection = OMRDatabaseManager.OpenConnection(), command = connection.CreateCommand()

@@ -6,32 +6,9 @@ Imports System.Reflection
 ''' </summary>
 Public Class MainWindowPanelsTests
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
-
-    Private Shared Function CallMember(target As Object, name As String, ParamArray args As Object()) As Object
-        Dim method = target.GetType().GetMethods(Flags).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length)
-        Return method.Invoke(target, args)
-    End Function
-
-    Private Shared Function GetField(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, Flags).GetValue(target)
-    End Function
-
-    Private Shared Sub SetField(target As Object, name As String, value As Object)
-        target.GetType().GetField(name, Flags).SetValue(target, value)
-    End Sub
-
     Private Shared Function IsFullScreen(form As FormOMRDesigner) As Boolean
         Return CBool(GetField(form, "IsWorkspaceFullScreen"))
     End Function
-
-    Private Shared Sub PumpUntil(condition As Func(Of Boolean), Optional timeoutMs As Integer = 8000)
-        Dim watch = Stopwatch.StartNew()
-        While Not condition() AndAlso watch.ElapsedMilliseconds < timeoutMs
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
-    End Sub
 
     Private Shared Function KeyMessage(msg As Integer, key As Keys) As Message
         Return Message.Create(IntPtr.Zero, msg, New IntPtr(CInt(key)), IntPtr.Zero)
@@ -158,7 +135,7 @@ Public Class MainWindowPanelsTests
         Using form As New FormOMRDesigner()
             form.Show()
             PumpUntil(Function() GetField(form, "RuntimeBlenderSidePanel") IsNot Nothing AndAlso GetField(form, "OMRHintsTimer") IsNot Nothing AndAlso
-                                 GetField(form, "RuntimeMeasurementGuidesControl") IsNot Nothing AndAlso GetField(form, "_omrObjectSnapButton") IsNot Nothing)
+                                 GetField(form, "RuntimeMeasurementGuidesControl") IsNot Nothing AndAlso GetField(form, "_omrObjectSnapButton") IsNot Nothing, 8000)
 
             ' Blender side panel and its tab, opened and closed from the tab.
             Assert.NotNull(GetField(form, "RuntimeBlenderSideTab"))

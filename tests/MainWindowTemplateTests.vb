@@ -7,16 +7,8 @@ Imports System.Text.Json
 ''' </summary>
 Public Class MainWindowTemplateTests
 
-    Private Shared Function CallPrivate(target As FormOMRDesigner, name As String, ParamArray args() As Object) As Object
-        Return GetType(FormOMRDesigner).GetMethod(name, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic).Invoke(target, args)
-    End Function
-
-    Private Shared Sub SetPrivate(target As FormOMRDesigner, name As String, value As Object)
-        GetType(FormOMRDesigner).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(target, value)
-    End Sub
-
     Private Shared Function PaperDesigner(form As FormOMRDesigner) As UserControlQuestionPaperDesigner
-        Return DirectCast(GetType(FormOMRDesigner).GetField("QuestionPaperDesigner", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form), UserControlQuestionPaperDesigner)
+        Return DirectCast(GetField(form, "QuestionPaperDesigner"), UserControlQuestionPaperDesigner)
     End Function
 
     ''' <summary>
@@ -51,7 +43,7 @@ Public Class MainWindowTemplateTests
     <Fact>
     Public Sub SavedTemplate_OpensWithSameLayoutAndQuestionPaper()
         Using form As New FormOMRDesigner()
-            SetPrivate(form, "_currentTemplateProject", New OMRTemplateProject() With {.TemplateName = "Round trip", .DocumentType = OMRTemplateDocumentType.QuestionPaper})
+            SetField(form, "_currentTemplateProject", New OMRTemplateProject() With {.TemplateName = "Round trip", .DocumentType = OMRTemplateDocumentType.QuestionPaper})
             Dim paper As UserControlQuestionPaperDesigner = PaperDesigner(form)
             Dim surface As OMRPageSurface = form.UserControlomrPageDesigner1.PageSurface
             paper.LoadDocumentJson("{""Pages"":[{""EditorHtml"":""<p>Question 1</p>""},{""EditorHtml"":""<p>Question 2</p>""}]}")
@@ -60,19 +52,19 @@ Public Class MainWindowTemplateTests
             Dim savedLayout As String = surface.ExportLayoutToJson()
             Dim templatePath As String = OMRTemplateStorage.BuildTemplateFilePath("Round trip " & Guid.NewGuid().ToString("N"))
 
-            CallPrivate(form, "OMRTP_WriteTemplateFile", templatePath)
+            CallMember(form, "OMRTP_WriteTemplateFile", templatePath)
             paper.ResetToNewDocument()
             surface.ClearPage()
             WhenDialogOpens(Of FormOpenTemplate)(
                 Sub(gallery)
                     Dim card As Control = gallery.Controls.Find("PanelTemplateCard", True).First(Function(c) String.Equals(CStr(c.Tag.GetType().GetProperty("FilePath").GetValue(c.Tag)), templatePath))
-                    GetType(FormOpenTemplate).GetMethod("TemplateCard_DoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(gallery, {card, EventArgs.Empty})
+                    CallMember(gallery, "TemplateCard_DoubleClick", card, EventArgs.Empty)
                 End Sub)
-            CallPrivate(form, "OMRTP_OpenTemplate_Click", form.ButtonOpenTemplate, EventArgs.Empty)
+            CallMember(form, "OMRTP_OpenTemplate_Click", form.ButtonOpenTemplate, EventArgs.Empty)
 
             Assert.Equal(savedPaper, paper.ExportDocumentJson())
             Assert.Equal(savedLayout, surface.ExportLayoutToJson())
-            Assert.False(CBool(CallPrivate(form, "OMRTP_IsCurrentTemplateDirty")))
+            Assert.False(CBool(CallMember(form, "OMRTP_IsCurrentTemplateDirty")))
             Assert.Equal("OMR Sheet Designer - Round trip [Question Paper]", form.Text)
         End Using
     End Sub
@@ -81,7 +73,7 @@ Public Class MainWindowTemplateTests
     Public Sub SaveAs_WithoutLeaseIsRefusedAndKeepsTheTemplateName()
         Using form As New FormOMRDesigner()
             Dim project As New OMRTemplateProject() With {.TemplateName = "Before"}
-            SetPrivate(form, "_currentTemplateProject", project)
+            SetField(form, "_currentTemplateProject", project)
             Dim newName As String = "After " & Guid.NewGuid().ToString("N")
             WhenDialogOpens(Of FormSaveAsTemplate)(
                 Sub(dialog)
@@ -89,7 +81,7 @@ Public Class MainWindowTemplateTests
                     DirectCast(dialog.Controls.Find("ButtonSaveTemplateName", True)(0), Button).PerformClick()
                 End Sub)
 
-            Dim thrown = Assert.Throws(Of TargetInvocationException)(Sub() CallPrivate(form, "OMRTP_SaveTemplateAs", False))
+            Dim thrown = Assert.Throws(Of TargetInvocationException)(Sub() CallMember(form, "OMRTP_SaveTemplateAs", False))
 
             Assert.IsType(Of InvalidOperationException)(thrown.InnerException)
             Assert.Equal("Before", project.TemplateName)
@@ -101,28 +93,28 @@ Public Class MainWindowTemplateTests
     Public Sub OpenTemplate_RejectsQuestionPaperWithoutPages_AndKeepsOpenDocument()
         Using form As New FormOMRDesigner()
             Dim current As New OMRTemplateProject() With {.TemplateName = "Current"}
-            SetPrivate(form, "_currentTemplateProject", current)
+            SetField(form, "_currentTemplateProject", current)
             Dim broken As New OMRTemplateProject() With {.TemplateName = "Broken", .DocumentType = OMRTemplateDocumentType.QuestionPaper, .QuestionPaperJson = "{""Pages"":[]}"}
 
-            Dim thrown = Assert.Throws(Of TargetInvocationException)(Sub() CallPrivate(form, "OMRTP_OpenTemplateProject", broken, "broken.omrtemplate"))
+            Dim thrown = Assert.Throws(Of TargetInvocationException)(Sub() CallMember(form, "OMRTP_OpenTemplateProject", broken, "broken.omrtemplate"))
 
             Assert.IsType(Of InvalidDataException)(thrown.InnerException)
-            Assert.Same(current, GetType(FormOMRDesigner).GetField("_currentTemplateProject", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form))
+            Assert.Same(current, GetField(form, "_currentTemplateProject"))
         End Using
     End Sub
 
     <Fact>
     Public Sub NewTemplate_CommitsBlankLayoutAsUnsavedCleanDocument()
         Using form As New FormOMRDesigner()
-            SetPrivate(form, "_currentTemplateProject", New OMRTemplateProject() With {.TemplateName = "Fresh", .SheetType = OMRTemplateSheetType.HalfA4})
+            SetField(form, "_currentTemplateProject", New OMRTemplateProject() With {.TemplateName = "Fresh", .SheetType = OMRTemplateSheetType.HalfA4})
             form.UserControlomrPageDesigner1.PageSurface.LoadLayout(LayoutWithBubbleGrid())
 
-            CallPrivate(form, "OMRTP_CommitNewTemplateDocument", String.Empty, CallPrivate(form, "OMRTP_CreateBlankTemplateJson", OMRTemplateSheetType.HalfA4))
-            CallPrivate(form, "ApplyActiveTemplateToDesigner")
-            CallPrivate(form, "OMRTP_UpdateWindowTitle")
+            CallMember(form, "OMRTP_CommitNewTemplateDocument", String.Empty, CallMember(form, "OMRTP_CreateBlankTemplateJson", OMRTemplateSheetType.HalfA4))
+            CallMember(form, "ApplyActiveTemplateToDesigner")
+            CallMember(form, "OMRTP_UpdateWindowTitle")
 
             Assert.Empty(form.UserControlomrPageDesigner1.PageSurface.CurrentLayout.BubbleGrids)
-            Assert.False(CBool(CallPrivate(form, "OMRTP_IsCurrentTemplateDirty")))
+            Assert.False(CBool(CallMember(form, "OMRTP_IsCurrentTemplateDirty")))
             Assert.Equal("OMR Sheet Designer - Fresh [Bubble Answer Sheet]", form.Text)
             form.UserControlomrPageDesigner1.PageSurface.LoadLayout(LayoutWithBubbleGrid())
             Assert.Equal("OMR Sheet Designer - Fresh [Bubble Answer Sheet *]", form.Text)
@@ -132,9 +124,9 @@ Public Class MainWindowTemplateTests
     <Fact>
     Public Sub WorkspaceButtons_SwitchBetweenQuestionPaperAndAnswerSheet()
         Using form As New FormOMRDesigner()
-            CallPrivate(form, "ButtonQuestionPaper_Click", form.ButtonQuestionPaper, EventArgs.Empty)
+            CallMember(form, "ButtonQuestionPaper_Click", form.ButtonQuestionPaper, EventArgs.Empty)
             Assert.Same(form.TabPageSheetDesigner, form.TabControlWorkspacePages.SelectedTab)
-            CallPrivate(form, "Button4_Click", form.ButtonAnswerSheet, EventArgs.Empty)
+            CallMember(form, "Button4_Click", form.ButtonAnswerSheet, EventArgs.Empty)
             Assert.Same(form.TabPageAnswerKey, form.TabControlWorkspacePages.SelectedTab)
         End Using
     End Sub
@@ -147,10 +139,10 @@ Public Class MainWindowTemplateTests
             Dim gridId As String = designer.PageSurface.CurrentLayout.BubbleGrids(0).Id
 
             designer.SelectRuntimeDesignerObject(gridId)
-            CallPrivate(form, "RuntimeButtonDuplicate_Click", form.ButtonDuplicate, EventArgs.Empty)
+            CallMember(form, "RuntimeButtonDuplicate_Click", form.ButtonDuplicate, EventArgs.Empty)
             designer.SelectRuntimeDesignerObject(gridId)
-            CallPrivate(form, "RuntimeButtonCopy_Click", form.ButtonCopy, EventArgs.Empty)
-            CallPrivate(form, "RuntimeButtonPaste_Click", form.ButtonPaste, EventArgs.Empty)
+            CallMember(form, "RuntimeButtonCopy_Click", form.ButtonCopy, EventArgs.Empty)
+            CallMember(form, "RuntimeButtonPaste_Click", form.ButtonPaste, EventArgs.Empty)
 
             Assert.Equal(3, designer.PageSurface.CurrentLayout.BubbleGrids.Count)
         End Using
@@ -164,11 +156,11 @@ Public Class MainWindowTemplateTests
             designer.ResetUndoRedoHistory()
             form.TabControlWorkspacePages.SelectedTab = form.TabPageAnswerKey
             designer.SelectRuntimeDesignerObject(designer.PageSurface.CurrentLayout.BubbleGrids(0).Id)
-            CallPrivate(form, "RuntimeButtonDuplicate_Click", form.ButtonDuplicate, EventArgs.Empty)
+            CallMember(form, "RuntimeButtonDuplicate_Click", form.ButtonDuplicate, EventArgs.Empty)
 
-            CallPrivate(form, "RuntimeButtonUndo_Click", form.ButtonUndo, EventArgs.Empty)
+            CallMember(form, "RuntimeButtonUndo_Click", form.ButtonUndo, EventArgs.Empty)
             Assert.Single(designer.PageSurface.CurrentLayout.BubbleGrids)
-            CallPrivate(form, "RuntimeButtonRedo_Click", form.ButtonRedo, EventArgs.Empty)
+            CallMember(form, "RuntimeButtonRedo_Click", form.ButtonRedo, EventArgs.Empty)
             Assert.Equal(2, designer.PageSurface.CurrentLayout.BubbleGrids.Count)
         End Using
     End Sub
@@ -178,20 +170,20 @@ Public Class MainWindowTemplateTests
         Using form As New FormOMRDesigner()
             Dim session As OMRAutoSaveRecoverySession = OMRAutoSaveRecoveryService.BeginSession()
             Dim surface As OMRPageSurface = form.UserControlomrPageDesigner1.PageSurface
-            SetPrivate(form, "_currentTemplateProject", New OMRTemplateProject() With {.TemplateName = "Unsaved"})
-            SetPrivate(form, "_isTemplateOpen", True)
-            SetPrivate(form, "OMRASR_Session", session)
-            CallPrivate(form, "OMRTP_CaptureSavedBaseline")
+            SetField(form, "_currentTemplateProject", New OMRTemplateProject() With {.TemplateName = "Unsaved"})
+            SetField(form, "_isTemplateOpen", True)
+            SetField(form, "OMRASR_Session", session)
+            CallMember(form, "OMRTP_CaptureSavedBaseline")
             surface.LoadLayout(LayoutWithBubbleGrid())
             Dim editedLayout As String = surface.ExportLayoutToJson()
 
-            Await DirectCast(CallPrivate(form, "OMRASR_SaveRecoverySnapshotAsync", editedLayout, String.Empty), Task)
+            Await DirectCast(CallMember(form, "OMRASR_SaveRecoverySnapshotAsync", editedLayout, String.Empty), Task)
             Dim snapshot As OMRAutoSaveRecoverySnapshotInfo = OMRAutoSaveRecoveryService.GetAvailableSnapshots().Single(Function(item) item.Package.SessionId = session.SessionId)
             surface.ClearPage()
-            CallPrivate(form, "OMRASR_ApplyRecoveredSnapshot", snapshot)
+            CallMember(form, "OMRASR_ApplyRecoveredSnapshot", snapshot)
 
             Assert.Equal(editedLayout, surface.ExportLayoutToJson())
-            Assert.True(CBool(CallPrivate(form, "OMRTP_IsCurrentTemplateDirty")))
+            Assert.True(CBool(CallMember(form, "OMRTP_IsCurrentTemplateDirty")))
             OMRAutoSaveRecoveryService.DeleteSnapshotsForSession(session.SessionId)
             OMRAutoSaveRecoveryService.EndSession(session)
         End Using
@@ -207,9 +199,9 @@ Public Class MainWindowTemplateTests
             OMRCorrectionMapPdfExporter.Save(pdfPath, surface.CurrentLayout)
             Assert.StartsWith("%PDF", File.ReadAllText(pdfPath))
 
-            CallPrivate(form, "InstallOptionalJsonExportCommand")
+            CallMember(form, "InstallOptionalJsonExportCommand")
             OMRMultiModelGradingSessionStore.PublishSingle(form.BuildSingleMobileGradingPackageJson())
-            CallPrivate(form, "OptionalJsonExport_RefreshEnabled", form, EventArgs.Empty)
+            CallMember(form, "OptionalJsonExport_RefreshEnabled", form, EventArgs.Empty)
             Assert.True(form.btnSaveCorrectionMapJson.Enabled)
             Using package As JsonDocument = JsonDocument.Parse(OMRMultiModelGradingSessionStore.ActivePackageJson)
                 Assert.Equal(1, package.RootElement.GetProperty("bubbleGrids").GetArrayLength())

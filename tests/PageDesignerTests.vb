@@ -1,7 +1,4 @@
-Imports System.Reflection
 Imports System.Text.RegularExpressions
-Imports System.Threading
-Imports Microsoft.Web.WebView2.WinForms
 
 ''' <summary>
 ''' The answer-sheet designer hosted in a shown form, as the main window hosts it. Page messages go
@@ -14,18 +11,8 @@ Public Class PageDesignerTests
     Private ReadOnly _designer As UserControlOMRPageDesigner
 
     Public Sub New()
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        _designer = New UserControlOMRPageDesigner() With {.Dock = DockStyle.Fill}
-        _host = New Form() With {.Width = 900, .Height = 700, .ShowInTaskbar = False}
-        _host.Controls.Add(_designer)
-        _host.Show()
-        Dim deadline As DateTime = DateTime.UtcNow.AddSeconds(15)
-        Do Until _designer.IsWebViewReady OrElse DateTime.UtcNow > deadline
-            Application.DoEvents()
-            Thread.Sleep(5)
-        Loop
-        Assert.True(_designer.IsWebViewReady)
+        _designer = ShowPageDesigner()
+        _host = _designer.FindForm()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -34,13 +21,11 @@ Public Class PageDesignerTests
     End Sub
 
     Private Sub Post(json As String)
-        Dim web = DirectCast(GetType(UserControlOMRPageDesigner).GetField("_webView", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(_designer), WebView2)
-        web.CoreWebView2.RaiseWebMessage(json)
-        Application.DoEvents()
+        PostPageMessage(_designer, json)
     End Sub
 
     Private Shared Sub Click(target As Object, handlerName As String)
-        target.GetType().GetMethod(handlerName, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, New Object() {Nothing, EventArgs.Empty})
+        CallMember(target, handlerName, Nothing, EventArgs.Empty)
     End Sub
 
     Private ReadOnly Property Layout As OMRTemplateLayoutDefinition
@@ -105,7 +90,7 @@ Public Class PageDesignerTests
     Public Sub TextBlockFromEditorIsPlacedAndRendered()
         Dim item As OMRTextLayoutItem
         Using form As New FormOMRTextBlockEditor(Nothing)
-            DirectCast(GetType(FormOMRTextBlockEditor).GetField("Editor", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form), RichTextBox).Text = "Name of the student"
+            DirectCast(GetField(form, "Editor"), RichTextBox).Text = "Name of the student"
             Click(form, "ConfirmTextBlock")
             item = form.CreatedItem
         End Using
@@ -245,7 +230,7 @@ Public Class PageDesignerTests
 
         Dim edited As OMRBubbleGridPreset
         Using form As New FormBubbleGridPresetDesigner(snapshot)
-            DirectCast(GetType(FormBubbleGridPresetDesigner).GetField("NumericColumns", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form), NumericUpDown).Value = grid.ColumnCount + 1
+            DirectCast(GetField(form, "NumericColumns"), NumericUpDown).Value = grid.ColumnCount + 1
             Click(form, "DrawOnPage_Click")
             edited = form.RequestedPreset
         End Using
@@ -274,13 +259,12 @@ Public Class PageDesignerTests
 
     Private Shared Function EditTextBlock(existing As OMRTextLayoutItem, directionIndex As Integer, alignIndex As Integer) As OMRTextLayoutItem
         Using form As New FormOMRTextBlockEditor(existing)
-            Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
             If existing Is Nothing Then
-                DirectCast(GetType(FormOMRTextBlockEditor).GetField("Editor", flags).GetValue(form), RichTextBox).Text = "Class"
-                DirectCast(GetType(FormOMRTextBlockEditor).GetField("DirectionChooser", flags).GetValue(form), ComboBox).SelectedIndex = directionIndex
-                DirectCast(GetType(FormOMRTextBlockEditor).GetField("AlignChooser", flags).GetValue(form), ComboBox).SelectedIndex = alignIndex
+                DirectCast(GetField(form, "Editor"), RichTextBox).Text = "Class"
+                DirectCast(GetField(form, "DirectionChooser"), ComboBox).SelectedIndex = directionIndex
+                DirectCast(GetField(form, "AlignChooser"), ComboBox).SelectedIndex = alignIndex
             Else
-                GetType(FormOMRTextBlockEditor).GetMethod("LoadExistingBlock", flags).Invoke(form, Nothing)
+                CallMember(form, "LoadExistingBlock")
             End If
             Click(form, "ConfirmTextBlock")
             Return form.CreatedItem

@@ -1,10 +1,7 @@
 Imports System.Diagnostics
 Imports System.Net
-Imports System.Reflection
 Imports System.Text.Json
 Imports System.Text.RegularExpressions
-Imports System.Threading
-Imports Microsoft.Web.WebView2.WinForms
 
 ''' <summary>
 ''' The answer-sheet page scripts. The page OMRPageSurface builds runs with the designer's page script
@@ -30,18 +27,8 @@ Public Class PageScriptTests
         "function handle(name){const h=document.querySelector('[data-runtime-selection-handle-name=""'+name+'""]');return {x:Number(h.getAttribute('cx')),y:Number(h.getAttribute('cy'))};}"
 
     Public Sub New()
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        _designer = New UserControlOMRPageDesigner() With {.Dock = DockStyle.Fill}
-        _host = New Form() With {.Width = 900, .Height = 700, .ShowInTaskbar = False}
-        _host.Controls.Add(_designer)
-        _host.Show()
-        Dim deadline As DateTime = DateTime.UtcNow.AddSeconds(15)
-        Do Until _designer.IsWebViewReady OrElse DateTime.UtcNow > deadline
-            Application.DoEvents()
-            Thread.Sleep(5)
-        Loop
-        Assert.True(_designer.IsWebViewReady)
+        _designer = ShowPageDesigner()
+        _host = _designer.FindForm()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -56,17 +43,15 @@ Public Class PageScriptTests
     End Property
 
     Private Sub Post(json As String)
-        Dim web = DirectCast(GetType(UserControlOMRPageDesigner).GetField("_webView", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(_designer), WebView2)
-        web.CoreWebView2.RaiseWebMessage(json)
-        Application.DoEvents()
+        PostPageMessage(_designer, json)
     End Sub
 
     Private Shared Function BridgeScript() As String
-        Return CStr(GetType(UserControlOMRPageDesigner).GetMethod("BuildRuntimeDesignerMouseBridgeJavaScript", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, Nothing))
+        Return CStr(CallMember(GetType(UserControlOMRPageDesigner), "BuildRuntimeDesignerMouseBridgeJavaScript"))
     End Function
 
     Private Function MeasurementScript(optionsJson As String) As String
-        Return CStr(GetType(UserControlOMRPageDesigner).GetMethod("BuildRuntimeMeasurementToolsJavaScript", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(_designer, New Object() {optionsJson}))
+        Return CStr(CallMember(_designer, "BuildRuntimeMeasurementToolsJavaScript", optionsJson))
     End Function
 
     ''' <summary>
@@ -123,10 +108,9 @@ Public Class PageScriptTests
     <Fact>
     Public Sub PlacingObjectsWithTheToolsCreatesThem()
         ' The Image tool places the picture the host prepared when the tool was chosen.
-        Dim fields As Type = GetType(UserControlOMRPageDesigner)
-        fields.GetField("_pendingImageDataBase64", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(_designer, "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg==")
-        fields.GetField("_pendingImagePixelWidth", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(_designer, 2)
-        fields.GetField("_pendingImagePixelHeight", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(_designer, 1)
+        SetField(_designer, "_pendingImageDataBase64", "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg==")
+        SetField(_designer, "_pendingImagePixelWidth", 2)
+        SetField(_designer, "_pendingImagePixelHeight", 1)
 
         PlayAndDeliver(
             "setOmrRuntimeDesignerTool('Image');click(100,150);" &

@@ -12,26 +12,6 @@ Imports Microsoft.Data.Sqlite
 ''' </summary>
 Public Class PreferencesLicensingTests
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
-
-    Private Shared Function CallMember(target As Object, name As String, ParamArray args As Object()) As Object
-        Dim type As Type = If(TryCast(target, Type), target.GetType())
-        Dim method = type.GetMethods(Flags).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length)
-        Return method.Invoke(If(TypeOf target Is Type, Nothing, target), args)
-    End Function
-
-    Private Shared Function GetField(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, Flags).GetValue(target)
-    End Function
-
-    Private Shared Sub PumpUntil(condition As Func(Of Boolean), Optional timeoutMs As Integer = 15000)
-        Dim watch = Stopwatch.StartNew()
-        While Not condition() AndAlso watch.ElapsedMilliseconds < timeoutMs
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
-    End Sub
-
     ''' <summary>
     ''' Runs an action that opens modal windows (dialogs, message boxes); each one is handed to
     ''' inspect and closed once it has been open for about half a second. Returns the closed windows.
@@ -192,7 +172,7 @@ Public Class PreferencesLicensingTests
             Assert.True(File.Exists(Path.Combine(rescued, "QuestionBank.db")))
             Assert.Equal(0L, CountStudents(OMRDatabaseManager.WorkingDatabasePath, uid))
             ' The next start takes the empty seed as its working database again.
-            GetType(OMRDatabaseManager).GetField("IsInitialized", Flags).SetValue(Nothing, False)
+            ForgetDatabaseInitialization()
             OMRDatabaseManager.EnsureDatabaseReady()
         Finally
             If File.Exists(rescueZip) Then File.Delete(rescueZip)

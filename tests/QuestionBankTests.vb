@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Text.Json
 Imports Microsoft.Data.Sqlite
 
@@ -8,30 +7,6 @@ Imports Microsoft.Data.Sqlite
 ''' database in the test's storage folder.
 ''' </summary>
 Public Class QuestionBankTests
-
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
-
-    Private Shared Function Member(target As Object, name As String) As Object
-        Dim field = target.GetType().GetField(name, Flags)
-        If field IsNot Nothing Then Return field.GetValue(target)
-        Return target.GetType().GetProperty(name, Flags).GetValue(target)
-    End Function
-
-    Private Shared Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
-        Try
-            Return target.GetType().GetMethod(name, Flags).Invoke(target, args)
-        Catch ex As TargetInvocationException
-            Throw ex.InnerException
-        End Try
-    End Function
-
-    Private Shared Function CallShared(type As Type, name As String, ParamArray args As Object()) As Object
-        Try
-            Return type.GetMethod(name, Flags).Invoke(Nothing, args)
-        Catch ex As TargetInvocationException
-            Throw ex.InnerException
-        End Try
-    End Function
 
     ''' <summary>Answers every message box that opens while the caller runs, and lists their texts.</summary>
     Private Shared Function AnswerMessageBoxes(answer As DialogResult, seen As List(Of String)) As Timer
@@ -64,7 +39,7 @@ Public Class QuestionBankTests
     End Function
 
     Private Shared Sub SelectType(form As FormQuestionBankManager, typeCode As String)
-        Dim combo = DirectCast(Member(form, "ComboBoxQuestionType"), ComboBox)
+        Dim combo = DirectCast(GetField(form, "ComboBoxQuestionType"), ComboBox)
         combo.SelectedItem = combo.Items.Cast(Of QuestionBankRepository.LookupItem)().Single(Function(item) item.Value = typeCode)
     End Sub
 
@@ -74,21 +49,21 @@ Public Class QuestionBankTests
         Using form As New FormQuestionBankManager()
             form.Show()
             SelectType(form, "MultipleChoice")
-            DirectCast(Member(form, "TextBoxQuestionText"), TextBox).Text = text
-            Dim options = DirectCast(Member(form, "DataGridViewOptions"), DataGridView)
-            Dim addOption = DirectCast(Member(form, "ButtonAddOption"), Button)
+            DirectCast(GetField(form, "TextBoxQuestionText"), TextBox).Text = text
+            Dim options = DirectCast(GetField(form, "DataGridViewOptions"), DataGridView)
+            Dim addOption = DirectCast(GetField(form, "ButtonAddOption"), Button)
             While options.Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow) < 2
                 addOption.PerformClick()
             End While
             options.Rows(0).Cells("OptionCode").Value = "A" : options.Rows(0).Cells("OptionText").Value = "Paris"
             options.Rows(1).Cells("OptionCode").Value = "B" : options.Rows(1).Cells("OptionText").Value = "Rome"
-            Dim part = DirectCast(Member(form, "DataGridViewParts"), DataGridView).Rows(0)
+            Dim part = DirectCast(GetField(form, "DataGridViewParts"), DataGridView).Rows(0)
             part.Cells("PartText").Value = text
             part.Cells("CorrectAnswerChoice").Value = "B"
 
             Dim seen As New List(Of String)()
             Using AnswerMessageBoxes(DialogResult.OK, seen)
-                DirectCast(Member(form, "ButtonSaveQuestion"), Button).PerformClick()
+                DirectCast(GetField(form, "ButtonSaveQuestion"), Button).PerformClick()
             End Using
             Assert.Empty(seen)
 
@@ -134,17 +109,17 @@ Public Class QuestionBankTests
             End Using
             Assert.Empty(seenAtLoad)
             SelectType(form, "TrueFalse")
-            Dim subjectUid = CStr(CallPrivate(form, "GetSelectedSubjectUid", Member(form, "ComboBoxSubject")))
+            Dim subjectUid = CStr(CallMember(form, "GetSelectedSubjectUid", GetField(form, "ComboBoxSubject")))
             ' A saved question's parts enter the item bank after its save.
             Assert.Equal(1, OMRReusableQuestionItemStore.CaptureQuestion(NewQuestion(subjectUid, statement)))
-            CallPrivate(form, "RefreshSavedItems")
+            CallMember(form, "RefreshSavedItems")
 
-            Dim list = DirectCast(Member(form, "ListViewSavedItems"), ListView)
+            Dim list = DirectCast(GetField(form, "ListViewSavedItems"), ListView)
             Dim row = list.Items.Cast(Of ListViewItem)().Single(Function(item) item.Text = "✔ " & statement)
             row.Selected = True
-            DirectCast(Member(form, "ButtonInsertSavedItem"), Button).PerformClick()
+            DirectCast(GetField(form, "ButtonInsertSavedItem"), Button).PerformClick()
 
-            Dim parts = DirectCast(Member(form, "DataGridViewParts"), DataGridView).Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).ToList()
+            Dim parts = DirectCast(GetField(form, "DataGridViewParts"), DataGridView).Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).ToList()
             Assert.Equal(statement, CStr(parts.Single().Cells("PartText").Value))
             Assert.Equal("T", CStr(parts.Single().Cells("CorrectAnswerChoice").Value))
         End Using
@@ -159,16 +134,16 @@ Public Class QuestionBankTests
             "{""text"":""3+3?"",""options"":[{""code"":""A"",""text"":""6""},{""code"":""B"",""text"":""7""}],""correctAnswer"":""A""}]}")
         Dim reviewed As String
         Using wizard As New FormAIImportWizard()
-            DirectCast(Member(wizard, "cboType"), ComboBox).SelectedIndex = CInt(AiImportKind.MultipleChoice)
-            CallPrivate(wizard, "LoadJsonText", IO.File.ReadAllText(file))
-            Dim rows = DirectCast(Member(wizard, "lstPreview"), ListView).Items
+            DirectCast(GetField(wizard, "cboType"), ComboBox).SelectedIndex = CInt(AiImportKind.MultipleChoice)
+            CallMember(wizard, "LoadJsonText", IO.File.ReadAllText(file))
+            Dim rows = DirectCast(GetField(wizard, "lstPreview"), ListView).Items
             Assert.Equal(2, rows.Count)
             ' The row editor parses the edited record and puts it in the row's Tag.
             Using edited = JsonDocument.Parse("{""text"":""Edited " & unique & """,""options"":[{""code"":""A"",""text"":""3""},{""code"":""B"",""text"":""4""}],""correctAnswer"":""B""}")
                 rows(0).Tag = FormAIImportWizard.ParseStructuredQuestion(edited.RootElement, AiImportKind.MultipleChoice)
             End Using
-            CallPrivate(wizard, "ValidateRows")
-            reviewed = FormAIImportWizard.ReviewedJson(DirectCast(CallPrivate(wizard, "ReviewedPayload"), AiImportPayload))
+            CallMember(wizard, "ValidateRows")
+            reviewed = FormAIImportWizard.ReviewedJson(DirectCast(CallMember(wizard, "ReviewedPayload"), AiImportPayload))
         End Using
         IO.File.WriteAllText(file, reviewed)
 
@@ -178,8 +153,8 @@ Public Class QuestionBankTests
         Using document = JsonDocument.Parse(IO.File.ReadAllText(file))
             Assert.Equal("multiple_choice", document.RootElement.GetProperty("dataType").GetString())
             For Each question In document.RootElement.GetProperty("questions").EnumerateArray()
-                Dim candidate = CallShared(GetType(OMRQuestionJsonImporter), "ParseQuestion", question, "multiple_choice", "MultipleChoice", subjectUid, 1D)
-                OMRReusableQuestionItemStore.CaptureQuestion(DirectCast(Member(candidate, "Data"), QuestionBankRepository.QuestionEditData))
+                Dim candidate = CallMember(GetType(OMRQuestionJsonImporter), "ParseQuestion", question, "multiple_choice", "MultipleChoice", subjectUid, 1D)
+                OMRReusableQuestionItemStore.CaptureQuestion(DirectCast(GetField(candidate, "Data"), QuestionBankRepository.QuestionEditData))
             Next
         End Using
         Dim saved = OMRReusableQuestionItemStore.GetItems(subjectUid, "MultipleChoice").Single(Function(item) item.Text = "Edited " & unique)
@@ -192,13 +167,13 @@ Public Class QuestionBankTests
         Dim name As String = "Astronomy " & Guid.NewGuid().ToString("N").Substring(0, 8)
         Using form As New FormSubjectsManager()
             form.Show()
-            DirectCast(Member(form, "TextBoxSubjectName"), TextBox).Text = name
+            DirectCast(GetField(form, "TextBoxSubjectName"), TextBox).Text = name
             Dim seen As New List(Of String)()
             Using AnswerMessageBoxes(DialogResult.OK, seen)
-                DirectCast(Member(form, "ButtonAddSubject"), Button).PerformClick()
+                DirectCast(GetField(form, "ButtonAddSubject"), Button).PerformClick()
             End Using
             Assert.Single(SubjectRepository.GetActiveSubjects(), Function(s) s.SubjectName = name)
-            Assert.Contains(DirectCast(Member(form, "DataGridViewSubjects"), DataGridView).Rows.Cast(Of DataGridViewRow)(),
+            Assert.Contains(DirectCast(GetField(form, "DataGridViewSubjects"), DataGridView).Rows.Cast(Of DataGridViewRow)(),
                             Function(r) r.Cells.Cast(Of DataGridViewCell)().Any(Function(c) CStr(c.Value) = name))
         End Using
     End Sub

@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Text.Json
 Imports Microsoft.Web.WebView2.WinForms
 
@@ -7,23 +6,6 @@ Imports Microsoft.Web.WebView2.WinForms
 ''' and the print HTML, each through the designer's own members.
 ''' </summary>
 Public Class QuestionPaperDesignerTests
-
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
-
-    Private Shared Function CallMember(target As Object, name As String, ParamArray args As Object()) As Object
-        Dim type As Type = If(TypeOf target Is Type, DirectCast(target, Type), target.GetType())
-        Dim method = type.GetMethods(Flags).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length)
-        Return method.Invoke(If(TypeOf target Is Type, Nothing, target), args)
-    End Function
-
-    Private Shared Function GetField(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, Flags).GetValue(target)
-    End Function
-
-    Private Shared Function NewDesigner() As UserControlQuestionPaperDesigner
-        Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)))
-        Return New UserControlQuestionPaperDesigner()
-    End Function
 
     Private Shared Function ExportedPageCount(json As String) As Integer
         Using document = JsonDocument.Parse(json)
@@ -39,7 +21,7 @@ Public Class QuestionPaperDesignerTests
 
     <Fact>
     Public Sub PagesAddedAndDeletedChangeModelAndExportedJson()
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             designer.AddNewPage()
             designer.AddNewPage()
             Assert.Equal(3, designer.DocumentModel.Pages.Count)
@@ -80,7 +62,7 @@ Public Class QuestionPaperDesignerTests
         Dim html = QuestionPaperQuestionBankHtmlRenderer.BuildHtml(stored, True, False, "", "", True)
         Assert.Contains("qp-question-bank-matching-b", html)
 
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             Dim modeType = GetType(UserControlQuestionPaperDesigner).GetNestedType("QuestionBankDropAutomationMode", Flags)
             Dim answerSheetHtml = CStr(CallMember(GetType(UserControlQuestionPaperDesigner), "ApplyQuestionBankAutomationTarget", html, [Enum].ToObject(modeType, 1)))
             PostEditorChanged(designer, 0, answerSheetHtml)
@@ -100,7 +82,7 @@ Public Class QuestionPaperDesignerTests
     <Fact>
     Public Sub BorderBackgroundAndWatermarkSurviveExportAndLoad()
         Dim exported As String
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             designer.DocumentModel.PageBorderSettings.CopyFrom(New QuestionPaperPageBorderSettings With {
                 .Style = QuestionPaperPageBorderStyle.DoubleLine,
                 .ColorArgb = Color.DarkBlue.ToArgb(),
@@ -119,7 +101,7 @@ Public Class QuestionPaperDesignerTests
             exported = designer.ExportDocumentJson()
         End Using
 
-        Using reloaded = NewDesigner()
+        Using reloaded = NewQuestionPaperDesigner()
             reloaded.LoadDocumentJson(exported)
             Assert.Equal(exported, reloaded.ExportDocumentJson())
             Assert.Equal(QuestionPaperPageBorderStyle.DoubleLine, reloaded.DocumentModel.PageBorderSettings.Style)
@@ -134,7 +116,7 @@ Public Class QuestionPaperDesignerTests
     <Fact>
     Public Sub LegacyBottomMarginIsMigratedOnlyForVersionOneFiles()
         Dim legacyJson = "{""FileVersion"":1,""Pages"":[{""EditorHtml"":""<p>x</p>""}],""PageBorderSettings"":{""TopMarginMm"":15,""RightMarginMm"":15,""BottomMarginMm"":20,""LeftMarginMm"":15,""DistanceFromPageEdgeMm"":2}}"
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             designer.LoadDocumentJson(legacyJson)
             Assert.Equal(15R, designer.DocumentModel.PageBorderSettings.BottomMarginMm)
             ' The border distance is raised to the printer-safe minimum in every version.
@@ -183,7 +165,7 @@ Public Class QuestionPaperDesignerTests
     <Fact>
     Public Sub PrintHtmlBlanksAnswersUnlessShowAnswersIsOn()
         Const answerPage As String = "<p>Q1 <span class=""qp-question-bank-true-false-correct-mark"">SECRET-ANSWER</span></p>"
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             PostEditorChanged(designer, 0, answerPage)
             Dim studentCopy = designer.BuildQuestionPaperPrintPreviewHtml()
             Assert.Contains("qp-question-bank-true-false-correct-mark", studentCopy)

@@ -1,5 +1,4 @@
 Imports System.Diagnostics
-Imports System.Reflection
 Imports System.Runtime.CompilerServices
 Imports System.Text
 Imports System.Text.Json
@@ -12,21 +11,13 @@ Imports Microsoft.Web.WebView2.Core
 ''' </summary>
 Public Class QuestionPaperEditorPageTests
 
-    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public
-
-    Private Shared Function NewDesigner() As UserControlQuestionPaperDesigner
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
-        Return New UserControlQuestionPaperDesigner()
-    End Function
-
     Private Shared Function BuildPage(designer As UserControlQuestionPaperDesigner) As String
-        Return CStr(GetType(UserControlQuestionPaperDesigner).GetMethod("BuildHtmlDocument", Flags).Invoke(designer, Nothing))
+        Return CStr(CallMember(designer, "BuildHtmlDocument"))
     End Function
 
     ''' <summary>Hands a message to the host's WebMessageReceived handler as WebView2 delivers it.</summary>
     Private Shared Sub Deliver(designer As UserControlQuestionPaperDesigner, messageJson As String)
-        GetType(UserControlQuestionPaperDesigner).GetMethod("CoreWebView2_WebMessageReceived", Flags).
-            Invoke(designer, New Object() {Nothing, New CoreWebView2WebMessageReceivedEventArgs(messageJson)})
+        CallMember(designer, "CoreWebView2_WebMessageReceived", Nothing, New CoreWebView2WebMessageReceivedEventArgs(messageJson))
     End Sub
 
     Private Shared Function DecodedEditors(page As String) As List(Of String)
@@ -43,7 +34,7 @@ Public Class QuestionPaperEditorPageTests
 
     <Fact>
     Public Sub PageHoldsEveryModelPageWithItsContentAndSettings()
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             designer.AddNewPage()
             designer.DocumentModel.Pages(0).EditorHtml = "<p>First page — السؤال الأول</p>"
             designer.DocumentModel.Pages(1).EditorHtml = "<p>Second page</p>"
@@ -73,7 +64,7 @@ Public Class QuestionPaperEditorPageTests
             Distinct().ToList()
         Assert.True(called.Count >= 40, "Only " & called.Count & " page functions found in the host.")
 
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             Dim page = BuildPage(designer)
             Dim missing = called.Where(Function(name) Not page.Contains("window." & name & "=")).ToList()
             Assert.Empty(missing)
@@ -84,7 +75,7 @@ Public Class QuestionPaperEditorPageTests
     Public Sub EveryMessageTheHostHandlesIsPostedByThePage()
         Dim handled = Regex.Matches(HostSources(), "String\.Equals\(msgType, ""(\w+)""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).Distinct().ToList()
         Assert.True(handled.Count >= 19, "Only " & handled.Count & " message kinds found in the host.")
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             Dim page = BuildPage(designer)
             Assert.Empty(handled.Where(Function(kind) Not page.Contains("'" & kind & "'")))
         End Using
@@ -92,7 +83,7 @@ Public Class QuestionPaperEditorPageTests
 
     <Fact>
     Public Sub EditorChangedUpdatesThePageAndHistoryCommandUndoesIt()
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             designer.AddNewPage()
             Deliver(designer, "{""type"":""editorChanged"",""pageIndex"":1,""html"":""<p>typed</p>"",""historyDescription"":""Typing"",""historyMergeKey"":""typing:1""}")
             Assert.Equal("<p>typed</p>", designer.DocumentModel.Pages(1).EditorHtml)
@@ -108,7 +99,7 @@ Public Class QuestionPaperEditorPageTests
 
     <Fact>
     Public Sub SelectPageAndOverflowMoveTheCurrentPage()
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             designer.AddNewPage()
             designer.AddNewPage()
             Deliver(designer, "{""type"":""selectPage"",""pageIndex"":1}")
@@ -127,7 +118,7 @@ Public Class QuestionPaperEditorPageTests
 
     <Fact>
     Public Sub ToolbarPlacementIsKeptForTheNextPage()
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             Deliver(designer, "{""type"":""toolbarPlacement"",""dock"":""left"",""orientation"":""vertical"",""left"":-12,""top"":40}")
             Dim page = BuildPage(designer)
             Assert.Contains("data-dock=""left"" data-orientation=""vertical"" data-left=""0"" data-top=""40""", page)
@@ -143,7 +134,7 @@ Public Class QuestionPaperEditorPageTests
         Dim browser = {"/usr/bin/chromium", "/usr/bin/chromium-browser"}.FirstOrDefault(AddressOf File.Exists)
         If browser Is Nothing Then Return
 
-        Using designer = NewDesigner()
+        Using designer = NewQuestionPaperDesigner()
             designer.DocumentModel.Pages(0).EditorHtml = "<p>Intro</p>"
             Dim block = "<div class=""qp-question-bank-block"" data-question-type=""TrueFalse"" data-source-question-id=""42"" data-source-part-number=""1"" data-correct-answer-code=""P1=T""><p class=""qp-question-bank-stem qp-question-bank-true-false-stem"">1. Sky is blue <span class=""qp-question-bank-true-false-answer"">( )</span></p></div>"
             Dim harness = "<script>(function(){const posted=[];window.chrome=window.chrome||{};window.chrome.webview={postMessage:function(m){posted.push(m);}};const r={};" &

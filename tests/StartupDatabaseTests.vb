@@ -1,17 +1,11 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' The start: the shipped seed becomes the working database in the user profile.
 ''' </summary>
 Public Class StartupDatabaseTests
 
-    Private Shared Sub ForgetInitialization()
-        GetType(OMRDatabaseManager).GetField("IsInitialized", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, False)
-    End Sub
-
     <Fact>
     Public Sub EnsureDatabaseReadyTurnsTheShippedSeedIntoAWorkingDatabase()
-        ForgetInitialization()
+        ForgetDatabaseInitialization()
         OMRDatabaseManager.EnsureDatabaseReady()
         Using connection = OMRDatabaseManager.OpenConnection(), command = connection.CreateCommand()
             command.CommandText = "SELECT Database_Type FROM DatabaseSchema WHERE Schema_ID = 1"
@@ -23,13 +17,13 @@ Public Class StartupDatabaseTests
     Public Sub EnsureDatabaseReadyRefusesAMissingSeed()
         Dim seed = OMRDatabaseManager.FactoryDatabasePath
         Dim aside = seed & ".aside"
-        ForgetInitialization()
+        ForgetDatabaseInitialization()
         File.Move(seed, aside)
         Try
             Assert.Throws(Of FileNotFoundException)(Sub() OMRDatabaseManager.EnsureDatabaseReady())
         Finally
             File.Move(aside, seed)
-            ForgetInitialization()
+            ForgetDatabaseInitialization()
         End Try
     End Sub
 
