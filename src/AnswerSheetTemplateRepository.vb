@@ -114,6 +114,18 @@ Public NotInheritable Class AnswerSheetTemplateRepository
                 OMRLicenseOperationMonitor.BlockExplanation)
         End If
 
+        Return InsertTemplate(templateName, pageProfile, logicalWidthMm, logicalHeightMm, layoutDefinitionJson, templateStatus, isLocked)
+    End Function
+
+    Friend Shared Function InsertTemplate(
+        templateName As String,
+        pageProfile As String,
+        logicalWidthMm As Double,
+        logicalHeightMm As Double,
+        layoutDefinitionJson As String,
+        templateStatus As String,
+        isLocked As Boolean) As Integer
+
         Dim normalizedName = NormalizeRequiredText(
             templateName,
             "Template name is required.")
@@ -201,6 +213,19 @@ Public NotInheritable Class AnswerSheetTemplateRepository
                 OMRLicenseOperationMonitor.BlockExplanation)
         End If
 
+        SaveTemplateChanges(templateID, templateName, pageProfile, logicalWidthMm, logicalHeightMm, layoutDefinitionJson, templateStatus, isLocked)
+    End Sub
+
+    Friend Shared Sub SaveTemplateChanges(
+        templateID As Integer,
+        templateName As String,
+        pageProfile As String,
+        logicalWidthMm As Double,
+        logicalHeightMm As Double,
+        layoutDefinitionJson As String,
+        templateStatus As String,
+        isLocked As Boolean)
+
         If templateID <= 0 Then
             Throw New ArgumentOutOfRangeException(NameOf(templateID), "The template ID is invalid.")
         End If
@@ -266,6 +291,11 @@ Public NotInheritable Class AnswerSheetTemplateRepository
             Throw New InvalidOperationException(
                 OMRLicenseOperationMonitor.BlockExplanation)
         End If
+
+        MarkTemplateInactive(templateID)
+    End Sub
+
+    Friend Shared Sub MarkTemplateInactive(templateID As Integer)
 
         If templateID <= 0 Then
             Throw New ArgumentOutOfRangeException(NameOf(templateID), "The template ID is invalid.")

@@ -293,6 +293,9 @@ Public Class FormAnswerSheetTemplatesManager
 
         AddTemplateGridColumns()
 
+        ' The record type is given before the grid binds, so the columns find their properties
+        ' while the list is still empty (Mono leaves bound cells blank otherwise).
+        BindingSourceTemplates.DataSource = GetType(AnswerSheetTemplateRecord)
         DataGridViewTemplates.DataSource = BindingSourceTemplates
         TableLayoutPanelMain.Controls.Add(DataGridViewTemplates, 0, 3)
     End Sub

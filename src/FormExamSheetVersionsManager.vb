@@ -373,6 +373,9 @@ Public Class FormExamSheetVersionsManager
         DataGridViewVersions.AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(248, 248, 248)
 
         AddVersionGridColumns()
+        ' The record type is given before the grid binds, so the columns find their properties
+        ' while the list is still empty (Mono leaves bound cells blank otherwise).
+        BindingSourceVersions.DataSource = GetType(ExamSheetVersionRecord)
         DataGridViewVersions.DataSource = BindingSourceVersions
         TableLayoutPanelMain.Controls.Add(DataGridViewVersions, 0, 4)
     End Sub

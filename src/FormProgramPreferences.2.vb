@@ -207,8 +207,13 @@ Partial Public Class FormProgramPreferences
             ' be parsed, ends in the warning below.
             If destination.Scheme <> Uri.UriSchemeHttps Then Throw New InvalidOperationException("A secure HTTPS link is required.")
             ' On .NET 8, UseShellExecute defaults to False. It must be True so the URL is handed
-            ' to the default browser instead of being started as a program.
-            Process.Start(New ProcessStartInfo(destination.AbsoluteUri) With {.UseShellExecute = True})
+            ' to the default browser instead of being started as a program. Mono's shell execute
+            ' no longer hands a URL to the desktop, so on Unix xdg-open is given the address.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then
+                Process.Start(New ProcessStartInfo("xdg-open", destination.AbsoluteUri) With {.UseShellExecute = False})
+            Else
+                Process.Start(New ProcessStartInfo(destination.AbsoluteUri) With {.UseShellExecute = True})
+            End If
         Catch ex As Exception
             ' Every failure is reported as the same translated warning and is not passed on to the
             ' caller.
