@@ -37,18 +37,6 @@ Public Class DesignerDialogJobTests
         End Get
     End Property
 
-    ''' <summary>Acts on the next modal dialog of type T once its message loop runs.</summary>
-    Private Shared Sub WhenDialogOpens(Of T As Form)(act As Action(Of T))
-        Dim timer As New Timer() With {.Interval = 100}
-        AddHandler timer.Tick, Sub()
-                                   Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
-                                   If dialog Is Nothing OrElse Not dialog.Visible Then Return
-                                   timer.Stop()
-                                   act(dialog)
-                               End Sub
-        timer.Start()
-    End Sub
-
     Private Shared Function Find(Of T As Control)(owner As Control, name As String) As T
         Return DirectCast(owner.Controls.Find(name, True).Single(), T)
     End Function

@@ -6,19 +6,6 @@ Imports System.Drawing.Imaging
 ''' </summary>
 Public Class GradingSessionJobTests
 
-    ''' <summary>Answers every message box that opens while the caller runs, and lists their texts.</summary>
-    Private Shared Function AnswerMessageBoxes(answer As DialogResult, seen As List(Of String)) As Timer
-        Dim timer As New Timer() With {.Interval = 50}
-        AddHandler timer.Tick, Sub()
-                                   For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                                       seen.Add(box.Text)
-                                       box.DialogResult = answer
-                                   Next
-                               End Sub
-        timer.Start()
-        Return timer
-    End Function
-
     ''' <summary>
     ''' Acts on the next modal dialog of type T once its message loop runs, then closes it. What the
     ''' act throws is kept in the returned list, for the caller to check after the dialog.
@@ -67,7 +54,7 @@ Public Class GradingSessionJobTests
                 New OMRMultiModelMapData() With {.MapId = "m1", .GradingPackageJson = packageJson, .Students = New List(Of OMRMultiModelStudentData) From {New OMRMultiModelStudentData() With {.StudentID = 1, .StudentName = "S"}}}}})
 
             Dim seen As New List(Of String)()
-            Using AnswerMessageBoxes(DialogResult.Yes, seen)
+            Using AnswerMessageBoxes(seen, DialogResult.Yes)
                 form.ButtonPublishSingleCorrectionMap.PerformClick()
             End Using
 
@@ -89,7 +76,7 @@ Public Class GradingSessionJobTests
         Dim reopened As OMRMultiModelSessionData = Nothing
         Dim publishedJson As String = Nothing
         Dim seen As New List(Of String)()
-        Using form As New FormOMRDesigner(), boxes = AnswerMessageBoxes(DialogResult.Yes, seen)
+        Using form As New FormOMRDesigner(), boxes = AnswerMessageBoxes(seen, DialogResult.Yes)
             form.Show()
             SetField(form, "_currentTemplateProject", New OMRTemplateProject() With {.TemplateName = "Model " & unique})
             form.UserControlomrPageDesigner1.PageSurface.LoadLayout(CorrectionMapLayout("Tag" & unique))
@@ -141,7 +128,7 @@ Public Class GradingSessionJobTests
         Dim name As String = "Sheet " & Guid.NewGuid().ToString("N")
         Dim seen As New List(Of String)()
         Dim templateId As Integer
-        Using versions As New FormExamSheetVersionsManager(), boxes = AnswerMessageBoxes(DialogResult.Yes, seen)
+        Using versions As New FormExamSheetVersionsManager(), boxes = AnswerMessageBoxes(seen, DialogResult.Yes)
             versions.Show()
             Dim failures = WhenDialogOpens(Of FormAnswerSheetTemplatesManager)(
                 Sub(dialog)

@@ -13,19 +13,6 @@ Public Class MainWindowJobTests
         Return DirectCast(root.Controls.Find(name, True).Single(), T)
     End Function
 
-    ''' <summary>Answers every message box that opens while the caller runs, and lists their titles.</summary>
-    Private Shared Function AnswerMessageBoxes(seen As List(Of String)) As Timer
-        Dim timer As New Timer() With {.Interval = 50}
-        AddHandler timer.Tick, Sub()
-                                   For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                                       seen.Add(box.Text)
-                                       box.DialogResult = DialogResult.OK
-                                   Next
-                               End Sub
-        timer.Start()
-        Return timer
-    End Function
-
     Private Shared Function ShapeZ(layout As OMRTemplateLayoutDefinition, id As String) As Integer
         Return layout.Shapes.Single(Function(s) s.Id = id).ZIndex
     End Function

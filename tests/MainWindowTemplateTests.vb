@@ -22,20 +22,6 @@ Public Class MainWindowTemplateTests
         Return layout
     End Function
 
-    ''' <summary>
-    ''' Acts on the next modal dialog of type T once its message loop runs.
-    ''' </summary>
-    Private Shared Sub WhenDialogOpens(Of T As Form)(act As Action(Of T))
-        Dim timer As New Timer() With {.Interval = 100}
-        AddHandler timer.Tick, Sub()
-                                   Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
-                                   If dialog Is Nothing Then Return
-                                   timer.Stop()
-                                   act(dialog)
-                               End Sub
-        timer.Start()
-    End Sub
-
     Private Shared Function TempFile(extension As String) As String
         Return Path.Combine(Path.GetTempPath(), "omr-h3-" & Guid.NewGuid().ToString("N") & extension)
     End Function

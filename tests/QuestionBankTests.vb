@@ -8,19 +8,6 @@ Imports Microsoft.Data.Sqlite
 ''' </summary>
 Public Class QuestionBankTests
 
-    ''' <summary>Answers every message box that opens while the caller runs, and lists their texts.</summary>
-    Private Shared Function AnswerMessageBoxes(answer As DialogResult, seen As List(Of String)) As Timer
-        Dim timer As New Timer() With {.Interval = 50}
-        AddHandler timer.Tick, Sub()
-                                   For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                                       seen.Add(box.Text)
-                                       box.DialogResult = answer
-                                   Next
-                               End Sub
-        timer.Start()
-        Return timer
-    End Function
-
     Private Shared Function FirstSubjectUid() As String
         SubjectRepository.EnsureCommonSubjects()
         Return SubjectRepository.GetActiveSubjects().First().SubjectUID
@@ -62,7 +49,7 @@ Public Class QuestionBankTests
             part.Cells("CorrectAnswerChoice").Value = "B"
 
             Dim seen As New List(Of String)()
-            Using AnswerMessageBoxes(DialogResult.OK, seen)
+            Using AnswerMessageBoxes(seen, DialogResult.OK)
                 DirectCast(GetField(form, "ButtonSaveQuestion"), Button).PerformClick()
             End Using
             Assert.Empty(seen)
@@ -104,7 +91,7 @@ Public Class QuestionBankTests
         Dim statement As String = "Water boils at 100 C " & Guid.NewGuid().ToString("N")
         Using form As New FormQuestionBankManager()
             Dim seenAtLoad As New List(Of String)()
-            Using AnswerMessageBoxes(DialogResult.OK, seenAtLoad)
+            Using AnswerMessageBoxes(seenAtLoad, DialogResult.OK)
                 form.Show()
             End Using
             Assert.Empty(seenAtLoad)
@@ -169,7 +156,7 @@ Public Class QuestionBankTests
             form.Show()
             DirectCast(GetField(form, "TextBoxSubjectName"), TextBox).Text = name
             Dim seen As New List(Of String)()
-            Using AnswerMessageBoxes(DialogResult.OK, seen)
+            Using AnswerMessageBoxes(seen, DialogResult.OK)
                 DirectCast(GetField(form, "ButtonAddSubject"), Button).PerformClick()
             End Using
             Assert.Single(SubjectRepository.GetActiveSubjects(), Function(s) s.SubjectName = name)

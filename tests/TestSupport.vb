@@ -80,4 +80,29 @@ Friend Module TestSupport
         SetField(GetType(OMRDatabaseManager), "IsInitialized", False)
     End Sub
 
+    ''' <summary>Answers every message box that opens while the caller runs, and lists their texts.</summary>
+    Friend Function AnswerMessageBoxes(seen As List(Of String), Optional answer As DialogResult = DialogResult.OK) As System.Windows.Forms.Timer
+        Dim timer As New System.Windows.Forms.Timer() With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                       seen.Add(box.Text)
+                                       box.DialogResult = answer
+                                   Next
+                               End Sub
+        timer.Start()
+        Return timer
+    End Function
+
+    ''' <summary>Acts on the next modal dialog of type T once its message loop runs.</summary>
+    Friend Sub WhenDialogOpens(Of T As Form)(act As Action(Of T))
+        Dim timer As New System.Windows.Forms.Timer() With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                                   If dialog Is Nothing OrElse Not dialog.Visible Then Return
+                                   timer.Stop()
+                                   act(dialog)
+                               End Sub
+        timer.Start()
+    End Sub
+
 End Module
