@@ -4,8 +4,11 @@ Imports System.IO
 Partial Public Class FormOMRDesigner
     Inherits Form
 
-    Private Const EmbeddedObjectSnapIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
-    Private Const EmbeddedObjectSnapActiveIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    ' Icon art that is not in the repository: the main form's *Base64 icon constants that have none
+    ' stand on this 1x1 transparent PNG.
+    Private Const BlankPlaceholderIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private Const EmbeddedObjectSnapIconBase64 As String = BlankPlaceholderIconBase64
+    Private Const EmbeddedObjectSnapActiveIconBase64 As String = BlankPlaceholderIconBase64
     Private _omrObjectSnapButton As OMRObjectSnapToggleButton
     Private _omrObjectSnapAltFilter As OMRObjectSnapAltMessageFilter
     Private _omrObjectSnapAltPhysicalDown As Boolean

@@ -3,10 +3,10 @@ Partial Public Class FormOMRDesigner
 
     Private OMRTR_LanguageHandlerAttached As Boolean
 
-    Private Const ClassicCutIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
-    Private Const ClassicCopyIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
-    Private Const ClassicPasteIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
-    Private Const ClassicDeleteIconBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private Const ClassicCutIconBase64 As String = BlankPlaceholderIconBase64
+    Private Const ClassicCopyIconBase64 As String = BlankPlaceholderIconBase64
+    Private Const ClassicPasteIconBase64 As String = BlankPlaceholderIconBase64
+    Private Const ClassicDeleteIconBase64 As String = BlankPlaceholderIconBase64
     Private _classicClipboardMenuInstalled As Boolean
     Private _classicLayersTypeMenu As ContextMenuStrip
     Private _classicPasteOnlyMenu As ContextMenuStrip

@@ -24,8 +24,8 @@ Partial Public Class FormOMRDesigner
     Private Const OMRHIER_AnswerMapFolderIconFile As String = ""
     Private Const OMRHIER_ChevronRightIconFile As String = ""
     Private Const OMRHIER_ChevronDownIconFile As String = ""
-    Private Const OMRHIER_AnswerMapFolderIconFallbackBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
-    Private Const OMRHIER_ChildBadgePngBase64 As String = "iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAAC0lEQVR4nGNgAAIAAAUAAXpeqz8AAAAASUVORK5CYII="
+    Private Const OMRHIER_AnswerMapFolderIconFallbackBase64 As String = BlankPlaceholderIconBase64
+    Private Const OMRHIER_ChildBadgePngBase64 As String = BlankPlaceholderIconBase64
     Private OMRHIER_ImagePage As Image
     Private OMRHIER_ImageFolderClosed As Image
     Private OMRHIER_ImageFolderOpen As Image
