@@ -412,9 +412,7 @@ Partial Public NotInheritable Class FormOMRTextBlockEditor
                 Dim oldFont As Font = If(Editor.SelectionFont, Editor.Font)
                 ' When changeSize is True, the family is kept and the size is set; when False, the
                 ' size is kept and the family is set. Style is kept either way.
-                Using newFont As New Font(If(changeSize, oldFont.FontFamily.Name, chosenFamily), If(changeSize, chosenSize, oldFont.SizeInPoints), oldFont.Style, GraphicsUnit.Point)
-                    Editor.SelectionFont = newFont
-                End Using
+                Editor.SelectionFont = New Font(If(changeSize, oldFont.FontFamily.Name, chosenFamily), If(changeSize, chosenSize, oldFont.SizeInPoints), oldFont.Style, GraphicsUnit.Point)
             Else
                 Dim totalLength As Integer = Math.Min(Editor.TextLength, start + length)
                 Dim index As Integer = start
@@ -439,10 +437,8 @@ Partial Public NotInheritable Class FormOMRTextBlockEditor
                         index += 1
                     End While
                     Try
-                        Using newFont As New Font(If(changeSize, family, chosenFamily), If(changeSize, chosenSize, runSize), style, GraphicsUnit.Point)
-                            Editor.Select(runStart, index - runStart)
-                            Editor.SelectionFont = newFont
-                        End Using
+                        Editor.Select(runStart, index - runStart)
+                        Editor.SelectionFont = New Font(If(changeSize, family, chosenFamily), If(changeSize, chosenSize, runSize), style, GraphicsUnit.Point)
                     Catch ex As ArgumentException
                     End Try
                 End While

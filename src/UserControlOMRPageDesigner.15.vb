@@ -330,6 +330,14 @@ Partial Public Class UserControlOMRPageDesigner
         End Try
 
         If String.IsNullOrWhiteSpace(pastedObjectId) Then Return False
+        ' An object the surface rejects, such as one the offset pushes past the page edge, is
+        ' taken out again before anything is committed.
+        Try
+            _pageSurface.ExportLayoutToJson()
+        Catch ex As ArgumentException
+            RemoveRuntimeDesignerObjectByIdWithoutCommit(page, pastedObjectId)
+            Return False
+        End Try
 
         ' The pasted object becomes the selection before the commit. The selection event is raised
         ' after the refresh, so listeners see the updated layout.

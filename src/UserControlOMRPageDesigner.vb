@@ -268,7 +268,7 @@ Partial Public Class UserControlOMRPageDesigner
     Private _viewportScrollbarsVisible As Boolean
 
     Private _viewportPageGridVisible As Boolean
-    Private _viewportPageGridOpacityPercent As Integer
+    Private _viewportPageGridOpacityPercent As Integer = 35
 
     Private _viewportNavigationBridgeHooked As Boolean
 

@@ -241,6 +241,36 @@ Public Class PageDesignerTests
         Assert.Equal(after.RowCount * after.ColumnCount, CountOf(PageHtml(), "data-runtime-object=""bubble"" "))
     End Sub
 
+    ' J07: a duplicate the page edge would cut off is refused, and the layout can still be saved.
+    <Fact>
+    Public Sub DuplicateOfAMarkAtThePageEdgeLeavesTheLayoutSavable()
+        Post("{""type"":""runtimeDesignerRegistrationMark"",""eventName"":""create"",""x"":208,""y"":20}")
+        Assert.False(_designer.DuplicateSelectedRuntimeDesignerObject())
+        Assert.Single(Layout.RegistrationMarks)
+        _designer.PageSurface.ExportLayoutToJson()
+    End Sub
+
+    ' J25: a new size in the text block editor leaves the text a font that can still be drawn.
+    <Fact>
+    Public Sub TextBlockEditorSizeChangeLeavesALiveFont()
+        Using form As New FormOMRTextBlockEditor(Nothing)
+            Dim editor = DirectCast(GetField(form, "Editor"), RichTextBox)
+            editor.Text = "Class"
+            DirectCast(GetField(form, "FontSizeValue"), NumericUpDown).Value = 20
+            editor.SelectAll()
+            Assert.Equal(20.0F, editor.SelectionFont.SizeInPoints)
+            Assert.True(editor.SelectionFont.GetHeight() > 0)
+        End Using
+    End Sub
+
+    ' J31: the page grid switched on is drawn with an opacity that shows it.
+    <Fact>
+    Public Sub PageGridSwitchedOnIsVisible()
+        _designer.ToggleViewportPageGrid()
+        Assert.True(_designer.ViewportPageGridVisible)
+        Assert.InRange(_designer.ViewportPageGridOpacityPercent, 5, 90)
+    End Sub
+
     ' The editor's physical Left/Right choice maps to Start/End by direction, and reopening keeps it.
     <Theory>
     <InlineData(0, 0)>
