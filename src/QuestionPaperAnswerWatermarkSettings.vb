@@ -238,8 +238,7 @@ Friend NotInheritable Class FormQuestionPaperAnswerWatermarkSettings
         ButtonOk = New Button() With {
             .Text = UiText("OK", "OK"),
             .Width = 125,
-            .Height = 34,
-            .DialogResult = DialogResult.OK
+            .Height = 34
         }
         ButtonCancel = New Button() With {
             .Text = UiText("Cancel", "Cancel"),
@@ -385,10 +384,9 @@ Friend NotInheritable Class FormQuestionPaperAnswerWatermarkSettings
                             UiText("WatermarkMessageTitle", "Watermark"),
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Information)
-            ' The OK button's DialogResult is applied to the form before Click runs, so resetting
-            ' it to None here is what keeps the dialog open after a failed check.
-            DialogResult = DialogResult.None
             TextWatermark.Focus()
+        Else
+            DialogResult = DialogResult.OK
         End If
     End Sub
 

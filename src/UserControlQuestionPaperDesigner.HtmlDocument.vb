@@ -219,7 +219,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         builder.AppendLine("const stage=document.getElementById('questionDocumentStage');")
         builder.AppendLine("const bar=document.getElementById('questionTextDirectionBar');")
         builder.AppendLine("const NS='http://www.w3.org/2000/svg';")
-        builder.AppendLine("const st={current:cfg.currentPageIndex,frameMode:false,textMode:false,lineMode:false,smartText:'',snapEnabled:!!cfg.snapEnabled,altDown:false,selected:null,formatOpen:false,menuShown:false,pan:false,bubbles:[],autoDone:{},linkSig:'',toolbarSig:'',fontPt:0,typingTimer:0};")
+        builder.AppendLine("const st={current:cfg.currentPageIndex,frameMode:false,textMode:false,lineMode:false,smartText:'',snapEnabled:!!cfg.snapEnabled,altDown:false,selected:null,formatOpen:false,menuShown:false,pan:false,bubbles:[],autoDone:{},linkSig:'',toolbarSig:'',fontPt:0};")
         builder.AppendLine("const transientSelector='.qp-frame-resize-handle,.qp-frame-move-handle,.qp-frame-draw-preview,.qp-line-handle,.qp-line-move-handle,.qp-line-draw-preview,.qp-line-snap-indicator,.qp-image-handle,.qp-pagination-caret-marker';")
         builder.AppendLine("function post(message){try{if(window.chrome&&window.chrome.webview){window.chrome.webview.postMessage(message);}}catch(e){}}")
         builder.AppendLine("function num(v,f){const n=Number(v);return Number.isFinite(n)?n:f;}")
@@ -562,7 +562,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         builder.AppendLine("document.addEventListener('keyup',function(e){if(e.key==='Alt'){e.preventDefault();st.altDown=false;post({type:'lineSnapState',enabled:st.snapEnabled,altDown:false});}},true);")
         builder.AppendLine("window.addEventListener('blur',function(){if(st.altDown){st.altDown=false;post({type:'lineSnapState',enabled:st.snapEnabled,altDown:false});}});")
         builder.AppendLine("function hookEditor(editor){")
-        builder.AppendLine("editor.addEventListener('input',function(){if(st.fontPt){convertFontSize(editor);}if(editor.querySelector('[data-qp-numbering]')){renumber(editor);}clearTimeout(st.typingTimer);st.typingTimer=setTimeout(function(){changed(editor,'Typing','typing:'+pageIndexOf(editor));},250);});")
+        builder.AppendLine("editor.addEventListener('input',function(){if(st.fontPt){convertFontSize(editor);}if(editor.querySelector('[data-qp-numbering]')){renumber(editor);}clearTimeout(editor.typingTimer);editor.typingTimer=setTimeout(function(){changed(editor,'Typing','typing:'+pageIndexOf(editor));},250);});")
         builder.AppendLine("editor.addEventListener('focusin',function(){selectPageFromEditor(editor);});}")
         builder.AppendLine("function renderObjects(editor){editor.querySelectorAll('.qp-text-frame').forEach(renderFrame);editor.querySelectorAll('.qp-line-object').forEach(renderLine);}")
         ' In-page direction bar (dockable).

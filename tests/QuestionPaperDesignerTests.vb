@@ -176,4 +176,30 @@ Public Class QuestionPaperDesignerTests
         End Using
     End Sub
 
+    ' Blank watermark text keeps the dialog open (Mono closed it); OK with text then closes it and applies the text.
+    <Fact>
+    Public Sub WatermarkDialogStaysOpenOnBlankTextUntilOk()
+        Using designer = NewQuestionPaperDesigner()
+            Dim seen As New List(Of String)
+            WhenDialogOpens(Of FormQuestionPaperAnswerWatermarkSettings)(
+                Sub(dialog)
+                    DirectCast(GetField(dialog, "CheckShowWatermark"), CheckBox).Checked = True
+                    Dim text = DirectCast(GetField(dialog, "TextWatermark"), TextBox)
+                    text.Text = " "
+                    Using AnswerMessageBoxes(seen)
+                        DirectCast(GetField(dialog, "ButtonOk"), Button).PerformClick()
+                    End Using
+                    ' Runs only if the dialog is still open once its message loop has turned.
+                    WhenDialogOpens(Of FormQuestionPaperAnswerWatermarkSettings)(
+                        Sub(same)
+                            text.Text = "Key"
+                            DirectCast(GetField(same, "ButtonOk"), Button).PerformClick()
+                        End Sub)
+                End Sub)
+            CallMember(designer, "ToolboxAnswerWatermarkButton_Click", Nothing, EventArgs.Empty)
+            Assert.Single(seen)
+            Assert.Equal("Key", GetField(designer, "QuestionPaperWatermarkTextValue"))
+        End Using
+    End Sub
+
 End Class

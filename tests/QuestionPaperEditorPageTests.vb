@@ -126,41 +126,46 @@ Public Class QuestionPaperEditorPageTests
     End Sub
 
     ''' <summary>
-    ''' Runs the page in headless Chromium (Debian's package), calls a few host functions and hands
-    ''' what the page posted back to the host. Without Chromium on the machine there is nothing to run.
+    ''' Runs the page in headless Chromium (Debian's package) with script after the page's own, its
+    ''' posts collected; the script hands its result object to done(r). Nothing without Chromium.
     ''' </summary>
+    Private Shared Function RunInChromium(designer As UserControlQuestionPaperDesigner, script As String) As JsonDocument
+        Dim browser = {"/usr/bin/chromium", "/usr/bin/chromium-browser"}.FirstOrDefault(AddressOf IO.File.Exists)
+        If browser Is Nothing Then Return Nothing
+        Dim harness = "<script>(function(){const posted=[];window.chrome=window.chrome||{};window.chrome.webview={postMessage:function(m){posted.push(m);}};" &
+            "function done(r){r.posted=posted;const pre=document.createElement('pre');pre.id='qpResult';pre.textContent=JSON.stringify(r);document.body.appendChild(pre);}" &
+            script & "})();</script>"
+        Dim file = Path.Combine(Path.GetTempPath(), "qp-editor-" & Guid.NewGuid().ToString("N") & ".html")
+        IO.File.WriteAllText(file, BuildPage(designer).Replace("</body>", harness & "</body>"), Encoding.UTF8)
+        Dim dom As String
+        Try
+            Using run = Process.Start(New ProcessStartInfo(browser, "--headless --no-sandbox --disable-gpu --virtual-time-budget=5000 --dump-dom file://" & file) With {
+                .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+                dom = run.StandardOutput.ReadToEnd()
+                run.WaitForExit(60000)
+            End Using
+        Finally
+            IO.File.Delete(file)
+        End Try
+        Return JsonDocument.Parse(Net.WebUtility.HtmlDecode(Regex.Match(dom, "<pre id=""qpResult"">(.*?)</pre>", RegexOptions.Singleline).Groups(1).Value))
+    End Function
+
+    ''' <summary>Calls a few host functions in the page run in Chromium and hands what it posted back to the host.</summary>
     <Fact>
     Public Sub PageRunInChromiumPostsWhatTheHostTakes()
-        Dim browser = {"/usr/bin/chromium", "/usr/bin/chromium-browser"}.FirstOrDefault(AddressOf File.Exists)
-        If browser Is Nothing Then Return
-
         Using designer = NewQuestionPaperDesigner()
             designer.DocumentModel.Pages(0).EditorHtml = "<p>Intro</p>"
             Dim block = "<div class=""qp-question-bank-block"" data-question-type=""TrueFalse"" data-source-question-id=""42"" data-source-part-number=""1"" data-correct-answer-code=""P1=T""><p class=""qp-question-bank-stem qp-question-bank-true-false-stem"">1. Sky is blue <span class=""qp-question-bank-true-false-answer"">( )</span></p></div>"
-            Dim harness = "<script>(function(){const posted=[];window.chrome=window.chrome||{};window.chrome.webview={postMessage:function(m){posted.push(m);}};const r={};" &
+            Dim script = "const r={};" &
                 "r.insert=window.questionPaperInsertQuestionBankHtml(" & JsonSerializer.Serialize(Convert.ToBase64String(Encoding.UTF8.GetBytes(block))) & ");" &
                 "r.paste=window.questionPaperPasteClipboard('x','',false);" &
                 "r.border=window.questionPaperApplyPageBorderInPlace({pageCount:5});" &
                 "window.setTrueFalseBubbleOptions([{id:'B-T',name:'Q001-1-T',questionType:'TrueFalse',questionOrder:1,paragraphOrder:1,bubbleOrderIndex:0,selected:false},{id:'B-F',name:'Q001-1-F',questionType:'TrueFalse',questionOrder:1,paragraphOrder:1,bubbleOrderIndex:1,selected:false}]);" &
                 "window.questionPaperToggleLineDrawMode();" &
                 "r.snapshot=window.questionPaperApplyHistorySnapshot({pages:['<p>A</p>','<p>B</p>','<p>C</p>'],currentPageIndex:2,direction:'ltr',alignment:'left',contentInsetCss:'10mm',pageBorderHtml:'',pageBackgroundCss:'#FFFFFF',lineBorderReachMm:0,gridVisible:false});" &
-                "r.sections=document.querySelectorAll('section.question-page').length;r.current=document.querySelector('.current-page').dataset.pageIndex;" &
-                "r.posted=posted;const pre=document.createElement('pre');pre.id='qpResult';pre.textContent=JSON.stringify(r);document.body.appendChild(pre);})();</script>"
-            Dim file = Path.Combine(Path.GetTempPath(), "qp-editor-" & Guid.NewGuid().ToString("N") & ".html")
-            IO.File.WriteAllText(file, BuildPage(designer).Replace("</body>", harness & "</body>"), Encoding.UTF8)
-            Dim dom As String
-            Try
-                Using run = Process.Start(New ProcessStartInfo(browser, "--headless --no-sandbox --disable-gpu --dump-dom file://" & file) With {
-                    .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
-                    dom = run.StandardOutput.ReadToEnd()
-                    run.WaitForExit(60000)
-                End Using
-            Finally
-                IO.File.Delete(file)
-            End Try
-
-            Dim json = Net.WebUtility.HtmlDecode(Regex.Match(dom, "<pre id=""qpResult"">(.*?)</pre>", RegexOptions.Singleline).Groups(1).Value)
-            Using result = JsonDocument.Parse(json)
+                "r.sections=document.querySelectorAll('section.question-page').length;r.current=document.querySelector('.current-page').dataset.pageIndex;done(r);"
+            Using result = RunInChromium(designer, script)
+                If result Is Nothing Then Return
                 Dim root = result.RootElement
                 Assert.True(root.GetProperty("insert").GetBoolean())
                 Assert.Equal("no-range", root.GetProperty("paste").GetString())
@@ -182,6 +187,25 @@ Public Class QuestionPaperEditorPageTests
                 Assert.Contains("data-source-question-id=""42""", stored)
                 Assert.Contains("qp-question-bank-true-false-correct-mark", stored)
             End Using
+        End Using
+    End Sub
+
+    ' Typing on page 1, then on page 2 before page 1's typing pause has passed: both pages reach the model.
+    <Fact>
+    Public Sub TypingOnTwoPagesInQuickSuccessionPostsBoth()
+        Using designer = NewQuestionPaperDesigner()
+            designer.AddNewPage()
+            Dim script = "const eds=document.querySelectorAll('.question-page-editor');" &
+                "eds[0].innerHTML='<p>one</p>';eds[0].dispatchEvent(new Event('input'));" &
+                "setTimeout(function(){eds[1].innerHTML='<p>two</p>';eds[1].dispatchEvent(new Event('input'));},100);" &
+                "setTimeout(function(){done({});},1000);"
+            Using result = RunInChromium(designer, script)
+                If result Is Nothing Then Return
+                For Each message In result.RootElement.GetProperty("posted").EnumerateArray().Where(Function(m) m.GetProperty("type").GetString() = "editorChanged")
+                    Deliver(designer, message.GetRawText())
+                Next
+            End Using
+            Assert.Equal(New String() {"<p>one</p>", "<p>two</p>"}, designer.DocumentModel.Pages.Select(Function(p) p.EditorHtml).ToArray())
         End Using
     End Sub
 
