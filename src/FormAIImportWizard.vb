@@ -910,11 +910,12 @@ Public Class FormAIImportWizard
             Next
             Return True
         End If
+        SubjectRepository.EnsureCommonSubjects()
         Dim subjects = SubjectRepository.GetActiveSubjects()
         Dim subjectName = InputBox(AiWizardLocalization.T("Subject of the imported questions:"), AiWizardLocalization.T("Add to Database"), If(subjects.Count > 0, subjects(0).SubjectName, String.Empty)).Trim()
         Dim subject = subjects.FirstOrDefault(Function(found) String.Equals(found.SubjectName, subjectName, StringComparison.OrdinalIgnoreCase))
         If subject Is Nothing Then Return False
-        Return OMRQuestionJsonImporter.ImportFromJson(owner, ReviewedJson(payload), subject.SubjectUID, 1D) IsNot Nothing
+        Return OMRQuestionJsonImporter.ImportFromFile(owner, subject.SubjectUID, 1D, ReviewedJson(payload)) IsNot Nothing
     End Function
 
     Private Shared Function JsonOpts() As JsonSerializerOptions

@@ -1343,6 +1343,11 @@ Public Partial Class FormExamQuestionBlocksManager
 
         AddBlockGridColumns()
 
+        ' The record type is given before the grid binds, so the columns find their properties
+        ' while the list is still empty (Mono leaves bound cells blank otherwise).
+        BindingSourceBlocks.DataSource =
+            GetType(ExamQuestionBlockRecord)
+
         DataGridViewBlocks.DataSource =
             BindingSourceBlocks
 

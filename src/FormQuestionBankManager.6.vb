@@ -561,23 +561,22 @@ Partial Public Class FormQuestionBankManager
     ''' Does nothing when there is no current row or the current row is the empty new-row
     ''' placeholder.
     ''' </summary>
-    ''' <summary>
-    ''' Leaves the current cell before clearing. Under Mono the grid otherwise moves its current
-    ''' cell onto the placeholder new row during Clear and keeps a cell that no longer belongs to
-    ''' the grid, so the next Clear throws.
-    ''' </summary>
-    Private Shared Sub ClearGridRows(grid As DataGridView)
-        grid.CancelEdit()
-        grid.CurrentCell = Nothing
-        grid.Rows.Clear()
-    End Sub
-
     Private Shared Sub RemoveCurrentGridRow(grid As DataGridView)
         If grid.CurrentRow Is Nothing OrElse grid.CurrentRow.IsNewRow Then
             Return
         End If
 
         grid.Rows.Remove(grid.CurrentRow)
+    End Sub
+
+    ''' <summary>
+    ''' Drops the current cell's edit before clearing. Under Mono a seeded first row's cell is in
+    ''' edit mode with an empty editor that cannot be committed, so the current cell could not
+    ''' leave the removed rows and would stay on a cell that no longer belongs to the grid.
+    ''' </summary>
+    Private Shared Sub ClearGridRows(grid As DataGridView)
+        grid.CancelEdit()
+        grid.Rows.Clear()
     End Sub
 
 

@@ -278,6 +278,7 @@ Partial Public Class FormQuestionBankManager
             If DataGridViewParts.Rows.Count > 0 Then
                 Dim firstRow = DataGridViewParts.Rows(0)
                 If Not firstRow.IsNewRow AndAlso String.IsNullOrWhiteSpace(CellText(firstRow, "PartText")) AndAlso String.IsNullOrWhiteSpace(CellText(firstRow, "CorrectAnswerText")) Then
+                    DataGridViewParts.CancelEdit()
                     DataGridViewParts.Rows.Remove(firstRow)
                     partNumber = 1
                 End If
@@ -444,7 +445,7 @@ Partial Public Class FormQuestionBankManager
             Next
             If DataGridViewParts.Rows.Count > 0 AndAlso Not DataGridViewParts.Rows(0).IsNewRow AndAlso String.IsNullOrWhiteSpace(CellText(DataGridViewParts.Rows(0), "PartText")) AndAlso
                String.IsNullOrWhiteSpace(CellText(DataGridViewParts.Rows(0), "CorrectAnswerChoice")) Then
-                DataGridViewParts.CurrentCell = Nothing
+                DataGridViewParts.CancelEdit()
                 DataGridViewParts.Rows.RemoveAt(0)
                 partNumber = 1
             End If

@@ -9,8 +9,8 @@ Imports System.Text.Json
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Static entry point for the JSON import. The private constructor leaves ImportFromFile and
-''' ImportFromJson as the only ways in.
+''' Static entry point for the JSON import. The private constructor leaves ImportFromFile as the
+''' only way in.
 ''' </summary>
 Public NotInheritable Class OMRQuestionJsonImporter
     ' ====================== [PUBLIC RESULT TYPE] ======================
@@ -48,7 +48,8 @@ Public NotInheritable Class OMRQuestionJsonImporter
 
     ' ====================== [PUBLIC IMPORT METHOD] ======================
 
-    Public Shared Function ImportFromFile(owner As Form, subjectUid As String, defaultScore As Decimal) As ImportResult
+    ''' <summary>jsonText, such as the AI import wizard's reviewed JSON, stands in for a chosen file.</summary>
+    Public Shared Function ImportFromFile(owner As Form, subjectUid As String, defaultScore As Decimal, Optional jsonText As String = Nothing) As ImportResult
         ' These checks throw rather than show a message, so callers must catch them. Every later
         ' failure ends in a message box and a Nothing result.
         If String.IsNullOrWhiteSpace(subjectUid) Then Throw New InvalidOperationException("Select a subject first.")
@@ -60,75 +61,66 @@ Public NotInheritable Class OMRQuestionJsonImporter
             .CheckFileExists = True,
             .Multiselect = False
         }
-            ' Nothing means nothing was saved. This covers a cancelled file dialog, an invalid
+            ' Nothing means nothing was saved. This covers a cancelled file dialog, an unreadable
             ' file and a cancelled review.
-            If dialog.ShowDialog(owner) <> DialogResult.OK Then Return Nothing
-            Return ImportFromJson(owner, File.ReadAllText(dialog.FileName, Encoding.UTF8), subjectUid, defaultScore)
+            If jsonText Is Nothing AndAlso dialog.ShowDialog(owner) <> DialogResult.OK Then Return Nothing
+
+            Dim kind As String = String.Empty
+            Dim candidates As List(Of Candidate)
+            Try
+                ' All values are pulled out as strings before the document is disposed.
+                ' JsonElement values can't be used once their JsonDocument is gone.
+                Using doc = JsonDocument.Parse(If(jsonText, File.ReadAllText(dialog.FileName, Encoding.UTF8)))
+                    Dim root = doc.RootElement
+                    If root.ValueKind <> JsonValueKind.Object Then Throw New InvalidDataException("JSON root must be an object.")
+
+                    Dim schemaVersion = PropertyRequired(root, "schemaVersion")
+                    ' GetInt32 throws FormatException for a value like 1.5 or one too large. The
+                    ' outer Catch turns that into the same warning.
+                    If schemaVersion.ValueKind <> JsonValueKind.Number OrElse schemaVersion.GetInt32() <> 1 Then
+                        Throw New InvalidDataException("Only schemaVersion 1 is supported.")
+                    End If
+
+                    ' Matching is ordinal and case-sensitive, so "Essay" or "Multiple_Choice" is
+                    ' rejected. The value is trimmed and limited to 40 characters.
+                    kind = StringRequired(root, "dataType", 40)
+                    ' fill_blank and word_bank both map to WordBank. Later branching therefore
+                    ' goes by kind, not by typeCode.
+                    Dim typeCode = TypeFromJson(kind)
+                    If typeCode.Length = 0 Then Throw New InvalidDataException("Unsupported JSON type in the Question Bank: " & kind)
+
+                    ' ArrayRequired enforces only the upper bound of 1000, so an empty array is
+                    ' rejected separately.
+                    Dim questions = ArrayRequired(root, "questions", 1000)
+                    If questions.GetArrayLength() = 0 Then Throw New InvalidDataException("The file contains no questions.")
+
+                    candidates = New List(Of Candidate)()
+                    Dim i As Integer
+                    ' The first invalid question aborts the whole file, and nothing is offered for
+                    ' review. i is 1-based to match how people count questions.
+                    For Each item In questions.EnumerateArray()
+                        i += 1
+                        Try
+                            candidates.Add(ParseQuestion(item, kind, typeCode, subjectUid, defaultScore))
+                        Catch ex As Exception When TypeOf ex Is InvalidDataException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is FormatException
+                            Throw New InvalidDataException("Question " & i.ToString(CultureInfo.CurrentCulture) & ": " & ex.Message, ex)
+                        End Try
+                    Next
+                End Using
+            Catch ex As Exception
+                MessageBox.Show(
+                    owner,
+                    "Unable to read the JSON file:" & Environment.NewLine & ex.Message,
+                    "Import JSON",
+                    MessageBoxButtons.OK,
+                    MessageBoxIcon.Warning)
+                Return Nothing
+            End Try
+
+            ' candidates is always assigned here, because every failure path above has already
+            ' returned.
+            Return ReviewAndImport(owner, candidates, kind, subjectUid)
         End Using
-    End Function
-
-    ''' <summary>
-    ''' The same import for JSON text that is already in memory, such as the reviewed JSON of the AI
-    ''' import wizard.
-    ''' </summary>
-    Public Shared Function ImportFromJson(owner As Form, jsonText As String, subjectUid As String, defaultScore As Decimal) As ImportResult
-        If String.IsNullOrWhiteSpace(subjectUid) Then Throw New InvalidOperationException("Select a subject first.")
-        If defaultScore <= 0D Then Throw New InvalidOperationException("Enter a score greater than zero.")
-        Dim kind As String = String.Empty
-        Dim candidates As List(Of Candidate)
-        Try
-            ' All values are pulled out as strings before the document is disposed.
-            ' JsonElement values can't be used once their JsonDocument is gone.
-            Using doc = JsonDocument.Parse(jsonText)
-                Dim root = doc.RootElement
-                If root.ValueKind <> JsonValueKind.Object Then Throw New InvalidDataException("JSON root must be an object.")
-
-                Dim schemaVersion = PropertyRequired(root, "schemaVersion")
-                ' GetInt32 throws FormatException for a value like 1.5 or one too large. The
-                ' outer Catch turns that into the same warning.
-                If schemaVersion.ValueKind <> JsonValueKind.Number OrElse schemaVersion.GetInt32() <> 1 Then
-                    Throw New InvalidDataException("Only schemaVersion 1 is supported.")
-                End If
-
-                ' Matching is ordinal and case-sensitive, so "Essay" or "Multiple_Choice" is
-                ' rejected. The value is trimmed and limited to 40 characters.
-                kind = StringRequired(root, "dataType", 40)
-                ' fill_blank and word_bank both map to WordBank. Later branching therefore
-                ' goes by kind, not by typeCode.
-                Dim typeCode = TypeFromJson(kind)
-                If typeCode.Length = 0 Then Throw New InvalidDataException("Unsupported JSON type in the Question Bank: " & kind)
-
-                ' ArrayRequired enforces only the upper bound of 1000, so an empty array is
-                ' rejected separately.
-                Dim questions = ArrayRequired(root, "questions", 1000)
-                If questions.GetArrayLength() = 0 Then Throw New InvalidDataException("The file contains no questions.")
-
-                candidates = New List(Of Candidate)()
-                Dim i As Integer
-                ' The first invalid question aborts the whole file, and nothing is offered for
-                ' review. i is 1-based to match how people count questions.
-                For Each item In questions.EnumerateArray()
-                    i += 1
-                    Try
-                        candidates.Add(ParseQuestion(item, kind, typeCode, subjectUid, defaultScore))
-                    Catch ex As Exception When TypeOf ex Is InvalidDataException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is FormatException
-                        Throw New InvalidDataException("Question " & i.ToString(CultureInfo.CurrentCulture) & ": " & ex.Message, ex)
-                    End Try
-                Next
-            End Using
-        Catch ex As Exception
-            MessageBox.Show(
-                owner,
-                "Unable to read the JSON file:" & Environment.NewLine & ex.Message,
-                "Import JSON",
-                MessageBoxButtons.OK,
-                MessageBoxIcon.Warning)
-            Return Nothing
-        End Try
-
-        ' candidates is always assigned here, because every failure path above has already
-        ' returned.
-        Return ReviewAndImport(owner, candidates, kind, subjectUid)
     End Function
 
     ' ====================== [TYPE AND PARSING HELPERS] ======================

@@ -109,20 +109,29 @@ Public Class QuestionBankTests
             Dim parts = DirectCast(GetField(form, "DataGridViewParts"), DataGridView).Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).ToList()
             Assert.Equal(statement, CStr(parts.Single().Cells("PartText").Value))
             Assert.Equal("T", CStr(parts.Single().Cells("CorrectAnswerChoice").Value))
+
+            ' The grids keep working after the empty first part gave way: saving reloads them.
+            DirectCast(GetField(form, "TextBoxQuestionText"), TextBox).Text = statement
+            Dim addOption = DirectCast(GetField(form, "ButtonAddOption"), Button)
+            addOption.PerformClick() : addOption.PerformClick()
+            Dim seen As New List(Of String)()
+            Using AnswerMessageBoxes(seen, DialogResult.OK)
+                DirectCast(GetField(form, "ButtonSaveQuestion"), Button).PerformClick()
+            End Using
+            Assert.Empty(seen)
+            Assert.Single(QuestionBankRepository.SearchQuestions(statement, "", "TrueFalse", Nothing))
         End Using
     End Sub
 
     <Fact>
-    Public Sub AiJsonFileParsedEditedSavedAndAddedToTheItemBank()
+    Public Sub AiJsonParsedEditedAndAddedToTheItemBankOfASeededSubjectOnAFreshDataFolder()
         Dim unique As String = Guid.NewGuid().ToString("N")
-        Dim file As String = Path.Combine(Path.GetTempPath(), unique & ".json")
-        IO.File.WriteAllText(file, "{""schemaVersion"":1,""dataType"":""multiple_choice"",""questions"":[" &
-            "{""text"":""2+2?"",""options"":[{""code"":""A"",""text"":""3""},{""code"":""B"",""text"":""4""}],""correctAnswer"":""B""}," &
-            "{""text"":""3+3?"",""options"":[{""code"":""A"",""text"":""6""},{""code"":""B"",""text"":""7""}],""correctAnswer"":""A""}]}")
-        Dim reviewed As String
+        Dim payload As AiImportPayload
         Using wizard As New FormAIImportWizard()
             DirectCast(GetField(wizard, "cboType"), ComboBox).SelectedIndex = CInt(AiImportKind.MultipleChoice)
-            CallMember(wizard, "LoadJsonText", IO.File.ReadAllText(file))
+            CallMember(wizard, "LoadJsonText", "{""schemaVersion"":1,""dataType"":""multiple_choice"",""questions"":[" &
+                "{""text"":""2+2?"",""options"":[{""code"":""A"",""text"":""3""},{""code"":""B"",""text"":""4""}],""correctAnswer"":""B""}," &
+                "{""text"":""3+3?"",""options"":[{""code"":""A"",""text"":""6""},{""code"":""B"",""text"":""7""}],""correctAnswer"":""A""}]}")
             Dim rows = DirectCast(GetField(wizard, "lstPreview"), ListView).Items
             Assert.Equal(2, rows.Count)
             ' The row editor parses the edited record and puts it in the row's Tag.
@@ -130,23 +139,54 @@ Public Class QuestionBankTests
                 rows(0).Tag = FormAIImportWizard.ParseStructuredQuestion(edited.RootElement, AiImportKind.MultipleChoice)
             End Using
             CallMember(wizard, "ValidateRows")
-            reviewed = FormAIImportWizard.ReviewedJson(DirectCast(CallMember(wizard, "ReviewedPayload"), AiImportPayload))
+            payload = DirectCast(CallMember(wizard, "ReviewedPayload"), AiImportPayload)
         End Using
-        IO.File.WriteAllText(file, reviewed)
 
-        ' OMRQuestionJsonImporter reads the saved file; its candidates enter the item bank through
-        ' the store's insert that follows the licence check.
-        Dim subjectUid = FirstSubjectUid()
-        Using document = JsonDocument.Parse(IO.File.ReadAllText(file))
-            Assert.Equal("multiple_choice", document.RootElement.GetProperty("dataType").GetString())
-            For Each question In document.RootElement.GetProperty("questions").EnumerateArray()
-                Dim candidate = CallMember(GetType(OMRQuestionJsonImporter), "ParseQuestion", question, "multiple_choice", "MultipleChoice", subjectUid, 1D)
-                OMRReusableQuestionItemStore.CaptureQuestion(DirectCast(GetField(candidate, "Data"), QuestionBankRepository.QuestionEditData))
-            Next
+        ' A fresh data folder holds no subjects until the common ones are seeded.
+        Dim dataHome = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Path.GetTempPath(), unique))
+        ForgetDatabaseInitialization()
+        Try
+            ' Add to Database asks for the subject, then OMRQuestionJsonImporter offers the reviewed
+            ' questions for review; saving them is refused without a lease, so the review is closed.
+            Dim reviewed As New List(Of QuestionBankRepository.QuestionEditData)()
+            WhenDialogOpens(Of Form)(Sub(box)
+                                         box.Controls.OfType(Of TextBox)().Single().Text = "Accounting"
+                                         WhenDialogOpens(Of Form)(Sub(review)
+                                                                      For Each row As DataGridViewRow In review.Controls(0).Controls.OfType(Of DataGridView)().Single().Rows
+                                                                          reviewed.Add(DirectCast(GetField(row.Tag, "Data"), QuestionBankRepository.QuestionEditData))
+                                                                      Next
+                                                                      review.Close()
+                                                                  End Sub)
+                                         box.AcceptButton.PerformClick()
+                                     End Sub)
+            FormAIImportWizard.ImportReviewedPayload(Nothing, payload)
+            ' The reviewed items enter the item bank through the store's insert that follows the
+            ' licence check.
+            reviewed.ForEach(Sub(data) OMRReusableQuestionItemStore.CaptureQuestion(data))
+            Dim accounting = SubjectRepository.GetActiveSubjects().Single(Function(subject) subject.SubjectName = "Accounting").SubjectUID
+            Dim saved = OMRReusableQuestionItemStore.GetItems(accounting, "MultipleChoice").Single(Function(item) item.Text = "Edited " & unique)
+            Assert.Equal("B", saved.AnswerCode)
+            Assert.Equal(2, saved.Options.Count)
+        Finally
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", dataHome)
+            ForgetDatabaseInitialization()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub JsonImportOfAnUnreadableFileWarnsAndSavesNothing()
+        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".json")
+        Dim seen As New List(Of String)()
+        ' A file held open without sharing cannot be read.
+        Using locked As New FileStream(file, FileMode.CreateNew, FileAccess.Write, FileShare.None), boxes = AnswerMessageBoxes(seen)
+            WhenDialogOpens(Of Form)(Sub(dialog)
+                                         dialog.Controls.OfType(Of ComboBox)().Single(Function(box) box.GetType() Is GetType(ComboBox) AndAlso box.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+                                         dialog.Controls.OfType(Of Button)().Single(Function(button) button.Text = "Open").PerformClick()
+                                     End Sub)
+            Assert.Null(OMRQuestionJsonImporter.ImportFromFile(Nothing, FirstSubjectUid(), 1D))
         End Using
-        Dim saved = OMRReusableQuestionItemStore.GetItems(subjectUid, "MultipleChoice").Single(Function(item) item.Text = "Edited " & unique)
-        Assert.Equal("B", saved.AnswerCode)
-        Assert.Equal(2, saved.Options.Count)
+        Assert.Equal({"Import JSON"}, seen)
     End Sub
 
     <Fact>
@@ -166,7 +206,7 @@ Public Class QuestionBankTests
     End Sub
 
     <Fact>
-    Public Sub ExamQuestionBlockSavedAndReadBack()
+    Public Sub ExamQuestionBlockSavedAndShownInTheBlocksGrid()
         Dim unique As String = Guid.NewGuid().ToString("N")
         Dim subjectId As Integer = SubjectRepository.AddSubject("Blocks " & unique, Nothing, Nothing)
         Dim examId, templateId As Integer
@@ -181,14 +221,19 @@ Public Class QuestionBankTests
         End Using
         Dim versionId = ExamSheetVersionRepository.InsertVersionFromTemplate(examId, templateId, "A", "Draft", False, False)
 
-        Dim blockId = ExamQuestionBlockRepository.InsertBlock(versionId, 1, " Part one ", "MultipleChoice", 1, 10, 4, 5, 10, 20, 80, 60, "{""shuffle"":true}")
+        ExamQuestionBlockRepository.InsertBlock(versionId, 1, " Part one ", "MultipleChoice", 1, 10, 4, 5, 10, 20, 80, 60, "{""shuffle"":true}")
 
-        Dim block = ExamQuestionBlockRepository.GetBlocksForVersion(versionId).Single()
-        Assert.Equal(blockId, block.QuestionBlockID)
-        Assert.Equal("Part one", block.BlockTitle)
-        Assert.Equal(10, block.QuestionCount)
-        Assert.Equal(80.0R, block.WidthMm)
-        Assert.Equal("Blocks " & unique, block.SubjectName)
+        ' The blocks manager lists the chosen version's blocks with their values.
+        Using form As New FormExamQuestionBlocksManager()
+            form.Show()
+            Dim versions = DirectCast(GetField(form, "ComboBoxExamSheetVersion"), ComboBox)
+            versions.SelectedItem = versions.Items.Cast(Of Object)().Single(Function(item) DirectCast(GetField(item, "VersionRecord"), ExamSheetVersionRecord).ExamSheetVersionID = versionId)
+            Assert.StartsWith("Blocks " & unique, versions.Text)
+            Dim row = DirectCast(GetField(form, "DataGridViewBlocks"), DataGridView).Rows.Cast(Of DataGridViewRow)().Single()
+            Assert.Equal("Part one", row.Cells("ColumnBlockTitle").Value)
+            Assert.Equal(10, row.Cells("ColumnQuestionCount").Value)
+            Assert.Equal(80.0R, row.Cells("ColumnWidth").Value)
+        End Using
     End Sub
 
     <Fact>
