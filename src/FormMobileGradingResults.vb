@@ -130,6 +130,7 @@ Public Class FormMobileGradingResults
         _contentSplit.Panel2.Controls.Add(detailsGroup)
 
         Controls.Add(_contentSplit)
+        _contentSplit.BringToFront()
 
         ' The handlers are attached after every control exists, so no handler runs against a field
         ' that has not been assigned yet.

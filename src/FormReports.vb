@@ -30,6 +30,8 @@ Public Class FormReports
         BackColor = Color.White
         Font = New Font("Segoe UI", 9.0F, FontStyle.Regular)
 
+        Controls.Add(CreateReportContentPanel())
+
         _filtersPanel = New Panel() With {
                        .Name = "PanelReportFilters",
                        .Dock = DockStyle.Top,
@@ -150,8 +152,6 @@ Public Class FormReports
                    }
         statusPanel.Controls.Add(_statusLabel)
         Controls.Add(statusPanel)
-
-        Controls.Add(CreateReportContentPanel())
 
         AddHandler _examCombo.SelectedIndexChanged, AddressOf ExamCombo_SelectedIndexChanged
         AddHandler _chartDataCombo.SelectedIndexChanged, AddressOf ChartSettings_Changed
@@ -590,7 +590,21 @@ Public Class FormReports
                                                }
                                                    If dialog.ShowDialog(gradesForm) <> DialogResult.OK Then Return
                                                    Try
-                                                       IO.File.WriteAllText(dialog.FileName, SessionGradesCsvText(table), New UTF8Encoding(False))
+                                                       Dim builder As New List(Of String)()
+                                                       builder.Add(String.Join(",", table.Columns.Cast(Of DataGridViewColumn)().Select(Function(c) CsvCell(c.HeaderText))))
+                                                       For Each tableRow As DataGridViewRow In table.Rows
+                                                           If tableRow.IsNewRow Then Continue For
+                                                           ' Cells are converted with the current culture, so
+                                                           ' counts and the received time in the file follow
+                                                           ' the user's locale while score and percent are
+                                                           ' already invariant text.
+                                                           builder.Add(String.Join(",", tableRow.Cells.Cast(Of DataGridViewCell)().Select(Function(c) CsvCell(Convert.ToString(c.Value, Globalization.CultureInfo.CurrentCulture)))))
+                                                       Next
+                                                       ' The encoding is created without a BOM, so the
+                                                       ' explicit U+FEFF writes exactly one UTF-8 BOM,
+                                                       ' letting spreadsheet programs detect UTF-8 for
+                                                       ' non-Latin names.
+                                                       IO.File.WriteAllText(dialog.FileName, ChrW(&HFEFF) & String.Join(Environment.NewLine, builder), New UTF8Encoding(False))
                                                        MessageBox.Show(gradesForm, "Session report exported.", "OMR Sheet Designer", MessageBoxButtons.OK, MessageBoxIcon.Information)
                                                    Catch exportError As Exception
                                                        MessageBox.Show(gradesForm, exportError.Message, "Export failed", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -604,23 +618,6 @@ Public Class FormReports
             gradesForm.ShowDialog(Me)
         End Using
     End Sub
-
-    ''' <summary>
-    ''' The CSV text of the session grades table: a header line, then one line per row.
-    ''' </summary>
-    Friend Shared Function SessionGradesCsvText(table As DataGridView) As String
-        Dim builder As New List(Of String)()
-        builder.Add(String.Join(",", table.Columns.Cast(Of DataGridViewColumn)().Select(Function(c) CsvCell(c.HeaderText))))
-        For Each tableRow As DataGridViewRow In table.Rows
-            If tableRow.IsNewRow Then Continue For
-            ' Cells are converted with the current culture, so counts and the received time in the
-            ' file follow the user's locale while score and percent are already invariant text.
-            builder.Add(String.Join(",", tableRow.Cells.Cast(Of DataGridViewCell)().Select(Function(c) CsvCell(Convert.ToString(c.Value, Globalization.CultureInfo.CurrentCulture)))))
-        Next
-        ' The file is written without an encoder BOM, so the explicit U+FEFF gives exactly one UTF-8
-        ' BOM, letting spreadsheet programs detect UTF-8 for non-Latin names.
-        Return ChrW(&HFEFF) & String.Join(Environment.NewLine, builder)
-    End Function
 
     ''' <summary>
     ''' Every field is quoted and inner quotes doubled, so commas and line breaks stay inside one

@@ -515,7 +515,7 @@ Public NotInheritable Class LocalGradingServerService
                 If unicast.Address.AddressFamily <> AddressFamily.InterNetwork Then
                     Continue For
                 End If
-                If IPAddress.IsLoopback(unicast.Address) OrElse Not IsPrivateIpv4(unicast.Address) Then
+                If IPAddress.IsLoopback(unicast.Address) Then
                     Continue For
                 End If
 
@@ -527,6 +527,9 @@ Public NotInheritable Class LocalGradingServerService
                 Dim score As Integer = 0
                 If hasGateway Then
                     score += 1000
+                End If
+                If IsPrivateIpv4(unicast.Address) Then
+                    score += 100
                 End If
                 If networkInterface.NetworkInterfaceType = NetworkInterfaceType.Wireless80211 Then
                     score += 20

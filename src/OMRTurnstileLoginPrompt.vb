@@ -75,7 +75,7 @@ Friend NotInheritable Class OMRTurnstileLoginPrompt
 
             Dim ButtonBar As New Panel With {
                 .Dock = DockStyle.Bottom,
-                .Height = 58
+                .Size = New Size(ClientSize.Width, 58)
             }
 
             StatusLabel = New Label With {

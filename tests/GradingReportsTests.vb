@@ -119,6 +119,8 @@ Public Class GradingReportsTests
 
         Using inbox As New FormMobileGradingResults()
             inbox.Show()
+            ' The results area docks below the toolbar, so the "Received results" caption shows.
+            Assert.Equal(inbox.Controls.Cast(Of Control)().Single(Function(c) c.Dock = DockStyle.Top).Bottom, DirectCast(GetField(inbox, "_contentSplit"), Control).Top)
             Dim grid = DirectCast(GetField(inbox, "_resultsGrid"), DataGridView)
             Dim uids = grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) DirectCast(r.Tag, MobileGradingResultInboxRow).ResultUid).ToList()
             Assert.Contains(sessionId & "-1", uids)
@@ -131,28 +133,42 @@ Public Class GradingReportsTests
         Dim sessionId As String = Guid.NewGuid().ToString("N")
         StoreResult(sessionId, sessionId & "-1", "S1", "Amal ""A""", 10)
         StoreResult(sessionId, sessionId & "-2", "S1", "Amal ""A""", 17.5)
+        Dim csvPath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".csv")
 
         Using reportsForm As New FormReports()
             reportsForm.Show()
+            ' The chart and grid area docks below the filter bar and the cards, so its top shows.
+            Assert.Equal(reportsForm.Controls.Cast(Of Control)().Where(Function(c) c.Dock = DockStyle.Top).Max(Function(c) c.Bottom), DirectCast(GetField(reportsForm, "_reportContentSplit"), Control).Top)
             Dim examCombo = DirectCast(GetField(reportsForm, "_examCombo"), ComboBox)
             examCombo.SelectedItem = examCombo.Items.Cast(Of ReportExamItem)().Single(Function(e) e.Code = sessionId)
             Dim gradesButton = DirectCast(GetField(reportsForm, "_sessionGradesButton"), Button)
             Assert.True(gradesButton.Enabled)
 
-            ' The grades window is modal: a timer inside its loop reads it and closes it.
-            Dim csv As String = Nothing
-            Using timer As New Timer() With {.Interval = 50}
-                AddHandler timer.Tick, Sub()
-                                           Dim gradesForm = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text.StartsWith("Session student grades", StringComparison.Ordinal))
-                                           If gradesForm Is Nothing Then Return
-                                           timer.Stop()
-                                           csv = FormReports.SessionGradesCsvText(gradesForm.Controls.OfType(Of DataGridView)().Single())
-                                           gradesForm.Close()
-                                       End Sub
-                timer.Start()
+            ' The grades window, its save dialog and the message box are modal: timers inside their
+            ' loops export, type the file name and press Enter, confirm, then close the window.
+            Dim seen As New List(Of String)
+            Using gradesTimer As New Timer() With {.Interval = 50}, saveTimer As New Timer() With {.Interval = 50}, boxes = AnswerMessageBoxes(seen)
+                AddHandler saveTimer.Tick, Sub()
+                                               Dim saveDialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "DialogForm" AndAlso f.Visible)
+                                               If saveDialog Is Nothing Then Return
+                                               saveDialog.Controls.OfType(Of ComboBox)().Single(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = csvPath
+                                               saveDialog.AcceptButton.PerformClick()
+                                           End Sub
+                AddHandler gradesTimer.Tick, Sub()
+                                                 Dim gradesForm = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text.StartsWith("Session student grades", StringComparison.Ordinal))
+                                                 If gradesForm Is Nothing OrElse Not gradesForm.Visible Then Return
+                                                 gradesTimer.Stop()
+                                                 gradesForm.Controls.OfType(Of Button)().Single().PerformClick()
+                                                 gradesForm.Close()
+                                             End Sub
+                saveTimer.Start()
+                gradesTimer.Start()
                 gradesButton.PerformClick()
             End Using
+            Assert.Equal({"OMR Sheet Designer"}, seen)
 
+            Dim csv As String = File.ReadAllText(csvPath)
+            File.Delete(csvPath)
             Dim lines = csv.TrimStart(ChrW(&HFEFF)).Split(New String() {Environment.NewLine}, StringSplitOptions.None)
             Assert.StartsWith(ChrW(&HFEFF), csv)
             Assert.Equal("""Student name"",""Student ID"",""Model"",""Score"",""Percent"",""Correct"",""Incorrect"",""Blank"",""Received""", lines(0))

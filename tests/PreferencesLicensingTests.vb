@@ -245,6 +245,21 @@ Public Class PreferencesLicensingTests
     End Sub
 
     <Fact>
+    Public Sub SignInPromptShowsCancelOnItsBarAndCancelReturnsNoToken()
+        Dim token As String = "none yet"
+        Dim barArea, cancelBounds As Rectangle
+        RunClosingDialogs(Sub() token = OMRTurnstileLoginPrompt.RequestLoginToken(Nothing),
+                          Sub(prompt)
+                              Dim cancel = Descendants(prompt).OfType(Of Button)().Single()
+                              barArea = cancel.Parent.ClientRectangle
+                              cancelBounds = cancel.Bounds
+                              cancel.PerformClick()
+                          End Sub)
+        Assert.True(barArea.Contains(cancelBounds), cancelBounds.ToString())
+        Assert.Null(token)
+    End Sub
+
+    <Fact>
     Public Sub SubscriptionPolicyPreviewButtonShowsTheSimulatedExpiredPolicy()
         RemoveLicensingFiles()
         Using form As New FormProgramPreferences()
