@@ -574,8 +574,8 @@ Partial Public Class FormOMRDesigner
     End Sub
 
     ''' <summary>
-    ''' The designer stays visible and enabled in both states. Without a template, the side panels
-    ''' are disabled and the message panel covers the workspace.
+    ''' The designer stays visible and enabled in both states. Without a template, the right panel
+    ''' and the workspace switches are disabled and the message panel covers the workspace.
     ''' </summary>
     Private Sub SetDesignerEditingEnabled(isEnabled As Boolean)
         _isTemplateOpen = isEnabled
@@ -601,7 +601,8 @@ Partial Public Class FormOMRDesigner
             Catch ex As Exception
             End Try
         End If
-        If PanelLeft IsNot Nothing Then PanelLeft.Enabled = isEnabled
+        ButtonQuestionPaper.Enabled = isEnabled
+        ButtonAnswerSheet.Enabled = isEnabled
         If PanelRight IsNot Nothing Then PanelRight.Enabled = isEnabled
 
         If PanelNoTemplateMessage IsNot Nothing Then

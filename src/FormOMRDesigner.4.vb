@@ -50,20 +50,6 @@ Partial Public Class FormOMRDesigner
             candidate = Nothing
         End If
 
-        ' Without a named button, the command is the image control or tool strip item whose icon
-        ' is most purple; an icon without any purple does not count.
-        If candidate Is Nothing AndAlso toolStripCandidate Is Nothing Then
-            Dim controlScore As Double
-            Dim itemScore As Double
-            Dim purpleControl As Control = FindMostPurpleImageControl(Me, controlScore)
-            Dim purpleItem As ToolStripItem = FindMostPurpleToolStripItem(Me, itemScore)
-            If purpleControl IsNot Nothing AndAlso controlScore > 0 AndAlso controlScore >= itemScore Then
-                candidate = purpleControl
-            ElseIf purpleItem IsNot Nothing AndAlso itemScore > 0 Then
-                toolStripCandidate = purpleItem
-            End If
-        End If
-
         If candidate IsNot Nothing Then
             BindNormalBubbleHighlighterControl(candidate)
             Return True

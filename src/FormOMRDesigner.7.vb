@@ -15,7 +15,7 @@ Partial Public Class FormOMRDesigner
 
     Private OMRHIER_Installed As Boolean
     ' Tracks the selected synthetic page/folder tag.
-    Private OMRHIER_SelectedHierarchyTag As String
+    Private OMRHIER_SelectedHierarchyTag As String = String.Empty
     ' Stores folder IDs collapsed in the hierarchy tab.
     Private ReadOnly OMRHIER_CollapsedFolderIds As New HashSet(Of String)
     ' Supports the leading badge for children of Empty Objects.

@@ -556,11 +556,8 @@ Partial Public Class FormOMRDesigner
         End If
 
         Using recoveryDialog As New FormOMRAutoSaveRecovery(availableSnapshots)
-            ' A snapshot is applied only on OK with one selected, and only once unsaved changes of the
-            ' open template are saved or discarded. Recovery files are kept here, since the chosen
-            ' snapshot may belong to this session.
-            If recoveryDialog.ShowDialog(Me) = DialogResult.OK AndAlso recoveryDialog.SelectedSnapshot IsNot Nothing AndAlso
-               OMRTP_ConfirmCanAbandonCurrentTemplate("recovering unsaved work", False) Then
+            ' A snapshot is applied only on OK with one selected.
+            If recoveryDialog.ShowDialog(Me) = DialogResult.OK AndAlso recoveryDialog.SelectedSnapshot IsNot Nothing Then
                 OMRASR_ApplyRecoveredSnapshot(recoveryDialog.SelectedSnapshot)
             End If
         End Using

@@ -24,7 +24,6 @@ Partial Public Class FormOMRDesigner
             InstallOpenTemplateCommand()
             ConfigureUndoRedoCommands()
             ConfigureDesignerEditCommands()
-            ConfigurePageInheritanceCommand()
             ConfigureMultiModelGradingSessionCommand()
             ' Add any initialization after the InitializeComponent() call.
             InitializeSettingsStorage()

@@ -4,6 +4,7 @@ Imports Microsoft.Web.WebView2.WinForms
 Imports ZXing
 
 ''' <summary>
+''' The left panel without a template, Preferences from the main window, the scaled tables,
 ''' Preferences mobile-app and About pages, arrange and delete on the answer sheet, the designer's
 ''' zoom, grid and object snap, and the PDF export's print document.
 ''' </summary>
@@ -16,6 +17,41 @@ Public Class MainWindowJobTests
     Private Shared Function ShapeZ(layout As OMRTemplateLayoutDefinition, id As String) As Integer
         Return layout.Shapes.Single(Function(s) s.Id = id).ZIndex
     End Function
+
+    <Fact>
+    Public Sub LeftPanel_WithoutTemplate_KeepsTheManagersUsable_AndBankOnlyModeStillRestricts()
+        Using form As New FormOMRDesigner()
+            Dim managers As Button() = {form.ButtonQuestionBankManager, form.ButtonAIJsonGenerator, form.ButtonStudentsManager, form.ButtonProgramPreferences}
+            Assert.All(managers, Sub(button) Assert.True(button.Enabled))
+            Assert.False(form.ButtonQuestionPaper.Enabled OrElse form.ButtonAnswerSheet.Enabled)
+
+            ' Without a lease the activation check restricts the workspace, grading and reports.
+            CallMember(form, "BankOnlyAccess_Activated", form, EventArgs.Empty)
+            Assert.All(managers, Sub(button) Assert.True(button.Enabled))
+            Assert.False(form.PanelTop.Enabled OrElse form.ButtonReports.Enabled OrElse form.ButtonOpenLocalGradingServer.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Preferences_OpensFromTheShownMainWindow_AndTheLayersListKeepsThePage()
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
+        Using form As New FormOMRDesigner()
+            form.Show()
+            PumpUntil(Function() CBool(GetField(form, "OMRHIER_Installed")), 8000)
+            WhenDialogOpens(Of FormProgramPreferences)(Sub(dialog) dialog.Close())
+            CallMember(form, "ButtonProgramPreferences_Click", form.ButtonProgramPreferences, EventArgs.Empty)
+            Assert.NotEmpty(DirectCast(GetField(form, "OMRLIST_ListViewDesignerObjects"), ListView).Items)
+            form.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MainWindow_ScalesTheAbsoluteRowsOfItsTablesWithTheForm()
+        Using form As New FormOMRDesigner()
+            ' Designed at AutoScaleDimensions (17, 41): the 14 px row below the template buttons scales as the form does.
+            Assert.Equal(14.0R * form.CurrentAutoScaleDimensions.Height / 41.0R, CDbl(form.TableLayoutPanel9.RowStyles(1).Height), 3)
+        End Using
+    End Sub
 
     <Fact>
     Public Sub MobileAppPage_ShowsQrOfTheDownloadLinkAndOpensThatLink()

@@ -151,7 +151,6 @@ Public Class MainWindowPanelsTests
             Assert.NotEmpty(form.Controls.Find("ButtonLayersNewFolder", True))
             Assert.Same(form.Button3, GetField(form, "BubbleHighlighterButtonControl"))
             Assert.NotEmpty(form.Controls.Find("ButtonObjectMultiSelect", True))
-            Assert.NotEmpty(form.Controls.Find("LabelPageInheritanceStatus", True))
             ' Measurement guides sit in the side panel; the object snap button in the dockable toolbar.
             Dim guides = DirectCast(GetField(form, "RuntimeMeasurementGuidesControl"), Control)
             Assert.Same(GetField(form, "RuntimeBlenderSidePanel"), guides.Parent)
