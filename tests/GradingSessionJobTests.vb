@@ -6,29 +6,6 @@ Imports System.Drawing.Imaging
 ''' </summary>
 Public Class GradingSessionJobTests
 
-    ''' <summary>
-    ''' Acts on the next modal dialog of type T once its message loop runs, then closes it. What the
-    ''' act throws is kept in the returned list, for the caller to check after the dialog.
-    ''' </summary>
-    Private Shared Function WhenDialogOpens(Of T As Form)(act As Action(Of T)) As List(Of Exception)
-        Dim failures As New List(Of Exception)()
-        Dim timer As New Timer() With {.Interval = 100}
-        AddHandler timer.Tick, Sub()
-                                   Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
-                                   If dialog Is Nothing OrElse Not dialog.Visible Then Return
-                                   timer.Stop()
-                                   Try
-                                       act(dialog)
-                                   Catch ex As Exception
-                                       failures.Add(ex)
-                                   Finally
-                                       dialog.Close()
-                                   End Try
-                               End Sub
-        timer.Start()
-        Return failures
-    End Function
-
     ''' <summary>One bubble grid with a pink correction over its first bubble, optionally tagged.</summary>
     Private Shared Function CorrectionMapLayout(Optional tag As String = Nothing) As OMRTemplateLayoutDefinition
         Dim layout As OMRTemplateLayoutDefinition = OMRPageSurface.CreateBlankLayoutDefinition()

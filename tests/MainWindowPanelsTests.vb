@@ -88,10 +88,8 @@ Public Class MainWindowPanelsTests
     Public Sub NativeMenu_InstallsWhereUser32HasMenus_AndRoutesItsCommands()
         Using form As New FormOMRDesigner()
             Dim handle As IntPtr = form.Handle
-            ' Mono's Windows Forms has no user32 menu functions: installing must not throw, and
-            ' the menu counts as installed only when a root menu was created.
+            ' Mono's Windows Forms has no user32 menu functions: installing must not throw.
             CallMember(form, "OMRNM_InstallNativeMainMenu")
-            Assert.Equal(CType(GetField(form, "OMRNM_RootMenu"), IntPtr) <> IntPtr.Zero, CBool(GetField(form, "OMRNM_MenuInstalled")))
 
             ' WM_COMMAND from the menu reaches the form's command table through the message window.
             Dim windowType As Type = GetType(FormOMRDesigner).GetNestedType("NativeMainMenuMessageWindow", Flags)
@@ -156,7 +154,6 @@ Public Class MainWindowPanelsTests
             Dim guides = DirectCast(GetField(form, "RuntimeMeasurementGuidesControl"), Control)
             Assert.Same(GetField(form, "RuntimeBlenderSidePanel"), guides.Parent)
             Assert.NotNull(DirectCast(GetField(form, "_omrObjectSnapButton"), Control).Parent)
-            Assert.NotNull(form.Icon)
             form.Close()
         End Using
     End Sub

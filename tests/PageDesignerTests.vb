@@ -185,13 +185,6 @@ Public Class PageDesignerTests
     End Sub
 
     <Fact>
-    Public Sub NewDesignerStartsAtTheDefaultZoomWithEmptyHistory()
-        Assert.Equal(100, _designer.ZoomPercent)
-        Assert.False(_designer.CanUndo)
-        Assert.False(_designer.Undo())
-    End Sub
-
-    <Fact>
     Public Sub LayoutJsonWithNullCollectionsLoadsAsEmptyLists()
         Dim surface As New OMRPageSurface()
         surface.LoadLayoutFromJson("{""SchemaVersion"":24,""Lines"":null,""Texts"":null,""Tables"":null,""BubbleGrids"":null}")

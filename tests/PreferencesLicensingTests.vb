@@ -271,15 +271,24 @@ Public Class PreferencesLicensingTests
         End Using
     End Sub
 
+    ' J58: a bubble clicked on the test sheet stays marked when the grid is changed, and the sheet is drawn with the new grid.
     <Fact>
-    Public Sub SvgQualityTestOpensFromPreferences()
+    Public Sub SvgQualityTest_ClickedBubbleStaysMarkedOnTheChangedGrid()
         Using form As New FormProgramPreferences()
             form.Show()
             Try
                 form.Button2.PerformClick()
                 Dim button = DirectCast(form.Controls.Find("ButtonSvgQualityTest", True).Single(), Button)
-                Dim opened = RunClosingDialogs(Sub() button.PerformClick())
-                Assert.IsType(Of FormSvgQualityTest)(opened.Single())
+                Dim sheet As String = Nothing
+                RunClosingDialogs(Sub() button.PerformClick(),
+                                  Sub(dialog)
+                                      DirectCast(GetField(dialog, "WebView2Preview"), Microsoft.Web.WebView2.WinForms.WebView2).CoreWebView2.RaiseWebMessage("""answer|2|B""")
+                                      DirectCast(dialog.Controls.Find("NumericBubbleColumns", True).Single(), NumericUpDown).Value = 5
+                                      sheet = CStr(CallMember(dialog, "BuildHtmlDocument"))
+                                  End Sub)
+                Assert.Contains("5 ROWS × 5 COLUMNS", sheet)
+                Assert.Contains("<g class='option selected' data-question='2' data-option='B'>", sheet)
+                Assert.Contains("data-question='5' data-option='E'", sheet)
             Finally
                 form.Close()
             End Try

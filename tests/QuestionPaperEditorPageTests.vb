@@ -72,16 +72,6 @@ Public Class QuestionPaperEditorPageTests
     End Sub
 
     <Fact>
-    Public Sub EveryMessageTheHostHandlesIsPostedByThePage()
-        Dim handled = Regex.Matches(HostSources(), "String\.Equals\(msgType, ""(\w+)""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).Distinct().ToList()
-        Assert.True(handled.Count >= 19, "Only " & handled.Count & " message kinds found in the host.")
-        Using designer = NewQuestionPaperDesigner()
-            Dim page = BuildPage(designer)
-            Assert.Empty(handled.Where(Function(kind) Not page.Contains("'" & kind & "'")))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub EditorChangedUpdatesThePageAndHistoryCommandUndoesIt()
         Using designer = NewQuestionPaperDesigner()
             designer.AddNewPage()

@@ -39,8 +39,13 @@ Friend Module TestSupport
         Return method.Invoke(If(TypeOf target Is Type, Nothing, target), args)
     End Function
 
-    ''' <summary>Runs the message loop until condition holds or timeoutMs has passed.</summary>
+    ''' <summary>
+    ''' Runs the message loop until condition holds or timeoutMs has passed, under the Windows Forms
+    ''' context as the program runs it. Under xunit's context, xunit waits after the test for every
+    ''' Async Sub the loop started (a page fit awaiting Task.Delay) and, with no loop left, forever.
+    ''' </summary>
     Friend Sub PumpUntil(condition As Func(Of Boolean), Optional timeoutMs As Integer = 15000)
+        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Dim watch = Stopwatch.StartNew()
         While Not condition() AndAlso watch.ElapsedMilliseconds < timeoutMs
             Application.DoEvents()
@@ -54,7 +59,6 @@ Friend Module TestSupport
     ''' </summary>
     Friend Function ShowPageDesigner() As UserControlOMRPageDesigner
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Dim designer As New UserControlOMRPageDesigner() With {.Dock = DockStyle.Fill}
         Dim host As New Form() With {.Width = 900, .Height = 700, .ShowInTaskbar = False}
         host.Controls.Add(designer)
@@ -93,16 +97,27 @@ Friend Module TestSupport
         Return timer
     End Function
 
-    ''' <summary>Acts on the next modal dialog of type T once its message loop runs.</summary>
-    Friend Sub WhenDialogOpens(Of T As Form)(act As Action(Of T))
+    ''' <summary>
+    ''' Acts on the next modal dialog of type T once its message loop runs, then closes it. What the
+    ''' act throws is kept in the returned list, for the caller to check after the dialog.
+    ''' </summary>
+    Friend Function WhenDialogOpens(Of T As Form)(act As Action(Of T)) As List(Of Exception)
+        Dim failures As New List(Of Exception)()
         Dim timer As New System.Windows.Forms.Timer() With {.Interval = 100}
         AddHandler timer.Tick, Sub()
                                    Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
                                    If dialog Is Nothing OrElse Not dialog.Visible Then Return
                                    timer.Stop()
-                                   act(dialog)
+                                   Try
+                                       act(dialog)
+                                   Catch ex As Exception
+                                       failures.Add(ex)
+                                   Finally
+                                       dialog.Close()
+                                   End Try
                                End Sub
         timer.Start()
-    End Sub
+        Return failures
+    End Function
 
 End Module
