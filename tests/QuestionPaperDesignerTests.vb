@@ -181,23 +181,24 @@ Public Class QuestionPaperDesignerTests
     Public Sub WatermarkDialogStaysOpenOnBlankTextUntilOk()
         Using designer = NewQuestionPaperDesigner()
             Dim seen As New List(Of String)
+            Dim closingsOnFailedCheck As Integer = -1
             WhenDialogOpens(Of FormQuestionPaperAnswerWatermarkSettings)(
                 Sub(dialog)
+                    Dim closings As Integer
+                    AddHandler dialog.FormClosing, Sub() closings += 1
                     DirectCast(GetField(dialog, "CheckShowWatermark"), CheckBox).Checked = True
                     Dim text = DirectCast(GetField(dialog, "TextWatermark"), TextBox)
                     text.Text = " "
                     Using AnswerMessageBoxes(seen)
                         DirectCast(GetField(dialog, "ButtonOk"), Button).PerformClick()
                     End Using
-                    ' Runs only if the dialog is still open once its message loop has turned.
-                    WhenDialogOpens(Of FormQuestionPaperAnswerWatermarkSettings)(
-                        Sub(same)
-                            text.Text = "Key"
-                            DirectCast(GetField(same, "ButtonOk"), Button).PerformClick()
-                        End Sub)
+                    closingsOnFailedCheck = closings
+                    text.Text = "Key"
+                    DirectCast(GetField(dialog, "ButtonOk"), Button).PerformClick()
                 End Sub)
             CallMember(designer, "ToolboxAnswerWatermarkButton_Click", Nothing, EventArgs.Empty)
             Assert.Single(seen)
+            Assert.Equal(0, closingsOnFailedCheck)
             Assert.Equal("Key", GetField(designer, "QuestionPaperWatermarkTextValue"))
         End Using
     End Sub
