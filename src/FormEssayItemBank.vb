@@ -68,11 +68,10 @@ Public NotInheritable Class FormEssayItemBank
                 grid.EndEdit()
                 SelectedEssayItems.Clear()
                 For rowIndex As Integer = 0 To grid.Rows.Count - 1
-                    ' Row i maps to items(i) because rows are added in the same order as items.
-                    ' Anything that reorders or removes rows without doing the same to items
-                    ' breaks this mapping.
+                    ' Each row's Tag holds the essay item it was built from, so sorting the
+                    ' grid does not change which item a row returns.
                     Dim isSelected As Boolean = Convert.ToBoolean(If(grid.Rows(rowIndex).Cells("Choose").Value, False))
-                    If isSelected Then SelectedEssayItems.Add(items(rowIndex))
+                    If isSelected Then SelectedEssayItems.Add(CType(grid.Rows(rowIndex).Tag, OMREssayItemStore.EssayItem))
                 Next
                 ' With nothing ticked, the dialog stays open and DialogResult is not set to OK.
                 If SelectedEssayItems.Count = 0 Then
@@ -142,14 +141,15 @@ Public NotInheritable Class FormEssayItemBank
         OMRLanguageBridge.ApplyLanguage(Me)
         AddHandler Shown, Sub()
             Try
-                ' This reassigns the captured local, so the insert and delete handlers see the
-                ' loaded list. Until Shown runs, items is empty and the grid has no rows.
+                ' This reassigns the captured local, so the delete handler sees the loaded
+                ' list. Until Shown runs, items is empty and the grid has no rows.
                 items = OMREssayItemStore.GetItems(subjectUid)
                 For Each item As OMREssayItemStore.EssayItem In items
                     If selectionMode Then
                         ' The leading False fills the Choose column, which exists only in
                         ' selection mode.
-                        grid.Rows.Add(False, item.Text, item.ModelAnswer, item.MaxScore)
+                        Dim addedRowIndex As Integer = grid.Rows.Add(False, item.Text, item.ModelAnswer, item.MaxScore)
+                        grid.Rows(addedRowIndex).Tag = item
                     Else
                         grid.Rows.Add(item.Text, item.ModelAnswer, item.MaxScore)
                     End If
