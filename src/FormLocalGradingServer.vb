@@ -63,10 +63,13 @@ Public Class FormLocalGradingServer
     Public Sub ShutdownBackgroundHost()
         _allowBackgroundHostClose = True
 
-        ' The Disposing check also covers a form that is in the middle of Dispose.
-        If Not IsDisposed AndAlso Not Disposing Then
+        ' The Disposing check also covers a form that is in the middle of Dispose. A form whose
+        ' handle was never created is disposed by Close without FormClosing, so the server is
+        ' disposed directly in that case too.
+        If Not IsDisposed AndAlso Not Disposing AndAlso IsHandleCreated Then
             Close()
         Else
+            If Not IsDisposed AndAlso Not Disposing Then Close()
             _server.Dispose()
         End If
     End Sub
@@ -770,15 +773,15 @@ Public Class FormLocalGradingServer
         If hasPairedDevice Then
             LabelServerStatusValue.Text = OMRLanguageBridge.T("FormLocalGradingServer.StatusMobileConnected", "Mobile Connected")
             LabelServerStatusValue.ForeColor = RunningColor
-            LabelServerStatusValue.Font = New Font(Font, FontStyle.Bold)
+            If Not LabelServerStatusValue.Font.Bold Then LabelServerStatusValue.Font = New Font(Font, FontStyle.Bold)
         ElseIf running Then
             LabelServerStatusValue.Text = OMRLanguageBridge.T("FormLocalGradingServer.StatusRunningWaitingForMobile", "Running - Waiting for Mobile")
             LabelServerStatusValue.ForeColor = RunningColor
-            LabelServerStatusValue.Font = New Font(Font, FontStyle.Bold)
+            If Not LabelServerStatusValue.Font.Bold Then LabelServerStatusValue.Font = New Font(Font, FontStyle.Bold)
         Else
             LabelServerStatusValue.Text = OMRLanguageBridge.T("FormLocalGradingServer.StatusStopped", "Stopped")
             LabelServerStatusValue.ForeColor = StoppedColor
-            LabelServerStatusValue.Font = New Font(Font, FontStyle.Bold)
+            If Not LabelServerStatusValue.Font.Bold Then LabelServerStatusValue.Font = New Font(Font, FontStyle.Bold)
         End If
 
         LabelNetworkValue.Text = If(running, OMRLanguageBridge.T("FormLocalGradingServer.NetworkPrivateLanOnly", "Private LAN only"), OMRLanguageBridge.T("FormLocalGradingServer.NetworkNotListening", "Not listening"))
