@@ -108,6 +108,7 @@ Public Class FormNewTemplate
         AddHandler PictureBoxAnswerSheetType.DoubleClick, AddressOf AnswerSheetType_DoubleClick
         AddHandler LabelAnswerSheetType.DoubleClick, AddressOf AnswerSheetType_DoubleClick
         AddHandler ButtonSaveTemplate.Click, AddressOf ButtonSaveTemplate_Click
+        AddHandler Disposed, AddressOf FormNewTemplate_Disposed
 
         AcceptButton = ButtonSaveTemplate
         CancelButton = ButtonCancelTemplate
@@ -116,6 +117,11 @@ Public Class FormNewTemplate
         ApplyDocumentTypeSelection()
         ' This is called last, after every control exists and has been added to the form.
         OMRLanguageBridge.ApplyLanguage(Me)
+    End Sub
+
+    Private Sub FormNewTemplate_Disposed(sender As Object, e As EventArgs)
+        PictureBoxQuestionPaperType.Image?.Dispose()
+        PictureBoxAnswerSheetType.Image?.Dispose()
     End Sub
 
     Private Function CreateLabel(controlName As String, labelText As String, labelLocation As Point, labelSize As Size, fontSize As Single, labelFontStyle As FontStyle) As Label
