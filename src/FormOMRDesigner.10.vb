@@ -596,6 +596,10 @@ Partial Public Class FormOMRDesigner
            OMRLIST_PropertyGrid.ContainsFocus Then Return
 
         Dim focusedControl As Control = ActiveControl
+        Do While TypeOf focusedControl Is ContainerControl AndAlso
+                 DirectCast(focusedControl, ContainerControl).ActiveControl IsNot Nothing
+            focusedControl = DirectCast(focusedControl, ContainerControl).ActiveControl
+        Loop
         ' When typing into an edit, combo or property grid, F stays a normal letter.
         If OMREMPTY_IsTextEditingControl(focusedControl) Then Return
 
