@@ -135,11 +135,26 @@ Partial Public Class FormOMRDesigner
                String.Equals(item.Name, "OMREmptyParentTo", StringComparison.Ordinal) OrElse
                String.Equals(item.Name, "OMREmptyUnparent", StringComparison.Ordinal) Then
                 menu.Items.RemoveAt(index)
+                If String.Equals(item.Name, "OMREmptyParentMenu", StringComparison.Ordinal) Then
+                    OMREMPTY_DisposeMenuImages(TryCast(item, ToolStripMenuItem))
+                End If
                 ' Removed items are disposed because a new set is built on the next opening and
                 ' the old ones are not used again.
                 item.Dispose()
             End If
         Next
+    End Sub
+
+    Private Shared Sub OMREMPTY_DisposeMenuImages(menuItem As ToolStripMenuItem)
+        If menuItem Is Nothing Then Return
+        For Each child As ToolStripItem In menuItem.DropDownItems
+            Dim childImage = child.Image
+            child.Image = Nothing
+            If childImage IsNot Nothing Then childImage.Dispose()
+        Next
+        Dim ownImage = menuItem.Image
+        menuItem.Image = Nothing
+        If ownImage IsNot Nothing Then ownImage.Dispose()
     End Sub
 
     Private Function OMREMPTY_GetAllEmptyObjects(layout As OMRTemplateLayoutDefinition) As List(Of OMRDesignGroupLayoutItem)
