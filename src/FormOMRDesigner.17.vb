@@ -140,6 +140,7 @@ Partial Class FormOMRDesigner
 
         RuntimeMeasurementToolsDropDown.Items.Add(RuntimeMeasurementToolsHost)
 
+        AddHandler RuntimeMeasurementToolsDropDown.Closing, AddressOf RuntimeMeasurementToolsDropDown_Closing
         AddHandler RuntimeMeasurementToolsDropDown.Closed, AddressOf RuntimeMeasurementToolsDropDown_Closed
         ' The page is synced right after the control is created, so it matches the control's
         ' initial state before the popup is first shown.
@@ -330,6 +331,16 @@ Partial Class FormOMRDesigner
         End If
 
         UserControlomrPageDesigner1.ConfigureRuntimeMeasurementTools(RuntimeMeasurementToolsControl.ActiveMode, RuntimeMeasurementToolsControl.ShowHorizontalCenter, RuntimeMeasurementToolsControl.ShowVerticalCenter, RuntimeMeasurementToolsControl.DisplayMode, RuntimeMeasurementToolsControl.MeasurementColor)
+
+    End Sub
+
+    Private Sub RuntimeMeasurementToolsDropDown_Closing(sender As Object, e As ToolStripDropDownClosingEventArgs)
+
+        ' A click on the tools button is left to the button's Click handler, which closes the popup.
+        If e.CloseReason = ToolStripDropDownCloseReason.AppClicked AndAlso _omrMeasurementToolsButton IsNot Nothing AndAlso Not _omrMeasurementToolsButton.IsDisposed AndAlso
+           _omrMeasurementToolsButton.RectangleToScreen(_omrMeasurementToolsButton.ClientRectangle).Contains(Control.MousePosition) Then
+            e.Cancel = True
+        End If
 
     End Sub
 
