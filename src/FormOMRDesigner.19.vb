@@ -57,6 +57,10 @@ Partial Public Class FormOMRDesigner
                 Return
             End If
 
+            Dim previousTemplateProject As OMRTemplateProject = _currentTemplateProject
+            Dim previousTemplateFilePath As String = OMRTP_CurrentTemplateFilePath
+            Dim newDocumentCommitted As Boolean = False
+
             Try
                 _currentTemplateProject = createdTemplate
                 ' An empty path marks the document as never saved, so the next Save goes through
@@ -82,11 +86,19 @@ Partial Public Class FormOMRDesigner
                     Dim newObjectsJson As String = OMRTP_CreateBlankTemplateJson(createdTemplate.SheetType)
                     OMRTP_CommitNewTemplateDocument(String.Empty, newObjectsJson)
                 End If
+                newDocumentCommitted = True
 
                 ApplyActiveTemplateToDesigner()
                 OMRTP_UpdateWindowTitle()
 
             Catch ex As Exception
+                ' Once the blank document is committed the page holds it, so the new template and its
+                ' empty path stay with it.
+                If Not newDocumentCommitted Then
+                    _currentTemplateProject = previousTemplateProject
+                    OMRTP_CurrentTemplateFilePath = previousTemplateFilePath
+                End If
+
                 MessageBox.Show(
                 Me,
                 OMRMessageBoxText.F("M035", "The new template could not be activated.\n\nThe previous document was kept whenever possible.\n\n{0}", ex.Message),
