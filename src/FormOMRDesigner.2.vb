@@ -549,6 +549,7 @@ Partial Public Class FormOMRDesigner
                 Catch ex As ArgumentException
                 Catch ex As IO.IOException
                 Catch ex As UnauthorizedAccessException
+                Catch ex As OutOfMemoryException
                 End Try
             End If
         Next
