@@ -202,8 +202,8 @@ Partial Public Class FormOMRDesigner
         AddHandler OMRLIST_ListViewDesignerObjects.MouseUp, AddressOf OMRLIST_ListView_MouseUp
         OMRLIST_PanelLayers.Controls.Add(OMRLIST_ListViewDesignerObjects)
         OMRLIST_PanelLayers.Controls.Add(omrlistPanelLayersHeader)
-        OMRLIST_ListViewDesignerObjects.BringToFront()
         omrlistPanelLayersHeader.BringToFront()
+        OMRLIST_ListViewDesignerObjects.BringToFront()
     End Sub
 
     ''' <summary>
@@ -300,6 +300,7 @@ Partial Public Class FormOMRDesigner
         }
         omrlistPanelSelectedObjectIconStateHost.Controls.Add(OMRLIST_PictureSelectedObjectIcon)
         omrlistPanelSelectedObjectIconStateHost.Controls.Add(OMRLIST_PictureSelectedObjectLockState)
+        omrlistPanelSelectedObjectIconStateHost.Controls.Add(OMRLIST_PictureSelectedObjectVisibilityState)
         ' Places the state icons from the inset and slot-width constants, replacing the fixed
         ' locations given at creation. It runs once now and again on every resize of the host.
         Dim omrlistLayoutSelectedObjectStateIconHost As Action = Sub()
