@@ -126,6 +126,9 @@ Partial Public Class FormOMRDesigner
         If Not isShiftPressed AndAlso Not isCtrlPressed Then
             OMRLIST_MultiSelectionSecondaryObjectIds.Clear()
             OMRLIST_MultiSelectionCursorIndex = clickedItem.Index
+            If String.Equals(OMRLIST_GetLayerItemObjectId(clickedItem), OMRLIST_MultiSelectionPrimaryObjectId, StringComparison.OrdinalIgnoreCase) Then
+                OMRLIST_SynchronizeLogicalMultiSelectionToPage()
+            End If
             OMRLIST_ListViewDesignerObjects.Invalidate()
             Return
         End If
@@ -357,7 +360,7 @@ Partial Public Class FormOMRDesigner
 
         Dim currentIndex As Integer = OMRLIST_MultiSelectionCursorIndex
         If currentIndex < 0 OrElse currentIndex >= OMRLIST_ListViewDesignerObjects.Items.Count Then currentIndex = OMRLIST_MultiSelectionAnchorIndex
-        If currentIndex < 0 Then currentIndex = 0
+        If currentIndex < 0 OrElse currentIndex >= OMRLIST_ListViewDesignerObjects.Items.Count Then currentIndex = 0
 
         Select Case keyCode
             Case Keys.Up
