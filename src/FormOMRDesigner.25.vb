@@ -208,12 +208,13 @@ Partial Public Class FormOMRDesigner
         For Each layerItem As ListViewItem In OMRLIST_ListViewDesignerObjects.Items
             If layerItem Is Nothing Then Continue For
             Dim objectId As String = TryCast(layerItem.Tag, String)
-            If String.IsNullOrWhiteSpace(objectId) Then Continue For
+            ' Rows without an id and hierarchy rows do not count towards "all hidden".
+            If String.IsNullOrWhiteSpace(objectId) OrElse OMRHIER_IsHierarchyTag(objectId) Then Continue For
             hasLayerItems = True
             'Only when every layer item is hidden will this function return "true"
             If OMRLIST_GetObjectVisibility(objectId) Then Return False
         Next
-        ' False when every row had a blank id, so the button then shows the visible image.
+        ' False when every row was skipped, so the button then shows the visible image.
         Return hasLayerItems
     End Function
 
