@@ -46,14 +46,13 @@ Partial Public Class FormOMRDesigner
             OMRLIST_NumericDragProperty.SetValue(OMRLIST_NumericDragTarget, newValue)
             ' The grid is refreshed so the changing value shows while dragging.
             OMRLIST_PropertyGrid.Refresh()
-            ' Frame, shape and text targets redraw live. Line adapters get a layout notification
-            ' per step. Any other target is redrawn once by a full reload at drag end.
+            ' Frame, shape and text targets redraw live. Line adapters and any other target are
+            ' redrawn once by a full reload at drag end.
             If OMRLIST_TryApplyNumericLivePreview(OMRLIST_NumericDragTarget, OMRLIST_NumericDragProperty) Then
                 OMRLIST_NumericDragLivePreviewUsed = True
             ElseIf TypeOf OMRLIST_NumericDragTarget Is OMRLIST_LinePropertyAdapter Then
-                If UserControlomrPageDesigner1 IsNot Nothing AndAlso UserControlomrPageDesigner1.PageSurface IsNot Nothing Then
-                    UserControlomrPageDesigner1.PageSurface.NotifyLayoutChanged()
-                End If
+                ' The line page reload also waits for mouse-up and keeps the current zoom.
+                OMRLIST_NumericDragNeedsFullReloadCommit = True
             Else
                 ' The value is already set; the page reload waits for mouse-up so it runs once
                 ' rather than per step.
@@ -544,8 +543,8 @@ Partial Public Class FormOMRDesigner
             End Try
         End If
 
-        ' The layer list is refreshed only when neither commit path ran, for example after a line
-        ' drag or a drag with no live preview.
+        ' The layer list is refreshed only when neither commit path ran, for example after a drag
+        ' in which no value was set.
         If refreshInspector AndAlso Not didLivePreview AndAlso Not needsFullReloadCommit Then
             OMRLIST_RefreshLayers()
         End If
