@@ -384,7 +384,7 @@ Partial Public Class FormOMRDesigner
             Case SidePanelResizeTarget.LeftPanel
                 maximumRatio = 0.1
             Case SidePanelResizeTarget.RightPanel
-                maximumRatio = 1
+                maximumRatio = RightPanelMaximumWidthRatio
             Case Else
                 Return GetMinimumAllowedSidePanelWidth(sidePanel)
         End Select
