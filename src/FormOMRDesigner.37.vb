@@ -229,6 +229,8 @@ Partial Public Class FormOMRDesigner
             If _omrCursorButton IsNot Nothing Then _omrCursorButton.IsActive = False
             UserControlomrPageDesigner1.RuntimeMoveToolEnabled = False
             UserControlomrPageDesigner1.RuntimeResizeToolEnabled = False
+            If _omrPanModeEnabled Then SetOMRScenePanMode(False)
+            If _omrFocusModeEnabled Then SetOMRFocusMode(False)
             UserControlomrPageDesigner1.SetViewportScenePanMode(False)
             UserControlomrPageDesigner1.SetViewportFocusMode(False)
             ' Same inline cursor as at initialization, and the two copies must stay identical.
