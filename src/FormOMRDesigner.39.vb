@@ -204,6 +204,7 @@ Partial Public Class FormOMRDesigner
         sb.AppendLine("    const overlay=shape.cloneNode(false);")
         sb.AppendLine("    overlay.removeAttribute('id');")
         sb.AppendLine("    overlay.removeAttribute('style');")
+        sb.AppendLine("    overlay.removeAttribute('data-runtime-object');overlay.removeAttribute('data-object-id');")
         sb.AppendLine("    overlay.setAttribute('class','omr-bubble-selection-overlay');")
         sb.AppendLine("    overlay.setAttribute('fill','none');")
         sb.AppendLine("    const selectionStroke=0.34;")
@@ -437,13 +438,13 @@ Partial Public Class FormOMRDesigner
         ' handlers therefore never see half of a gesture that selection handled, and grid-gap
         ' gestures pass through intact.
         sb.AppendLine("window.addEventListener('mousedown',function(event){")
-        sb.AppendLine("  if(!omrSelectionOwnsEvent(event)){return;}")
+        sb.AppendLine("  if(!omrSelectionOwnsEvent(event) || event.button!==0){return;}")
         sb.AppendLine("  if(!omrSelectionCandidateFromEvent(event) && omrSelectionGridFromEvent(event)){return;}")
         sb.AppendLine("  event.stopImmediatePropagation();")
         sb.AppendLine("  event.stopPropagation();")
         sb.AppendLine("},true);")
         sb.AppendLine("window.addEventListener('pointerup',function(event){")
-        sb.AppendLine("  if(!omrSelectionOwnsEvent(event)){return;}")
+        sb.AppendLine("  if(!omrSelectionOwnsEvent(event) || event.button!==0){return;}")
         sb.AppendLine("  if(!omrSelectionCandidateFromEvent(event) && omrSelectionGridFromEvent(event)){return;}")
         sb.AppendLine("  event.stopImmediatePropagation();")
         sb.AppendLine("  event.stopPropagation();")
