@@ -537,7 +537,7 @@ Partial Public Class FormOMRDesigner
         For Each toolStrip As ToolStrip In FindToolStrips(root)
             For Each item As ToolStripItem In toolStrip.Items
                 ' Only top-level Items are scanned; drop-down children are not searched.
-                If item.Image Is Nothing OrElse IsNonHighlighterCommandHost(item) Then Continue For
+                If item.Image Is Nothing OrElse IsMultiModelGradingSessionCommandHost(item) OrElse IsNonHighlighterCommandHost(item) Then Continue For
 
                 Dim score As Double = CalculateBubbleHighlighterPurpleScore(item.Image)
                 ' Unlike the control search, ties here keep the first item found.
