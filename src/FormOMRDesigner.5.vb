@@ -265,7 +265,10 @@ Partial Public Class FormOMRDesigner
         captureButton.AccessibleDescription = "Save a true A4 vector PDF containing only registration marks and pink correction marks."
 
         If CorrectionMapPdfToolTip Is Nothing Then
-            CorrectionMapPdfToolTip = New ToolTip()
+            If components Is Nothing Then
+                components = New System.ComponentModel.Container()
+            End If
+            CorrectionMapPdfToolTip = New ToolTip(components)
         End If
         CorrectionMapPdfToolTip.SetToolTip(captureButton, OMRLanguageBridge.T("ToolTips.ButtonSaveCorrectionMapPdf", "Save Correction Map PDF"))
         CorrectionMapPdfButtonBound = True
