@@ -629,6 +629,15 @@ Public NotInheritable Class FormOMRMultiModelGradingSession
             While _savedSessionsHost.Controls.Count > 0
                 Dim oldControl As Control = _savedSessionsHost.Controls(0)
                 _savedSessionsHost.Controls.RemoveAt(0)
+                ' A picture box does not dispose its image, so each card's thumbnail is released here.
+                For Each child As Control In oldControl.Controls
+                    Dim oldThumb As PictureBox = TryCast(child, PictureBox)
+                    If oldThumb IsNot Nothing AndAlso oldThumb.Image IsNot Nothing Then
+                        Dim oldImage As Image = oldThumb.Image
+                        oldThumb.Image = Nothing
+                        oldImage.Dispose()
+                    End If
+                Next
                 oldControl.Dispose()
             End While
             For Each sessionItem As OMRMultiModelSessionData In sessions
