@@ -298,7 +298,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
             _previewReady = True
             UpdatePrintButtonState()
             ButtonAdvancedPrint.Enabled = True
-            ButtonAutoRepairMarks.Enabled = _autoRepairMarks IsNot Nothing AndAlso Not IsGradingSessionPrintMode
+            ButtonAutoRepairMarks.Enabled = _autoRepairMarks IsNot Nothing AndAlso Not IsGradingSessionPrintMode AndAlso _printContentMode <> PrintContentMode.QuestionPaperOnly
             ButtonFit.Enabled = True
             ButtonZoomOut.Enabled = True
             ButtonZoomIn.Enabled = True
