@@ -24,9 +24,13 @@ Partial Public NotInheritable Class FormOMRPrintPreview
         Dim navigationCompleted As EventHandler(Of CoreWebView2NavigationCompletedEventArgs) = Nothing
         navigationCompleted =
             Sub(sender, e)
-                ' The handler removes itself on its first call, so each navigation completes at
-                ' most one waiting task. It is declared first and assigned here so the lambda can
-                ' refer to itself.
+                ' A navigation cancelled by a newer one is ignored, so it cannot fail this wait.
+                ' Otherwise the handler removes itself on its first call, so each navigation
+                ' completes at most one waiting task. It is declared first and assigned here so
+                ' the lambda can refer to itself.
+                If Not e.IsSuccess AndAlso e.WebErrorStatus = CoreWebView2WebErrorStatus.OperationCanceled Then
+                    Return
+                End If
                 RemoveHandler WebViewPrintPreview.NavigationCompleted, navigationCompleted
                 navigationCompletion.TrySetResult(e.IsSuccess)
             End Sub

@@ -95,6 +95,11 @@ Namespace Microsoft.Web.WebView2.Core
         Jpeg = 1
     End Enum
 
+    Public Enum CoreWebView2WebErrorStatus
+        Unknown = 0
+        OperationCanceled = 14
+    End Enum
+
     Public Enum CoreWebView2PrintStatus
         Succeeded = 0
         PrinterUnavailable = 1
@@ -199,6 +204,7 @@ Namespace Microsoft.Web.WebView2.Core
             Me.IsSuccess = isSuccess
         End Sub
         Public ReadOnly Property IsSuccess As Boolean
+        Public ReadOnly Property WebErrorStatus As CoreWebView2WebErrorStatus
     End Class
 
     ''' <summary>A message as the page posts it with window.chrome.webview.postMessage (already JSON).</summary>
