@@ -89,12 +89,13 @@ Partial Public NotInheritable Class FormOMRPrintPreview
 
         ' Other modes check the safe area here, before the UI is locked. Grading sessions check
         ' per model later, once the batch document is loaded.
+        ' Guard against reentrant clicks while an async operation is in flight.
+        _isPrinting = True
         If Not IsGradingSessionPrintMode AndAlso Not Await ValidateExactPrinterSafeBeforePrintAsync() Then
+            _isPrinting = False
             Return
         End If
 
-        ' Guard against reentrant clicks while an async operation is in flight.
-        _isPrinting = True
         SetPrintUiEnabled(False)
 
         ' Saved so the forced 100% zoom below can be undone after printing.
