@@ -248,8 +248,6 @@ Partial Public NotInheritable Class FormOMRPrintPreview
             Case PrintContentMode.CompleteExam
                 ' For a specific student, prefer the student-specific answer
                 ' sheet so the student's name is bound to the rendered values.
-                If String.IsNullOrWhiteSpace(_questionPaperHtml) Then Return _printHtml
-
                 Dim currentStudent As StudentRecord = GetCurrentStudent()
 
                 Dim omrHtml As String = _printHtml
@@ -258,6 +256,8 @@ Partial Public NotInheritable Class FormOMRPrintPreview
                 If _printHtmlFactory IsNot Nothing AndAlso currentStudent IsNot Nothing Then
                     omrHtml = _printHtmlFactory(CreateStudentBindingContext(currentStudent))
                 End If
+
+                If String.IsNullOrWhiteSpace(_questionPaperHtml) Then Return omrHtml
 
                 Return BuildCombinedPrintDocument(_questionPaperHtml, omrHtml)
 
