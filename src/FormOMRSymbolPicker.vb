@@ -226,10 +226,13 @@ Partial Public NotInheritable Class FormOMRSymbolPicker
     End Sub
 
     Public Sub PrepareForQuestionBank()
-        ' Tabs are added in Groups order, so a group index is also its tab index. Changing
-        ' SelectedIndex raises CategoryChanged, which switches the font to the group's font.
+        ' Tabs are added in Groups order, so a group index is also its tab index. Before the
+        ' handle exists SelectedIndexChanged is not raised, so CategoryChanged is called directly.
         Dim emojiIndex = Groups.FindIndex(Function(groupItem) String.Equals(groupItem.Name, "Emoji", StringComparison.Ordinal))
-        If emojiIndex >= 0 Then _tabs.SelectedIndex = emojiIndex
+        If emojiIndex >= 0 Then
+            _tabs.SelectedIndex = emojiIndex
+            CategoryChanged(Me, EventArgs.Empty)
+        End If
         Text = TR("QuestionBankTitle", "Emoji and Symbols")
         _insert.Text = TR("InsertInQuestion", "Insert in Question")
     End Sub
@@ -256,7 +259,10 @@ Partial Public NotInheritable Class FormOMRSymbolPicker
                 Dim oldControls = panel.Controls.Cast(Of Control).ToArray()
                 panel.Controls.Clear()
                 For Each oldControl In oldControls
+                    ' Each button owns its font, which Dispose does not release.
+                    Dim oldFont = oldControl.Font
                     oldControl.Dispose()
+                    oldFont.Dispose()
                 Next
                 ' A category hit shows every symbol in that group. Both the English name and the
                 ' translated label are tested, so searching in either language works.
