@@ -70,6 +70,7 @@ Public NotInheritable Class FormOMRTableDesigner
     Private _suppressControlEvents As Boolean
     Private _lastCellCount As Integer
     Private _requestedBubbleGridMatchId As String = String.Empty
+    Private _presetLoadFailed As Boolean
 
     ''' <summary>
     ''' The key is built from the trimmed English text. One leading and one trailing space are put
@@ -606,9 +607,11 @@ Public NotInheritable Class FormOMRTableDesigner
         Try
             ' If the installed font list cannot be read, the three fallback names below still give
             ' the combo something to select.
-            For Each fontFamilyDefinition As FontFamily In New Drawing.Text.InstalledFontCollection().Families
-                ComboFontFamily.Items.Add(fontFamilyDefinition.Name)
-            Next
+            Using installedFonts As New Drawing.Text.InstalledFontCollection()
+                For Each fontFamilyDefinition As FontFamily In installedFonts.Families
+                    ComboFontFamily.Items.Add(fontFamilyDefinition.Name)
+                Next
+            End Using
         Catch ex As ArgumentException
         End Try
 
@@ -1667,8 +1670,11 @@ Public NotInheritable Class FormOMRTableDesigner
                 Next
             End If
         Catch ex As IOException
+            _presetLoadFailed = True
         Catch ex As UnauthorizedAccessException
+            _presetLoadFailed = True
         Catch ex As JsonException
+            _presetLoadFailed = True
         End Try
 
         ' The combo is rebuilt even after a read error, so it always reflects _presets.
@@ -1676,6 +1682,16 @@ Public NotInheritable Class FormOMRTableDesigner
     End Sub
 
     Private Sub SavePresetLibrary()
+        If _presetLoadFailed AndAlso
+           MessageBox.Show(Me,
+                           Loc("SavedTablePresetsCouldNotBeRead", "The saved Table presets could not be read. Saving now will replace the preset file. Continue?"),
+                           Loc("TablePresets", "Table Presets"),
+                           MessageBoxButtons.YesNo,
+                           MessageBoxIcon.Warning,
+                           MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then
+            Return
+        End If
+
         Try
             ' Sorting before writing keeps the file in the same order as the combo list.
             SortPresetsByName()
@@ -1685,6 +1701,7 @@ Public NotInheritable Class FormOMRTableDesigner
             ' The whole file is rewritten on each save. If it fails, a warning is shown and the
             ' in-memory list keeps the change.
             File.WriteAllText(filePath, serialized)
+            _presetLoadFailed = False
         Catch ex As IOException
             MessageBox.Show(Me, Loc("UnableToSaveTablePresets", "Unable to save Table presets.") & Environment.NewLine & ex.Message, Loc("TablePresets", "Table Presets"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Catch ex As UnauthorizedAccessException
