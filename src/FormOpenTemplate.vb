@@ -351,7 +351,6 @@ Partial Public Class FormOpenTemplate
 
         If Not entry.IsValid Then
             nameLabel.ForeColor = Color.FromArgb(160, 60, 60)
-            typeLabel.Text = "Invalid template file"
             typeLabel.ForeColor = Color.FromArgb(160, 60, 60)
         End If
 
@@ -603,7 +602,9 @@ Partial Public Class FormOpenTemplate
 
         Using statusBrush As New SolidBrush(Color.FromArgb(70, 90, 110))
             Using statusFont As New Font("Segoe UI", 7.0F, FontStyle.Bold, GraphicsUnit.Point)
-                canvas.DrawString(statusText, statusFont, statusBrush, New RectangleF(pageRectangle.Left, pageRectangle.Bottom - 17, pageRectangle.Width, 14), CreateCenteredStringFormat())
+                Using statusFormat As StringFormat = CreateCenteredStringFormat()
+                    canvas.DrawString(statusText, statusFont, statusBrush, New RectangleF(pageRectangle.Left, pageRectangle.Bottom - 17, pageRectangle.Width, 14), statusFormat)
+                End Using
             End Using
         End Using
     End Sub
@@ -667,7 +668,9 @@ Partial Public Class FormOpenTemplate
 
         Using labelBrush As New SolidBrush(Color.FromArgb(160, 60, 60))
             Using labelFont As New Font("Segoe UI", 8.0F, FontStyle.Bold, GraphicsUnit.Point)
-                canvas.DrawString("Invalid", labelFont, labelBrush, pageRectangle, CreateCenteredStringFormat())
+                Using labelFormat As StringFormat = CreateCenteredStringFormat()
+                    canvas.DrawString("Invalid", labelFont, labelBrush, pageRectangle, labelFormat)
+                End Using
             End Using
         End Using
     End Sub
@@ -845,6 +848,11 @@ Partial Public Class FormOpenTemplate
         If previewBox IsNot Nothing AndAlso previewBox.Image IsNot Nothing Then
             previewBox.Image.Dispose()
             previewBox.Image = Nothing
+        End If
+
+        Dim cardLabel = TryCast(parentControl, Label)
+        If cardLabel IsNot Nothing AndAlso cardLabel.Font IsNot Font Then
+            cardLabel.Font.Dispose()
         End If
     End Sub
 
