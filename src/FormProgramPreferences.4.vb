@@ -499,6 +499,8 @@ Partial Public Class FormProgramPreferences
             For Each openForm As Form In Application.OpenForms
                 If Not Object.ReferenceEquals(openForm, Me) Then
                     OMRLanguageBridge.ApplyLanguage(openForm)
+                    ClearIconOnlyButtonTexts(openForm)
+                    RefreshLocalizedToolTips(openForm)
                 End If
             Next
 
