@@ -176,6 +176,8 @@ Partial Public Class FormQuestionBankManager
         Dim box = TryCast(sender, TextBoxBase)
         ' Ignored once a text box has taken over as the target.
         If box Is Nothing OrElse _questionSymbolGridTarget Is Nothing Then Return
+        Dim current As DataGridViewCell = _questionSymbolGridTarget.CurrentCell
+        If current Is Nothing OrElse current.RowIndex <> _questionSymbolGridRow OrElse current.ColumnIndex <> _questionSymbolGridColumn Then Return
         _questionSymbolCaret = box.SelectionStart
         _questionSymbolSelectionLength = box.SelectionLength
     End Sub
@@ -193,7 +195,7 @@ Partial Public Class FormQuestionBankManager
         If textTarget IsNot Nothing AndAlso Not textTarget.IsDisposed Then
             caret = textTarget.SelectionStart
             selectionLength = textTarget.SelectionLength
-        ElseIf gridTarget IsNot Nothing AndAlso Not gridTarget.IsDisposed AndAlso gridTarget.IsCurrentCellInEditMode Then
+        ElseIf gridTarget IsNot Nothing AndAlso Not gridTarget.IsDisposed AndAlso gridTarget.IsCurrentCellInEditMode AndAlso gridTarget.CurrentCell IsNot Nothing AndAlso gridTarget.CurrentCell.RowIndex = rowIndex AndAlso gridTarget.CurrentCell.ColumnIndex = columnIndex Then
             Dim editor = TryCast(gridTarget.EditingControl, TextBoxBase)
             If editor IsNot Nothing Then
                 caret = editor.SelectionStart
