@@ -183,7 +183,7 @@ Partial Public Class FormQuestionBankManager
         Dim value As Decimal
         ' Invariant format is tried first, then the current culture. Blank input means no score,
         ' and zero or negative values throw.
-        If Not Decimal.TryParse(raw, NumberStyles.Number, CultureInfo.InvariantCulture, value) AndAlso
+        If Not Decimal.TryParse(raw, NumberStyles.Number And Not NumberStyles.AllowThousands, CultureInfo.InvariantCulture, value) AndAlso
            Not Decimal.TryParse(raw, NumberStyles.Number, CultureInfo.CurrentCulture, value) Then
             Throw New InvalidOperationException(QbText("ErrorInvalidPartScore", "A part score is invalid."))
         End If
