@@ -224,7 +224,11 @@ Partial Public Class FormQuestionBankManager
                             ' "|". Blank lines are skipped and do not use up a number.
                             Dim parts = line.Split({"|"c}, 2)
                             ' A line without "|" stops the save before anything is stored.
-                            If parts.Length <> 2 Then Throw New Exception("Each option must use code|text.")
+                            If parts.Length <> 2 Then
+                                MessageBox.Show(itemForm, "Each option must use code|text.", OMRMessageBoxText.T("M094", "Item Bank"),
+                                                MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                Return
+                            End If
                             parsedOptions.Add(New OMRReusableQuestionItemStore.SavedOption(
                                 parsedOptions.Count + 1, parts(0).Trim(), parts(1).Trim(), False))
                         Next
@@ -243,7 +247,7 @@ Partial Public Class FormQuestionBankManager
                     itemForm.DialogResult = DialogResult.OK
                     itemForm.Close()
                 End Sub
-            itemForm.ShowDialog(Me)
+            If itemForm.ShowDialog(Me) = DialogResult.OK Then RefreshSavedItems()
         End Using
     End Sub
 
@@ -274,13 +278,13 @@ Partial Public Class FormQuestionBankManager
                 If Not row.IsNewRow AndAlso Integer.TryParse(CellText(row, "PartNumber"), number) Then partNumber = Math.Max(partNumber, number + 1)
             Next
             ' A first row with no text and no answer is treated as a placeholder. It is removed
-            ' and numbering restarts at 1.
+            ' and numbering restarts at 1 when no other parts remain.
             If DataGridViewParts.Rows.Count > 0 Then
                 Dim firstRow = DataGridViewParts.Rows(0)
                 If Not firstRow.IsNewRow AndAlso String.IsNullOrWhiteSpace(CellText(firstRow, "PartText")) AndAlso String.IsNullOrWhiteSpace(CellText(firstRow, "CorrectAnswerText")) Then
                     DataGridViewParts.CancelEdit()
                     DataGridViewParts.Rows.Remove(firstRow)
-                    partNumber = 1
+                    If Not DataGridViewParts.Rows.Cast(Of DataGridViewRow)().Any(Function(r) Not r.IsNewRow) Then partNumber = 1
                 End If
             End If
             For Each essayItem In bank.SelectedEssayItems
