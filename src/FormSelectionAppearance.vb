@@ -261,7 +261,8 @@ Public NotInheritable Class FormSelectionAppearance
         ' still receive the values now shown in the form.
         Try
             OMRSelectionAppearanceStore.Save(_settings)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show(Me, Loc("SaveFailed", "The selection appearance settings could not be saved.") & Environment.NewLine & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
         ' Listeners get a Clone, so changes they make don't reach the form's working settings.
         RaiseEvent SettingsChanged(Me, _settings.Clone())
