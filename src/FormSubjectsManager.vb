@@ -544,7 +544,24 @@ Partial Public Class FormSubjectsManager
 
             ' The grid is reloaded before ClearSubjectFields so that the rebuilt rows end with no
             ' selection and the form is back in add mode.
-            LoadSubjects()
+            Try
+
+                LoadSubjects()
+
+            Catch LoadException As Exception
+
+                MessageBox.Show(
+                    Me,
+                    OMRMessageBoxText.F(
+                        "M098",
+                        "The subjects could not be loaded.\n\n{0}",
+                        LoadException.Message),
+                    OMRMessageBoxText.T("M099", "Subjects Manager"),
+                    MessageBoxButtons.OK,
+                    MessageBoxIcon.Error)
+
+            End Try
+
             ClearSubjectFields()
 
             MessageBox.Show(
