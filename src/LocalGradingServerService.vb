@@ -978,7 +978,10 @@ Public NotInheritable Class LocalGradingServerService
         Dim expired As Boolean = False
 
         SyncLock _stateLock
-            If Not String.IsNullOrEmpty(_activeSessionToken) Then
+            lockoutSeconds = GetPairLockoutSeconds(remoteKey)
+            If lockoutSeconds > 0 Then
+                ' Locked out; the response is written below.
+            ElseIf Not String.IsNullOrEmpty(_activeSessionToken) Then
                 occupied = True
             ElseIf String.IsNullOrEmpty(_currentPin) OrElse
                    (PinHasExpiry AndAlso DateTime.UtcNow >= _pinExpiresUtc) Then
@@ -993,16 +996,19 @@ Public NotInheritable Class LocalGradingServerService
                 _pinExpiresUtc = DateTime.MinValue
                 _pairAttempts.Remove(remoteKey)
                 paired = True
+            Else
+                RegisterInvalidPairAttempt(remoteKey)
             End If
         End SyncLock
 
-        If occupied Then
+        If lockoutSeconds > 0 Then
+            Await WriteJsonResponseAsync(stream, 429, New With {.success = False, .message = "Too many invalid PIN attempts.", .retryAfterSeconds = lockoutSeconds}, cancellationToken)
+        ElseIf occupied Then
             Await WriteJsonResponseAsync(stream, 409, New With {.success = False, .message = "Another mobile device is already paired."}, cancellationToken)
         ElseIf expired Then
             RegeneratePin()
             Await WriteJsonResponseAsync(stream, 410, New With {.success = False, .message = "Pairing PIN expired. Use the new PIN shown on the desktop."}, cancellationToken)
         ElseIf Not paired Then
-            RegisterInvalidPairAttempt(remoteKey)
             Await WriteJsonResponseAsync(stream, 401, New With {.success = False, .message = "Invalid PIN."}, cancellationToken)
         Else
             RaiseLog("Authenticated mobile device: " & deviceName & " (" & remoteKey & ").")
