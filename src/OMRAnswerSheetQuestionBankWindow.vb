@@ -274,7 +274,7 @@ Partial Friend NotInheritable Class OMRAnswerSheetQuestionBankWindow
 
         QuestionCardsHost.SuspendLayout()
         Try
-            QuestionCardsHost.Controls.Clear()
+            ClearQuestionCards()
             Dim questions As List(Of QuestionListItem) = SearchQuestions(TextBoxSearch.Text.Trim(), String.Empty, selectedType.Code, Nothing)
 
             For index As Integer = 0 To questions.Count - 1
@@ -531,10 +531,26 @@ Partial Friend NotInheritable Class OMRAnswerSheetQuestionBankWindow
         Next
     End Sub
 
+    Private Sub ClearQuestionCards()
+        Dim removed As Control() = QuestionCardsHost.Controls.Cast(Of Control)().ToArray()
+        QuestionCardsHost.Controls.Clear()
+        For Each card As Control In removed
+            If card Is LabelEmptyState OrElse Not card.Name.StartsWith("QuestionBankCard_", StringComparison.Ordinal) Then Continue For
+            For Each part As Control In card.Controls.Cast(Of Control)().ToArray()
+                QuestionToolTip.SetToolTip(part, Nothing)
+                Dim partFont As Font = part.Font
+                part.Dispose()
+                partFont.Dispose()
+            Next
+            QuestionToolTip.SetToolTip(card, Nothing)
+            card.Dispose()
+        Next
+    End Sub
+
     Private Sub ShowLoadMessage(messageText As String)
         QuestionCardsHost.SuspendLayout()
         Try
-            QuestionCardsHost.Controls.Clear()
+            ClearQuestionCards()
             LabelEmptyState.Text = messageText
             LabelEmptyState.Width = CalculateCardWidth()
             LabelEmptyState.Visible = True
