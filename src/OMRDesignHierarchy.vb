@@ -734,14 +734,15 @@ Public NotInheritable Class OMRDesignHierarchy
     ''' themselves are not included.
     ''' </summary>
     Public Shared Function GetGroupMemberObjectIds(layout As OMRTemplateLayoutDefinition, groupId As String) As List(Of String)
-        ' A null layout or blank id gives the helper's empty list, returned before normalization
+        ' A null layout or blank id gives an empty list, returned before normalization
         ' runs.
-        Dim result As List(Of String) = GetDirectGroupMemberObjectIds(layout, groupId)
+        Dim result As New List(Of String)()
         If layout Is Nothing OrElse String.IsNullOrWhiteSpace(groupId) Then
             Return result
         End If
 
         EnsureLayoutHierarchy(layout)
+        result = GetDirectGroupMemberObjectIds(layout, groupId)
 
         Dim folderItem As OMRDesignGroupLayoutItem =
             FindGroupById(layout, groupId)
