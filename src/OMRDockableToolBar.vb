@@ -88,6 +88,7 @@ Partial Public NotInheritable Class OMRDockableToolBar
         AddHandler _gripControl.MouseDown, AddressOf GripControl_MouseDown
         AddHandler _gripControl.MouseMove, AddressOf GripControl_MouseMove
         AddHandler _gripControl.MouseUp, AddressOf GripControl_MouseUp
+        AddHandler _gripControl.MouseCaptureChanged, AddressOf GripControl_MouseCaptureChanged
 
         _dockPosition = OMRToolBarDockPosition.Floating
         _candidateDockPosition = OMRToolBarDockPosition.Floating
@@ -583,6 +584,19 @@ Partial Public NotInheritable Class OMRDockableToolBar
 
         _candidateDockPosition = OMRToolBarDockPosition.Floating
         BringToFront()
+    End Sub
+
+    Private Sub GripControl_MouseCaptureChanged(sender As Object, e As EventArgs)
+        ' Capture taken away before the release ends the drag where the bar now stands.
+        If Not _isDragging OrElse _gripControl.Capture Then
+            Return
+        End If
+
+        _isDragging = False
+        RestoreDockHandleColors()
+        _candidateDockPosition = OMRToolBarDockPosition.Floating
+        _dockPosition = OMRToolBarDockPosition.Floating
+        _floatingLocation = Location
     End Sub
 
     Private Sub HostLayoutChanged(sender As Object, e As EventArgs)
