@@ -64,6 +64,8 @@ Friend NotInheritable Class OMREyedropperAssetLoader
             Return CreateFallbackEyedropperImage()
         Catch ex As UnauthorizedAccessException
             Return CreateFallbackEyedropperImage()
+        Catch ex As OutOfMemoryException
+            Return CreateFallbackEyedropperImage()
         End Try
 
     End Function
