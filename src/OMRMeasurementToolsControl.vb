@@ -147,8 +147,13 @@ Partial Public NotInheritable Class OMRMeasurementToolsControl
             End If
         Next
 
-        ' Renaming an item gives the combo no change notice, so both combos are repainted to show
-        ' the new DisplayName.
+        ' Renaming an item gives the combo no change notice. The display-mode combo keeps its own
+        ' copy of each item text, so its items are set again; both combos are then repainted to
+        ' show the new DisplayName.
+        For ItemIndex As Integer = 0 To ComboBoxDisplayMode.Items.Count - 1
+            ComboBoxDisplayMode.Items(ItemIndex) = ComboBoxDisplayMode.Items(ItemIndex)
+        Next
+
         ComboBoxDisplayMode.Invalidate()
         ComboBoxMeasurementColor.Invalidate()
     End Sub
