@@ -434,9 +434,9 @@ Partial Public NotInheritable Class OMRPageSurface
     End Sub
 
     ''' <summary>
-    ''' Markers (answer-map, or screen-only projections) always render as a hit ellipse followed
-    ''' by a visual ellipse. Every other shape renders by its ShapeType, with a hit overlay only
-    ''' when unlocked.
+    ''' Answer-map markers render as a hit ellipse followed by a visual ellipse. Screen-only
+    ''' projections render only the visual ellipse. Every other shape renders by its ShapeType,
+    ''' with a hit overlay only when unlocked.
     ''' </summary>
     Private Sub AppendPersistentShapeSvg(html As StringBuilder, shapeItem As OMRShapeLayoutItem, Optional renderAsScreenOnlyMarker As Boolean = False)
         ' Ids go into attribute values, so they are HTML-encoded. Quotes in an Id cannot close
@@ -464,7 +464,9 @@ Partial Public NotInheritable Class OMRPageSurface
             Dim markerVisualData As String = If(shapeItem.IsAnswerMapMarker, " data-answer-map-marker=""true""", String.Empty)
 
             ' Only the transparent ellipse remains clickable. The second visual projection is non-hit-testable.
-            html.AppendLine(String.Format(InvariantCulture, "<ellipse class=""{0}"" data-runtime-hit=""shape""{1} data-owner-id=""{2}"" cx=""{3}"" cy=""{4}"" rx=""{5}"" ry=""{6}"" fill=""#000000"" fill-opacity=""0.001"" stroke=""#000000"" stroke-opacity=""0.001"" stroke-width=""12"" vector-effect=""non-scaling-stroke"" pointer-events=""all""/>", markerHitClass, markerHitData, encodedId, FormatNumber(markerCenterX), FormatNumber(markerCenterY), FormatNumber(markerRadiusX), FormatNumber(markerRadiusY)))
+            If Not renderAsScreenOnlyMarker Then
+                html.AppendLine(String.Format(InvariantCulture, "<ellipse class=""{0}"" data-runtime-hit=""shape""{1} data-owner-id=""{2}"" cx=""{3}"" cy=""{4}"" rx=""{5}"" ry=""{6}"" fill=""#000000"" fill-opacity=""0.001"" stroke=""#000000"" stroke-opacity=""0.001"" stroke-width=""12"" vector-effect=""non-scaling-stroke"" pointer-events=""all""/>", markerHitClass, markerHitData, encodedId, FormatNumber(markerCenterX), FormatNumber(markerCenterY), FormatNumber(markerRadiusX), FormatNumber(markerRadiusY)))
+            End If
             ' Drawn after the hit ellipse, so it paints above it. Fill and stroke share the
             ' same clamped opacity.
             html.AppendLine(String.Format(InvariantCulture, "<ellipse class=""{0}"" data-runtime-object=""shape""{1} data-object-id=""{2}"" data-locked=""{3}"" data-shape-type=""Circle"" data-left=""{4}"" data-top=""{5}"" data-width=""{6}"" data-height=""{7}"" cx=""{8}"" cy=""{9}"" rx=""{10}"" ry=""{11}"" fill=""{12}"" fill-opacity=""{13}"" stroke=""{14}"" stroke-width=""{15}"" stroke-opacity=""{13}"" pointer-events=""none""/>", markerVisualClass, markerVisualData, encodedId, markerLocked, FormatNumber(shapeItem.LeftMm), FormatNumber(shapeItem.TopMm), FormatNumber(markerWidth), FormatNumber(markerHeight), FormatNumber(markerCenterX), FormatNumber(markerCenterY), FormatNumber(markerRadiusX), FormatNumber(markerRadiusY), markerFill, FormatNumber(markerOpacity), markerStroke, FormatNumber(shapeItem.BorderWidthMm)))
