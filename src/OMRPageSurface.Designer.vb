@@ -89,7 +89,7 @@ Partial Public NotInheritable Class OMRPageSurface
                 Case OMRTextAlignment.End
                     If xmlUseRightToLeftDirection Then
                         xmlAnchorX = textItem.LeftMm
-                        xmlAnchor = "start"
+                        xmlAnchor = "end"
                     Else
                         xmlAnchorX = textItem.LeftMm + textItem.WidthMm
                         xmlAnchor = "end"
@@ -97,7 +97,7 @@ Partial Public NotInheritable Class OMRPageSurface
                 Case Else
                     If xmlUseRightToLeftDirection Then
                         xmlAnchorX = textItem.LeftMm + textItem.WidthMm
-                        xmlAnchor = "end"
+                        xmlAnchor = "start"
                     Else
                         xmlAnchorX = textItem.LeftMm
                         xmlAnchor = "start"
