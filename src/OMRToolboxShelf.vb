@@ -206,6 +206,15 @@ Friend NotInheritable Class OMRToolboxShelf
                         "Drop a toolbox here"
                 End If
 
+                ' The toggle button's tooltip follows its parked or restore state.
+                If childControl Is _toggleAllButton AndAlso
+                   _toggleAllButton.AllToolboxesParked Then
+                    translationKey =
+                        "ToolTips.ToolboxShelfRestoreAll"
+                    fallbackText =
+                        "Restore all toolboxes"
+                End If
+
                 _toolTip.SetToolTip(childControl,
                                     OMRLanguageBridge.T(translationKey,
                                                         fallbackText))
