@@ -340,7 +340,7 @@ Partial Public Class FormQuestionBankManager
                     ' The first column shows BankQuestionNumber instead.
                     item.Tag = q.QuestionId
                     ' A translated template must keep the placeholders {0} to {3}.
-                    item.ToolTipText = String.Format(QbText("QuestionTooltip", "Question: {0}\nOptions: {1}\nCorrect answer: {2}\nUsage: {3}"), q.QuestionText, If(String.IsNullOrWhiteSpace(q.OptionSummary), "—", q.OptionSummary), FormatCorrectAnswerSummary(q), q.UsageCount.ToString(CultureInfo.InvariantCulture))
+                    item.ToolTipText = String.Format(QbText("QuestionTooltip", "Question: {0}\nOptions: {1}\nCorrect answer: {2}\nUsage: {3}").Replace("\n", Environment.NewLine), q.QuestionText, If(String.IsNullOrWhiteSpace(q.OptionSummary), "—", q.OptionSummary), FormatCorrectAnswerSummary(q), q.UsageCount.ToString(CultureInfo.InvariantCulture))
                     ' Sub-items take the item's colours, so the type tint covers the whole row.
                     item.UseItemStyleForSubItems = True
                     item.BackColor = GetQuestionTypeBackColor(q.QuestionTypeCode)
