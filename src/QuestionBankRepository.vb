@@ -413,12 +413,9 @@ Public NotInheritable Class QuestionBankRepository
                                                    questionText As String) As QuestionEditData
         If questionId <= 0 AndAlso String.IsNullOrWhiteSpace(questionUid) AndAlso bankQuestionNumber <= 0 AndAlso String.IsNullOrWhiteSpace(questionText) Then Return Nothing
 
-        Try
-            OMRUserStorage.EnsureDatabase("QuestionBank.db", Nothing)
-        Catch ex As Exception
-            Return Nothing
-        End Try
+        OMRUserStorage.EnsureDatabase("QuestionBank.db", Nothing)
 
+        Dim lastError As Exception = Nothing
         For Each candidatePath In GetDatabasePathCandidates()
             If Not IO.File.Exists(candidatePath) Then Continue For
             Try
@@ -430,9 +427,14 @@ Public NotInheritable Class QuestionBankRepository
                         Return loaded
                     End If
                 End Using
-            Catch
+            Catch ex As Exception
+                lastError = ex
             End Try
         Next
+
+        If lastError IsNot Nothing Then
+            System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(lastError).Throw()
+        End If
 
         Return Nothing
     End Function
