@@ -173,7 +173,7 @@ Friend NotInheritable Class FormQuestionPaperAnswerWatermarkSettings
             .Text = InitialSettings.WatermarkText,
             .Dock = DockStyle.Fill,
             .Margin = New Padding(4, 7, 4, 7),
-            .RightToLeft = RightToLeft.Yes
+            .RightToLeft = If(useRightToLeftLayout, RightToLeft.Yes, RightToLeft.No)
         }
         watermarkLayout.Controls.Add(CreateFieldLabel(UiText("WatermarkText", "Text")), 0, 1)
         watermarkLayout.Controls.Add(TextWatermark, 1, 1)
