@@ -107,7 +107,7 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
         For currentEndpointIndex As Integer = 0 To 1
             Dim currentPoint = If(currentEndpointIndex = 0, activeLine.StartPoint, activeLine.EndPoint)
             For Each candidate In Shapes
-                If candidate Is activeLine OrElse candidate.Tool <> GeometryTool.Line Then
+                If candidate Is activeLine OrElse candidate.Tool <> GeometryTool.Line OrElse candidate.IsClosed Then
                     Continue For
                 End If
                 For candidateEndpointIndex As Integer = 0 To 1
