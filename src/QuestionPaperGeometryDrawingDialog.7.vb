@@ -139,7 +139,7 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
 					graphics.DrawString(value.ToString(CultureInfo.InvariantCulture), numberFont, numberBrush, x, Math.Min(canvasSize.Height - 16.0F, xAxisY + 2))
 				Next
 
-				For value = -maxUp To maxDown
+				For value = -maxDown To maxUp
 					If value = 0 Then
 						Continue For
 					End If
@@ -388,10 +388,10 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
 			Return
 		End If
 
-		' The cleared shapes go onto the redo stack in drawing order. Redo pops from the end, so
-		' they return one per click, last-drawn first.
-		For Each shape In Shapes
-			RedoShapes.Add(shape)
+		' The cleared shapes go onto the redo stack in reverse drawing order. Redo pops from the end, so
+		' they return one per click, first-drawn first.
+		For i = Shapes.Count - 1 To 0 Step -1
+			RedoShapes.Add(Shapes(i))
 		Next
 		Shapes.Clear()
 		DrawingCanvas.Invalidate()
