@@ -173,7 +173,9 @@ Public NotInheritable Class QuestionPaperQuestionBankHtmlRenderer
 
         ' The match here is on the trimmed code, and type codes not listed render through
         ' AppendFallback with no answer slots.
-        Select Case questionTypeCode
+        Dim listedTypeCode = New String() {"TrueFalse", "MultipleChoice", "MultipleResponse", "FillBlank", "WordBank", "Matching", "ShortAnswer", "Essay"}.
+            FirstOrDefault(Function(code) String.Equals(code, questionTypeCode, StringComparison.OrdinalIgnoreCase))
+        Select Case If(listedTypeCode, questionTypeCode)
             Case "TrueFalse"
                 AppendTrueFalse(result, data, data.BankQuestionNumber, trueFalsePart, showTrueFalseInstruction)
             Case "MultipleChoice", "MultipleResponse"
