@@ -108,9 +108,11 @@ Partial Public NotInheritable Class QuestionPaperQuestionBankInsertDialog
             TextBoxPreview.WordWrap = False
             TextBoxPreview.BackColor = Color.FromArgb(250, 250, 250)
             .Controls.Add(TextBoxPreview)
+            TextBoxPreview.BringToFront()
         End With
         splitContainer.Panel2.Controls.Add(previewPanel)
         Me.Controls.Add(splitContainer)
+        splitContainer.BringToFront()
 
         Dim buttonsPanel As New Panel()
         buttonsPanel.Dock = DockStyle.Bottom
