@@ -15,7 +15,7 @@ Public NotInheritable Class ReportExamItem
         ' trimming.
         Dim titleText = If(Me.Title, String.Empty).Trim()
         Dim codeText = If(Me.Code, String.Empty).Trim()
-        If codeText.Length > 0 Then Return titleText + " (" + codeText + ")"
+        If titleText.Length > 0 AndAlso codeText.Length > 0 Then Return titleText + " (" + codeText + ")"
         If titleText.Length > 0 Then Return titleText
         ' Invariant culture keeps the digits the same whatever the user's regional settings.
         Return "Exam " + Me.ExamId.ToString(System.Globalization.CultureInfo.InvariantCulture)
