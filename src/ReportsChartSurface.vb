@@ -118,7 +118,7 @@ Friend NotInheritable Class ReportsChartSurface
 
     Private Sub DrawQuestionBars(graphics As Graphics, bounds As Rectangle)
         Dim plot As Rectangle = CreatePlotRectangle(bounds)
-        DrawQuestionGrid(graphics, plot)
+        DrawQuestionBarGrid(graphics, plot)
         ' Horizontal bars stop at 20 questions, fewer than columns, because each needs a readable
         ' row height.
         Dim questionCount As Integer = Math.Min(_questionRows.Count, 20)
@@ -341,6 +341,28 @@ Friend NotInheritable Class ReportsChartSurface
                 ' Scale values are drawn at a fixed x of 18 and vertically centred on each grid
                 ' line.
                 graphics.DrawString(value.ToString(CultureInfo.InvariantCulture), scaleFont, scaleBrush, 18.0!, y - (scaleFont.Height / 2.0!))
+            Next
+        End Using
+    End Sub
+
+    Private Shared Sub DrawQuestionBarGrid(graphics As Graphics, plot As Rectangle)
+        Using gridPen As New Pen(Color.FromArgb(225, 228, 233), 1.0F)
+            For index As Integer = 0 To 4
+                ' Five grid lines mark 0, 25, 50, 75 and 100% of the plot width.
+                Dim x As Single = CSng(plot.Left + (index * plot.Width / 4.0))
+                graphics.DrawLine(gridPen, x, CSng(plot.Top), x, CSng(plot.Bottom))
+            Next
+            graphics.DrawRectangle(Pens.Gray, plot)
+        End Using
+
+        Using scaleFont As New Font("Segoe UI", 8.0F),
+                scaleBrush As New SolidBrush(Color.FromArgb(90, 95, 105))
+            For index As Integer = 0 To 4
+                Dim valueText As String = (index * 25).ToString(CultureInfo.InvariantCulture)
+                Dim x As Single = CSng(plot.Left + (index * plot.Width / 4.0))
+                Dim textSize As SizeF = graphics.MeasureString(valueText, scaleFont)
+                ' Scale values sit below the plot, horizontally centred on each grid line.
+                graphics.DrawString(valueText, scaleFont, scaleBrush, x - (textSize.Width / 2.0!), plot.Bottom + 4.0!)
             Next
         End Using
     End Sub
