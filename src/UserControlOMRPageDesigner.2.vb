@@ -89,7 +89,7 @@ Partial Public Class UserControlOMRPageDesigner
         Dim normalizedType As String = NormalizeQuestionBankAnswerSheetQuestionType(questionData.QuestionTypeCode)
         Dim fullHtml As String
         ' Word-bank questions, and fill-in questions that have options, take the word-bank path.
-        ' That path does not renumber question number spans.
+        ' That path gives every question number span the same number.
         If QuestionBankAnswerSheetUsesWordBankLayout(questionData, normalizedType) Then
             fullHtml = BuildQuestionBankAnswerSheetWordBankHtml(questionData, displayQuestionNumber, questionDirection)
         Else
@@ -156,6 +156,7 @@ Partial Public Class UserControlOMRPageDesigner
         End If
 
         questionBankHtml = questionBankHtml.Replace("contenteditable=""true""", "contenteditable=""false""")
+        questionBankHtml = System.Text.RegularExpressions.Regex.Replace(questionBankHtml, "<span\s+class=""qp-question-bank-number""[^>]*>.*?</span>", "<span class=""qp-question-bank-number"" dir=""ltr"" contenteditable=""false"">" & Math.Max(1, displayQuestionNumber).ToString(System.Globalization.CultureInfo.InvariantCulture) & ".</span>", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
         Return questionBankHtml
     End Function
 
