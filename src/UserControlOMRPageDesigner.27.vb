@@ -1174,7 +1174,7 @@ Partial Public Class UserControlOMRPageDesigner
         script.AppendLine("            if (!pointerPoint) { return null; }")
         script.AppendLine("")
         script.AppendLine("            const aperture =")
-        script.AppendLine("                objectSnapAperturePixels(svg);")
+        script.AppendLine("                objectSnapAperturePixels(drag.svg);")
         script.AppendLine("")
         script.AppendLine("            const allSegments =")
         script.AppendLine("                drag.targets && drag.targets.segments")
