@@ -368,7 +368,7 @@ Partial Public Class UserControlOMRPageDesigner
         js.AppendLine("      let diameter = currentDiameter();")
         ' Wheel up (negative deltaY) grows the marker and wheel down shrinks it. The result is
         ' clamped, so 29.9 plus any step above 0.1 ends at 30.
-        js.AppendLine("      diameter += evt.deltaY < 0 ? WHEEL_STEP : -WHEEL_STEP;")
+        js.AppendLine("      diameter += evt.deltaY < 0 ? WHEEL_STEP : (evt.deltaY > 0 ? -WHEEL_STEP : 0);")
         js.AppendLine("      diameter = Math.max(MIN_DIAMETER, Math.min(MAX_DIAMETER, diameter));")
         js.AppendLine("      window.__omrBubbleHighlighterDiameterMm = diameter;")
         js.AppendLine("      updatePreview(evt);")
