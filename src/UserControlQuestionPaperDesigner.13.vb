@@ -397,7 +397,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         ' The font size is held between 12 and 120 pt. For example, 8 becomes 12 and 200 becomes
         ' 120.
         QuestionPaperWatermarkFontSizePtValue = Math.Max(12D, Math.Min(120D, settings.WatermarkFontSizePt))
-        QuestionPaperWatermarkOpacityPercentValue = Math.Max(5, Math.Min(MaximumQuestionPaperUndoRedoHistorySteps, settings.WatermarkOpacityPercent))
+        QuestionPaperWatermarkOpacityPercentValue = Math.Max(5, Math.Min(100, settings.WatermarkOpacityPercent))
     End Sub
 
     Private Shared Function LoadQuestionPaperAnswerWatermarkIcon() As Image
