@@ -300,7 +300,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             ' The font size is clamped to 12–120 pt. For example, 0 becomes 12, 200 becomes 120,
             ' and 42 is kept.
             QuestionPaperWatermarkFontSizePtValue = Math.Max(12D, Math.Min(120D, importedDocument.WatermarkFontSizePt))
-            QuestionPaperWatermarkOpacityPercentValue = Math.Max(5, Math.Min(MaximumQuestionPaperUndoRedoHistorySteps, importedDocument.WatermarkOpacityPercent))
+            QuestionPaperWatermarkOpacityPercentValue = Math.Max(5, Math.Min(100, importedDocument.WatermarkOpacityPercent))
             ' The saved index is clamped to the loaded pages. With 3 pages, 7 becomes 2 and -4
             ' becomes 0.
             CurrentPageIndexValue = Math.Max(0, Math.Min(importedDocument.CurrentPageIndex, DocumentModelValue.Pages.Count - 1))
