@@ -456,7 +456,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         ' Text such as "12 pt" parses to 12 once the suffix is removed. "Default" or any
         ' unparsable text leaves the size at 0. A parsed value is raised to at least 8.
         If Integer.TryParse(fontSizeText.Replace(" pt", String.Empty), parsedFontSize) Then
-            QuestionBankInsertionFontSizePt = Math.Max(8, Math.Min(TextToolboxGripThickness, parsedFontSize))
+            QuestionBankInsertionFontSizePt = Math.Max(8, parsedFontSize)
         End If
     End Sub
 
@@ -488,7 +488,17 @@ Partial Public Class UserControlQuestionPaperDesigner
         ' resumed.
         FlowQuestionBankQuestions.SuspendLayout()
         Try
+            Dim removedControls(FlowQuestionBankQuestions.Controls.Count - 1) As Control
+            FlowQuestionBankQuestions.Controls.CopyTo(removedControls, 0)
             FlowQuestionBankQuestions.Controls.Clear()
+            For Each removedControl As Control In removedControls
+                Dim removedCard = TryCast(removedControl, QuestionBankDragCardButton)
+                Dim removedFont As Font = If(removedCard IsNot Nothing, removedCard.Font, Nothing)
+                removedControl.Dispose()
+                If removedFont IsNot Nothing Then
+                    removedFont.Dispose()
+                End If
+            Next
             If Not String.IsNullOrWhiteSpace(QuestionBankPanelError) Then
                 LabelQuestionBankStatus.Text = String.Format(CultureInfo.InvariantCulture, OMRLanguageBridge.T("QuestionPaper.QuestionBankLoadError", "Unable to read the Question Bank: {0}"), QuestionBankPanelError)
                 Return
