@@ -38,6 +38,7 @@ Public NotInheritable Class OMRObjectTypeIconProvider
             Catch exception As IOException
             Catch exception As UnauthorizedAccessException
             Catch exception As ArgumentException
+            Catch exception As OutOfMemoryException
             End Try
         Next
 
