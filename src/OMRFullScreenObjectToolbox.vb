@@ -541,6 +541,7 @@ Friend NotInheritable Class OMRFullScreenObjectToolbox
                 Catch ex As ArgumentException
                 Catch ex As IOException
                 Catch ex As UnauthorizedAccessException
+                Catch ex As OutOfMemoryException
                 End Try
             End If
         Next
