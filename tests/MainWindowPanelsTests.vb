@@ -157,4 +157,17 @@ Public Class MainWindowPanelsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LayersPanel_ListSitsBelowItsHeader()
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
+        Using form As New FormOMRDesigner()
+            form.Show()
+            PumpUntil(Function() CBool(GetField(form, "OMRHIER_Installed")), 8000)
+            Dim list = DirectCast(GetField(form, "OMRLIST_ListViewDesignerObjects"), ListView)
+            Dim header As Control = list.Parent.Controls.Find("PanelLayersHeaderListView", False).Single()
+            Assert.True(list.Top >= header.Bottom, $"list top {list.Top}, header bottom {header.Bottom}")
+            form.Close()
+        End Using
+    End Sub
+
 End Class
