@@ -170,4 +170,24 @@ Public Class MainWindowPanelsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LayersList_CtrlUpAfterTheListShrank_MovesTheCursorToTheFirstRow()
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
+        Using form As New FormOMRDesigner()
+            form.Show()
+            PumpUntil(Function() CBool(GetField(form, "OMRHIER_Installed")), 8000)
+            Dim list = DirectCast(GetField(form, "OMRLIST_ListViewDesignerObjects"), ListView)
+            SetField(form, "OMRLIST_MultiSelectionPrimaryObjectId", CStr(CallMember(form, "OMRLIST_GetLayerItemObjectId", list.Items(0))))
+            ' Cursor and anchor still point at rows of a longer list.
+            SetField(form, "OMRLIST_MultiSelectionAnchorIndex", list.Items.Count + 2)
+            SetField(form, "OMRLIST_MultiSelectionCursorIndex", list.Items.Count + 2)
+
+            Dim keyArgs As New KeyEventArgs(Keys.Control Or Keys.Up)
+            CallMember(form, "OMRLIST_ListView_MultiSelectionKeyDown", list, keyArgs)
+            Assert.True(keyArgs.Handled)
+            Assert.Equal(0, CInt(GetField(form, "OMRLIST_MultiSelectionCursorIndex")))
+            form.Close()
+        End Using
+    End Sub
+
 End Class
