@@ -190,4 +190,21 @@ Public Class MainWindowPanelsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FrameSelectedKey_LeavesFInAComboInsideTheSidePanelsControl()
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
+        Using form As New FormOMRDesigner()
+            form.Show()
+            PumpUntil(Function() GetField(form, "RuntimeMeasurementGuidesControl") IsNot Nothing, 8000)
+            CallMember(form, "SetRuntimeBlenderSidePanelExpanded", True)
+            Dim combo As Control = form.Controls.Find("ComboBoxXAxisColor", True).Single()
+            Assert.True(combo.Focus())
+
+            Dim keyArgs As New KeyEventArgs(Keys.F)
+            CallMember(form, "FormOMRDesigner_EmptyObject_FrameSelected_KeyDown", form, keyArgs)
+            Assert.False(keyArgs.SuppressKeyPress)
+            form.Close()
+        End Using
+    End Sub
+
 End Class
