@@ -112,7 +112,8 @@ Partial Public Class FormOMRDesigner
         OMRLIST_ButtonHideAll.FlatAppearance.MouseOverBackColor = Color.FromArgb(80, 80, 80)
         OMRLIST_ButtonHideAll.FlatAppearance.MouseDownBackColor = Color.FromArgb(BlenderViewportButtonTopOffset, BlenderViewportButtonTopOffset, BlenderViewportButtonTopOffset)
         ' One ToolTip instance serves both header buttons.
-        OMRLIST_LayersHeaderToolTip = New ToolTip()
+        If components Is Nothing Then components = New System.ComponentModel.Container()
+        OMRLIST_LayersHeaderToolTip = New ToolTip(components)
         OMRLIST_LayersHeaderToolTip.SetToolTip(OMRLIST_ButtonLockAll, "Lock all objects")
         OMRLIST_LayersHeaderToolTip.SetToolTip(OMRLIST_ButtonHideAll, "Hide all objects")
         ' Menu icons are scaled to a square of FloatingImageButtonSize on each side.
