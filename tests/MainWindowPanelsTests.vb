@@ -35,6 +35,23 @@ Public Class MainWindowPanelsTests
     End Sub
 
     <Fact>
+    Public Sub LayersHideAllButton_OnPageWithoutObjects_OffersToHide()
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
+        Using form As New FormOMRDesigner()
+            form.Show()
+            PumpUntil(Function() CBool(GetField(form, "OMRHIER_Installed")), 8000)
+            form.UserControlomrPageDesigner1.PageSurface.LoadLayout(OMRPageSurface.CreateBlankLayoutDefinition())
+            CallMember(form, "OMRLIST_RefreshLayers")
+            CallMember(form, "OMRLIST_UpdateBulkActionButtonsVisual")
+
+            ' Only the page and folder rows are listed.
+            Dim hideAll = DirectCast(GetField(form, "OMRLIST_ButtonHideAll"), Button)
+            Assert.Equal("Hide all objects", DirectCast(GetField(form, "OMRLIST_LayersHeaderToolTip"), ToolTip).GetToolTip(hideAll))
+            form.Close()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnswerKeyMarks_SaveToObjectLibrary_OnlyWithRegistrationAndHighlightMarks()
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
         Dim layout As OMRTemplateLayoutDefinition = OMRPageSurface.CreateBlankLayoutDefinition()
