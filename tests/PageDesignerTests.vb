@@ -85,6 +85,24 @@ Public Class PageDesignerTests
         Assert.Equal(table.RowCount - 1 + table.ColumnCount - 1, CountOf(group, "<line "))
     End Sub
 
+    ' A preset file that could not be read is not overwritten by the next save unless the user agrees.
+    <Fact>
+    Public Sub TablePresetFileThatCouldNotBeReadIsKeptWhenSavingIsDeclined()
+        Dim presetPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "OMRSheetDesigner", "TablePresets.json")
+        Directory.CreateDirectory(Path.GetDirectoryName(presetPath))
+        File.WriteAllText(presetPath, "[{""Name"":""Exam grid"",""Table"":{")
+        Dim seen As New List(Of String)()
+        Try
+            Using form As New FormOMRTableDesigner(Nothing, _designer.GetTableBubbleGridRowMatchOptions(Nothing)), boxes = AnswerMessageBoxes(seen, DialogResult.No)
+                CallMember(form, "SavePresetLibrary")
+            End Using
+            Assert.Equal("[{""Name"":""Exam grid"",""Table"":{", File.ReadAllText(presetPath))
+            Assert.Single(seen)
+        Finally
+            File.Delete(presetPath)
+        End Try
+    End Sub
+
     ' J25: a rich text block from the editor, placed where the page reports the click.
     <Fact>
     Public Sub TextBlockFromEditorIsPlacedAndRendered()
