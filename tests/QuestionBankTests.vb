@@ -174,6 +174,31 @@ Public Class QuestionBankTests
         End Try
     End Sub
 
+    ' After the user sorts the grid by a column, Insert Selected returns the essay item that was ticked.
+    <Fact>
+    Public Sub EssayItemTickedAfterSortingIsTheOneInserted()
+        Dim subjectUid = FirstSubjectUid()
+        Dim unique = Guid.NewGuid().ToString("N")
+        OMREssayItemStore.CountAllItems()
+        Using connection = QuestionBankRepository.OpenConnection(), command = connection.CreateCommand()
+            command.CommandText = "INSERT INTO EssayReusableItems (Subject_UID, Essay_Text, Max_Score, Content_Hash) VALUES ($s, $a, 1, $a), ($s, $b, 1, $b);"
+            command.Parameters.AddWithValue("$s", subjectUid)
+            command.Parameters.AddWithValue("$a", "Essay A " & unique)
+            command.Parameters.AddWithValue("$b", "Essay B " & unique)
+            command.ExecuteNonQuery()
+        End Using
+        Using form As New FormEssayItemBank(subjectUid, selectionMode:=True)
+            form.Show()
+            Dim grid = DirectCast(form.Controls("GridEssayItems"), DataGridView)
+            PumpUntil(Function() grid.Rows.Count >= 2)
+            grid.Sort(grid.Columns("Essay"), System.ComponentModel.ListSortDirection.Ascending)
+            Dim row = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Essay").Value) = "Essay A " & unique)
+            row.Cells("Choose").Value = True
+            DirectCast(form.Controls("ButtonInsertSelected"), Button).PerformClick()
+            Assert.Equal("Essay A " & unique, form.SelectedEssayItems.Single().Text)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub JsonImportOfAnUnreadableFileWarnsAndSavesNothing()
         Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".json")
