@@ -149,6 +149,33 @@ Public Class QuestionPaperDesignerTests
         End Using
     End Sub
 
+    ' A new line ending near a corner of a closed outline snaps there but leaves the outline whole.
+    <Fact>
+    Public Sub GeometryLineSnappedToAClosedOutlineKeepsTheOutline()
+        Using dialog As New QuestionPaperGeometryDrawingDialog()
+            dialog.Size = New Size(800, 600)
+            dialog.PerformLayout()
+            Dim drawSnapped = Sub(x1 As Integer, y1 As Integer, x2 As Integer, y2 As Integer)
+                                  CallMember(dialog, "DrawingCanvas_MouseDown", Nothing, New MouseEventArgs(MouseButtons.Left, 1, x1, y1, 0))
+                                  CallMember(dialog, "DrawingCanvas_MouseMove", Nothing, New MouseEventArgs(MouseButtons.Left, 0, x2, y2, 0))
+                                  SetField(dialog, "SnapUsedDuringGestureValue", True)
+                                  CallMember(dialog, "DrawingCanvas_MouseUp", Nothing, New MouseEventArgs(MouseButtons.Left, 1, x2, y2, 0))
+                              End Sub
+            drawSnapped(100, 100, 300, 100)
+            drawSnapped(320, 75, 200, 260)
+            drawSnapped(200, 290, 75, 80)
+            Dim shapes = DirectCast(GetField(dialog, "Shapes"), System.Collections.IList)
+            Dim outline = shapes(0)
+            Assert.Equal(1, shapes.Count)
+            Assert.True(CBool(GetField(outline, "IsClosed")))
+
+            drawSnapped(230, 290, 400, 300)
+            Assert.Equal(2, shapes.Count)
+            Assert.Same(outline, shapes(0))
+            Assert.True(CBool(GetField(outline, "IsClosed")))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub CustomNumberingCharactersAreSavedAndSplitIntoMarkers()
         Dim designerType = GetType(UserControlQuestionPaperDesigner)
