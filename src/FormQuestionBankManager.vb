@@ -451,7 +451,7 @@ Partial Public Class FormQuestionBankManager
                String.IsNullOrWhiteSpace(CellText(DataGridViewParts.Rows(0), "CorrectAnswerChoice")) Then
                 DataGridViewParts.CancelEdit()
                 DataGridViewParts.Rows.RemoveAt(0)
-                partNumber = 1
+                If Not DataGridViewParts.Rows.Cast(Of DataGridViewRow)().Any(Function(r) Not r.IsNewRow) Then partNumber = 1
             End If
             Dim score = If(item.Score, NumericDefaultScore.Value)
             DataGridViewParts.Rows.Add(partNumber, item.Text, answerValue, "", score.ToString(CultureInfo.InvariantCulture))
