@@ -62,6 +62,29 @@ Public Class QuestionBankTests
     End Sub
 
     <Fact>
+    Public Sub NewItemOptionLineWithoutSeparatorIsRefusedWithAWarning()
+        Using form As New FormQuestionBankManager()
+            CallMember(form, "FormQuestionBankManager_Load", form, EventArgs.Empty)
+            SelectType(form, "MultipleChoice")
+            Dim seen As New List(Of String)()
+            Dim failures As List(Of Exception)
+            Using AnswerMessageBoxes(seen)
+                failures = WhenDialogOpens(Of Form)(Sub(dialog)
+                                                        Dim layout = dialog.Controls.OfType(Of TableLayoutPanel)().Single()
+                                                        layout.Controls.OfType(Of TextBox)().Single().Text = "2+2?"
+                                                        Dim optionsPanel = layout.Controls.OfType(Of Panel)().Single(Function(p) p.GetType() Is GetType(Panel))
+                                                        optionsPanel.Controls.OfType(Of TextBox)().Single(Function(t) t.Multiline).Text = "A|3" & Environment.NewLine & "B 4"
+                                                        optionsPanel.Controls.OfType(Of TextBox)().Single(Function(t) Not t.Multiline).Text = "A"
+                                                        layout.Controls.OfType(Of FlowLayoutPanel)().Single().Controls.OfType(Of Button)().Single(Function(b) b.Text = "Save Item").PerformClick()
+                                                    End Sub)
+                CallMember(form, "ButtonNewSavedItem_Click", GetField(form, "ButtonNewSavedItem"), EventArgs.Empty)
+            End Using
+            Assert.Empty(failures)
+            Assert.Equal({"Item Bank"}, seen)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DeleteArchivesAUsedQuestionAndDeletesAnUnusedOne()
         Dim subjectUid = FirstSubjectUid()
         Dim usedId = QuestionBankRepository.SaveQuestion(NewQuestion(subjectUid, "Used " & Guid.NewGuid().ToString("N")))
