@@ -85,6 +85,17 @@ Public Class QuestionBankTests
     End Sub
 
     <Fact>
+    Public Sub PartScoreWithADecimalCommaIsReadInTheUsersCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(2.5D, DirectCast(CallMember(GetType(FormQuestionBankManager), "ParseNullableDecimal", "2,5"), Decimal?))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DeleteArchivesAUsedQuestionAndDeletesAnUnusedOne()
         Dim subjectUid = FirstSubjectUid()
         Dim usedId = QuestionBankRepository.SaveQuestion(NewQuestion(subjectUid, "Used " & Guid.NewGuid().ToString("N")))
