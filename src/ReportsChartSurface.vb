@@ -196,7 +196,7 @@ Friend NotInheritable Class ReportsChartSurface
         End If
 
         Dim plot As Rectangle = CreatePlotRectangle(bounds)
-        DrawQuestionGrid(graphics, plot)
+        If String.Equals(_chartTypeCode, "Bar", StringComparison.Ordinal) Then DrawQuestionBarGrid(graphics, plot) Else DrawQuestionGrid(graphics, plot)
         Dim percentages() As Double = New Double(counts.Length - 1) {}
         For index As Integer = 0 To counts.Length - 1
             ' Each status becomes a share of all answers, and the four shares sum to 100. Example:
