@@ -789,7 +789,7 @@ Partial Public Class UserControlOMRPageDesigner
                             "if(!event.ctrlKey){return;}" &
                             "if(!window.chrome||!window.chrome.webview){return;}" &
                             "event.preventDefault();" &
-                            "window.chrome.webview.postMessage({messageType:'zoomMouseWheel',direction:event.deltaY<0?1:-1});" &
+                            "window.chrome.webview.postMessage({messageType:'zoomMouseWheel',direction:event.deltaY<0?1:(event.deltaY>0?-1:0)});" &
                             "},{passive:false});" &
                             "})();")
     End Sub
