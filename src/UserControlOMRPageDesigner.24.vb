@@ -191,7 +191,7 @@ Partial Public Class UserControlOMRPageDesigner
         script.Append(" if(!window.__omrViewportFocusModeEnabled)return;").AppendLine()
         script.Append(" const s=document.scrollingElement||document.documentElement;").AppendLine()
         ' Wheel up (negative deltaY) sends direction 1.
-        script.Append(" const direction=evt.deltaY<0?1:-1;").AppendLine()
+        script.Append(" const direction=evt.deltaY<0?1:(evt.deltaY>0?-1:0);").AppendLine()
         ' The anchor is in document coordinates, so scrollTop 400 plus clientY 150 gives
         ' anchorDocumentY 550.
         script.Append(" const msg={type:'omrViewportFocusWheel',direction:direction,anchorDocumentX:s.scrollLeft+evt.clientX,anchorDocumentY:s.scrollTop+evt.clientY,scrollLeft:s.scrollLeft,scrollTop:s.scrollTop};").AppendLine()
