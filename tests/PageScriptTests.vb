@@ -253,6 +253,23 @@ Public Class PageScriptTests
         Assert.Equal({gridStart(0) + 10, gridStart(1) + 10}, {grid.LeftMm, grid.TopMm})
     End Sub
 
+    <Theory>
+    <InlineData(OMRTextAlignment.Start)>
+    <InlineData(OMRTextAlignment.End)>
+    Public Sub RightToLeftTextStaysInsideItsBox(alignment As OMRTextAlignment)
+        Post("{""type"":""runtimeDesignerText"",""eventName"":""create"",""objectId"":""t1"",""left"":20,""top"":150,""width"":40}")
+        Dim text As OMRTextLayoutItem = Layout.Texts.Single()
+        text.Text = "نص عربي"
+        text.TextDirection = OMRTextDirection.RightToLeft
+        text.TextAlignment = alignment
+
+        Dim result As JsonElement = RunPage(String.Empty,
+            "const b=document.querySelector('[data-runtime-object=""text""]').getBBox();window.__result=[b.x,b.x+b.width];")
+
+        Assert.InRange(result(0).GetDouble(), text.LeftMm - 0.5R, text.LeftMm + text.WidthMm)
+        Assert.InRange(result(1).GetDouble(), text.LeftMm, text.LeftMm + text.WidthMm + 0.5R)
+    End Sub
+
     <Fact>
     Public Sub PageScriptsDefineEveryFunctionTheHostCalls()
         Dim names As String() = {"setOmrRuntimeDesignerTool", "selectOmrRuntimeDesignerObject", "clearOmrRuntimeDesignerObjectSelection",
