@@ -282,6 +282,19 @@ Public Class PageDesignerTests
         Assert.InRange(_designer.ViewportPageGridOpacityPercent, 5, 90)
     End Sub
 
+    ' A fill-in question with options, added to the answer sheet, shows the sheet's running number.
+    <Fact>
+    Public Sub FillInQuestionWithOptionsShowsTheSheetNumber()
+        Dim question As New QuestionBankRepository.QuestionEditData() With {.BankQuestionNumber = 12, .QuestionTypeCode = "FillBlank", .QuestionText = "The sun rises in the ____."}
+        question.Options.Add(New QuestionBankRepository.QuestionOptionData() With {.OptionNumber = 1, .OptionCode = "A", .OptionText = "east"})
+        question.Options.Add(New QuestionBankRepository.QuestionOptionData() With {.OptionNumber = 2, .OptionCode = "B", .OptionText = "west"})
+
+        Dim html As String = CStr(CallMember(GetType(UserControlOMRPageDesigner), "BuildQuestionBankAnswerSheetHtmlSnapshot", question, 3))
+
+        Assert.Contains(">3.</span>", html)
+        Assert.DoesNotContain(">12.</span>", html)
+    End Sub
+
     ' The editor's physical Left/Right choice maps to Start/End by direction, and reopening keeps it.
     <Theory>
     <InlineData(0, 0)>
