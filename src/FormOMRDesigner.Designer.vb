@@ -240,7 +240,7 @@ Partial Class FormOMRDesigner
         ButtonPrintSheet.Location = New Point(268, 2)
         ButtonPrintSheet.Margin = New Padding(2)
         ButtonPrintSheet.Name = PrintCommandButtonName
-        ButtonPrintSheet.Size = New Size(BlenderSideTabLogicalHeight, 62)
+        ButtonPrintSheet.Size = New Size(34, 62)
         ButtonPrintSheet.TabIndex = 5
         ButtonPrintSheet.UseVisualStyleBackColor = True
         ' ButtonExportToPdf
@@ -252,8 +252,8 @@ Partial Class FormOMRDesigner
         ButtonExportToPdf.Location = New Point(192, 2)
         ButtonExportToPdf.Margin = New Padding(2)
         ButtonExportToPdf.Name = PdfExportPreferredButtonName
-        ButtonExportToPdf.Size = New Size(BlenderSideTabLogicalHeight, 62)
-        ButtonExportToPdf.TabIndex = FloatingImageButtonMargin
+        ButtonExportToPdf.Size = New Size(34, 62)
+        ButtonExportToPdf.TabIndex = 14
         ButtonExportToPdf.UseVisualStyleBackColor = True
         ' ButtonOpenAutoSaveRecovery
         ButtonOpenAutoSaveRecovery.BackgroundImage = CType(resources.GetObject("ButtonOpenAutoSaveRecovery.BackgroundImage"), Image)
@@ -313,7 +313,7 @@ Partial Class FormOMRDesigner
         ButtonTogglePageInheritance.Margin = New Padding(2)
         ButtonTogglePageInheritance.Name = "ButtonTogglePageInheritance"
         ButtonTogglePageInheritance.Size = New Size(84, 76)
-        ButtonTogglePageInheritance.TabIndex = BlenderViewportButtonRightOffset
+        ButtonTogglePageInheritance.TabIndex = 13
         ButtonTogglePageInheritance.UseVisualStyleBackColor = False
         ' ButtonPublishSingleCorrectionMap
         ButtonPublishSingleCorrectionMap.BackColor = Color.Transparent
@@ -580,7 +580,7 @@ Partial Class FormOMRDesigner
         PictureBoxAlt.Location = New Point(2, 2)
         PictureBoxAlt.Margin = New Padding(2)
         PictureBoxAlt.Name = "PictureBoxAlt"
-        PictureBoxAlt.Size = New Size(112, MaximumCustomCursorSize)
+        PictureBoxAlt.Size = New Size(112, 64)
         PictureBoxAlt.TabIndex = 2
         PictureBoxAlt.TabStop = False
         ' PictureBoxctrl
@@ -590,7 +590,7 @@ Partial Class FormOMRDesigner
         PictureBoxctrl.Location = New Point(118, 2)
         PictureBoxctrl.Margin = New Padding(2)
         PictureBoxctrl.Name = "PictureBoxctrl"
-        PictureBoxctrl.Size = New Size(112, MaximumCustomCursorSize)
+        PictureBoxctrl.Size = New Size(112, 64)
         PictureBoxctrl.TabIndex = 0
         PictureBoxctrl.TabStop = False
         ' PictureBoxshift
@@ -600,7 +600,7 @@ Partial Class FormOMRDesigner
         PictureBoxshift.Location = New Point(234, 2)
         PictureBoxshift.Margin = New Padding(2)
         PictureBoxshift.Name = "PictureBoxshift"
-        PictureBoxshift.Size = New Size(112, MaximumCustomCursorSize)
+        PictureBoxshift.Size = New Size(112, 64)
         PictureBoxshift.TabIndex = 1
         PictureBoxshift.TabStop = False
         ' chkTutorialKeystrokes
@@ -613,7 +613,7 @@ Partial Class FormOMRDesigner
         chkTutorialKeystrokes.Text = "Show Keystrokes"
         chkTutorialKeystrokes.UseVisualStyleBackColor = True
         ' PanelLeft
-        PanelLeft.BackColor = Color.FromArgb(MaximumCustomCursorSize, MaximumCustomCursorSize, MaximumCustomCursorSize)
+        PanelLeft.BackColor = Color.FromArgb(64, 64, 64)
         PanelLeft.Controls.Add(TableLayoutPanel4)
         PanelLeft.Dock = DockStyle.Left
         PanelLeft.Location = New Point(0, 226)
@@ -622,7 +622,7 @@ Partial Class FormOMRDesigner
         PanelLeft.Size = New Size(317, 576)
         PanelLeft.TabIndex = 2
         ' TableLayoutPanel4
-        TableLayoutPanel4.BackColor = Color.FromArgb(MaximumCustomCursorSize, MaximumCustomCursorSize, MaximumCustomCursorSize)
+        TableLayoutPanel4.BackColor = Color.FromArgb(64, 64, 64)
         TableLayoutPanel4.ColumnCount = 2
         TableLayoutPanel4.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100F))
         TableLayoutPanel4.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 22F))
@@ -646,7 +646,7 @@ Partial Class FormOMRDesigner
         LabelLeftWorkspaceResizeHandle.Size = New Size(18, 576)
         LabelLeftWorkspaceResizeHandle.TabIndex = 0
         ' PanelLeftToolboxHost
-        PanelLeftToolboxHost.BackColor = Color.FromArgb(MaximumCustomCursorSize, MaximumCustomCursorSize, MaximumCustomCursorSize)
+        PanelLeftToolboxHost.BackColor = Color.FromArgb(64, 64, 64)
         PanelLeftToolboxHost.Controls.Add(TableLayoutPanel12)
         PanelLeftToolboxHost.Dock = DockStyle.Fill
         PanelLeftToolboxHost.Location = New Point(2, 2)
@@ -688,7 +688,7 @@ Partial Class FormOMRDesigner
         ButtonQuestionBankManager.BackgroundImage = CType(resources.GetObject("ButtonQuestionBankManager.BackgroundImage"), Image)
         ButtonQuestionBankManager.BackgroundImageLayout = ImageLayout.Zoom
         ButtonQuestionBankManager.Dock = DockStyle.Fill
-        ButtonQuestionBankManager.ImageAlign = CType(MaximumCustomCursorSize, ContentAlignment)
+        ButtonQuestionBankManager.ImageAlign = ContentAlignment.MiddleRight
         ButtonQuestionBankManager.Location = New Point(7, 149)
         ButtonQuestionBankManager.Margin = New Padding(7)
         ButtonQuestionBankManager.Name = "ButtonQuestionBankManager"
@@ -700,7 +700,7 @@ Partial Class FormOMRDesigner
         ButtonQuestionPaper.BackgroundImage = CType(resources.GetObject("ButtonQuestionPaper.BackgroundImage"), Image)
         ButtonQuestionPaper.BackgroundImageLayout = ImageLayout.Zoom
         ButtonQuestionPaper.Dock = DockStyle.Fill
-        ButtonQuestionPaper.ImageAlign = CType(MaximumCustomCursorSize, ContentAlignment)
+        ButtonQuestionPaper.ImageAlign = ContentAlignment.MiddleRight
         ButtonQuestionPaper.Location = New Point(7, 7)
         ButtonQuestionPaper.Margin = New Padding(7)
         ButtonQuestionPaper.Name = "ButtonQuestionPaper"
@@ -712,7 +712,7 @@ Partial Class FormOMRDesigner
         ButtonAnswerSheet.BackgroundImage = CType(resources.GetObject("ButtonAnswerSheet.BackgroundImage"), Image)
         ButtonAnswerSheet.BackgroundImageLayout = ImageLayout.Zoom
         ButtonAnswerSheet.Dock = DockStyle.Fill
-        ButtonAnswerSheet.ImageAlign = CType(MaximumCustomCursorSize, ContentAlignment)
+        ButtonAnswerSheet.ImageAlign = ContentAlignment.MiddleRight
         ButtonAnswerSheet.Location = New Point(7, 78)
         ButtonAnswerSheet.Margin = New Padding(7)
         ButtonAnswerSheet.Name = "ButtonAnswerSheet"
@@ -724,7 +724,7 @@ Partial Class FormOMRDesigner
         ButtonProgramPreferences.BackgroundImage = CType(resources.GetObject("ButtonProgramPreferences.BackgroundImage"), Image)
         ButtonProgramPreferences.BackgroundImageLayout = ImageLayout.Zoom
         ButtonProgramPreferences.Dock = DockStyle.Fill
-        ButtonProgramPreferences.ImageAlign = CType(MaximumCustomCursorSize, ContentAlignment)
+        ButtonProgramPreferences.ImageAlign = ContentAlignment.MiddleRight
         ButtonProgramPreferences.Location = New Point(7, 504)
         ButtonProgramPreferences.Margin = New Padding(7)
         ButtonProgramPreferences.Name = "ButtonProgramPreferences"
@@ -736,8 +736,8 @@ Partial Class FormOMRDesigner
         ButtonStudentsManager.BackgroundImage = CType(resources.GetObject("ButtonStudentsManager.BackgroundImage"), Image)
         ButtonStudentsManager.BackgroundImageLayout = ImageLayout.Zoom
         ButtonStudentsManager.Dock = DockStyle.Fill
-        ButtonStudentsManager.ImageAlign = CType(MaximumCustomCursorSize, ContentAlignment)
-        ButtonStudentsManager.Location = New Point(7, BlenderSidePanelLogicalWidth)
+        ButtonStudentsManager.ImageAlign = ContentAlignment.MiddleRight
+        ButtonStudentsManager.Location = New Point(7, 170)
         ButtonStudentsManager.Margin = New Padding(7)
         ButtonStudentsManager.Name = "ButtonStudentsManager"
         ButtonStudentsManager.Size = New Size(277, 57)
@@ -748,7 +748,7 @@ Partial Class FormOMRDesigner
         ButtonOpenLocalGradingServer.BackgroundImage = CType(resources.GetObject("ButtonOpenLocalGradingServer.BackgroundImage"), Image)
         ButtonOpenLocalGradingServer.BackgroundImageLayout = ImageLayout.Zoom
         ButtonOpenLocalGradingServer.Dock = DockStyle.Fill
-        ButtonOpenLocalGradingServer.ImageAlign = CType(MaximumCustomCursorSize, ContentAlignment)
+        ButtonOpenLocalGradingServer.ImageAlign = ContentAlignment.MiddleRight
         ButtonOpenLocalGradingServer.Location = New Point(7, 362)
         ButtonOpenLocalGradingServer.Margin = New Padding(7)
         ButtonOpenLocalGradingServer.Name = "ButtonOpenLocalGradingServer"
@@ -760,7 +760,7 @@ Partial Class FormOMRDesigner
         ButtonReports.BackgroundImage = CType(resources.GetObject("ButtonReports.BackgroundImage"), Image)
         ButtonReports.BackgroundImageLayout = ImageLayout.Zoom
         ButtonReports.Dock = DockStyle.Fill
-        ButtonReports.ImageAlign = CType(MaximumCustomCursorSize, ContentAlignment)
+        ButtonReports.ImageAlign = ContentAlignment.MiddleRight
         ButtonReports.Location = New Point(7, 291)
         ButtonReports.Margin = New Padding(7)
         ButtonReports.Name = "ButtonReports"
@@ -768,7 +768,7 @@ Partial Class FormOMRDesigner
         ButtonReports.TabIndex = 6
         ButtonReports.UseVisualStyleBackColor = False
         ' PanelRight
-        PanelRight.BackColor = Color.FromArgb(MaximumCustomCursorSize, MaximumCustomCursorSize, MaximumCustomCursorSize)
+        PanelRight.BackColor = Color.FromArgb(64, 64, 64)
         PanelRight.Controls.Add(TableLayoutPanel3)
         PanelRight.Dock = DockStyle.Right
         PanelRight.Location = New Point(1004, 226)
@@ -815,7 +815,7 @@ Partial Class FormOMRDesigner
         TableLayoutPanel13.Size = New Size(368, 560)
         TableLayoutPanel13.TabIndex = 1
         ' PanelRightInspectorHost
-        PanelRightInspectorHost.BackColor = Color.FromArgb(MaximumCustomCursorSize, MaximumCustomCursorSize, MaximumCustomCursorSize)
+        PanelRightInspectorHost.BackColor = Color.FromArgb(64, 64, 64)
         PanelRightInspectorHost.Dock = DockStyle.Fill
         PanelRightInspectorHost.Location = New Point(2, 2)
         PanelRightInspectorHost.Margin = New Padding(2)
@@ -823,7 +823,7 @@ Partial Class FormOMRDesigner
         PanelRightInspectorHost.Size = New Size(364, 276)
         PanelRightInspectorHost.TabIndex = 1
         ' Panel1
-        Panel1.BackColor = Color.FromArgb(MaximumCustomCursorSize, MaximumCustomCursorSize, MaximumCustomCursorSize)
+        Panel1.BackColor = Color.FromArgb(64, 64, 64)
         Panel1.Dock = DockStyle.Fill
         Panel1.Location = New Point(2, 282)
         Panel1.Margin = New Padding(2)
