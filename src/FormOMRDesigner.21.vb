@@ -92,9 +92,7 @@ Partial Public Class FormOMRDesigner
         }
         OMRLIST_ButtonLockAll.FlatAppearance.BorderSize = 0
         OMRLIST_ButtonLockAll.FlatAppearance.MouseOverBackColor = Color.FromArgb(80, 80, 80)
-        ' This constant is reused as a grey channel level here, so it must stay within 0 to 255 or
-        ' Color.FromArgb throws.
-        OMRLIST_ButtonLockAll.FlatAppearance.MouseDownBackColor = Color.FromArgb(BlenderViewportButtonTopOffset, BlenderViewportButtonTopOffset, BlenderViewportButtonTopOffset)
+        OMRLIST_ButtonLockAll.FlatAppearance.MouseDownBackColor = Color.FromArgb(96, 96, 96)
         OMRLIST_ButtonHideAll = New Button With {
             .Name = "ButtonLayersHideAll",
             .Dock = DockStyle.Fill,
@@ -110,7 +108,7 @@ Partial Public Class FormOMRDesigner
         }
         OMRLIST_ButtonHideAll.FlatAppearance.BorderSize = 0
         OMRLIST_ButtonHideAll.FlatAppearance.MouseOverBackColor = Color.FromArgb(80, 80, 80)
-        OMRLIST_ButtonHideAll.FlatAppearance.MouseDownBackColor = Color.FromArgb(BlenderViewportButtonTopOffset, BlenderViewportButtonTopOffset, BlenderViewportButtonTopOffset)
+        OMRLIST_ButtonHideAll.FlatAppearance.MouseDownBackColor = Color.FromArgb(96, 96, 96)
         ' One ToolTip instance serves both header buttons.
         If components Is Nothing Then components = New System.ComponentModel.Container()
         OMRLIST_LayersHeaderToolTip = New ToolTip(components)
@@ -372,16 +370,13 @@ Partial Public Class FormOMRDesigner
             .AutoScroll = True,
             .Padding = New Padding(10)
         }
-        ' FloatingImageButtonSize is cast straight to ContentAlignment, so changing that constant
-        ' also changes this alignment. A value that is not a ContentAlignment member makes the
-        ' TextAlign setter throw.
         OMRLIST_LabelNoObjectSelected = New Label With {
             .Name = "LabelNoObjectSelectedListView",
             .Text = "Select an object to view its properties.",
             .Dock = DockStyle.Fill,
             .Font = New Font("Segoe UI", 9.0F, FontStyle.Regular),
             .ForeColor = OMRLIST_ColorMutedText,
-            .TextAlign = CType(FloatingImageButtonSize, ContentAlignment)
+            .TextAlign = ContentAlignment.MiddleCenter
         }
         ' The grid and the hint label both fill the same panel. The grid starts hidden, so only
         ' the hint shows at first.
@@ -395,7 +390,7 @@ Partial Public Class FormOMRDesigner
             .ViewBackColor = OMRLIST_ColorPropertiesBackground,
             .ViewForeColor = OMRLIST_ColorBodyText,
             .CategoryForeColor = OMRLIST_ColorBodyText,
-            .LineColor = Color.FromArgb(BlenderSidePanelLogicalWidth, BlenderSidePanelLogicalWidth, BlenderSidePanelLogicalWidth),
+            .LineColor = Color.FromArgb(170, 170, 170),
             .Visible = False
         }
         ' These four colours came with .NET Framework 4.7.1 and Mono's PropertyGrid has none of them, so
