@@ -434,7 +434,7 @@ Partial Public Class FormOMRDesigner
                 .AutoSize = False,
                 .Dock = DockStyle.Right,
                 .Width = 310,
-                .TextAlign = FloatingImageButtonSize,
+                .TextAlign = ContentAlignment.MiddleCenter,
                 .BackColor = Color.Transparent,
                 .Font = PanelBottom.Font
             }
