@@ -831,7 +831,7 @@ Partial Public Class FormOMRDesigner
 
     Private Function ScaleBlenderSideValue(logicalValue As Integer) As Integer
 
-        Dim dpi As Integer = Math.Max(BlenderViewportButtonTopOffset, DeviceDpiOf(Me))
+        Dim dpi As Integer = Math.Max(96, DeviceDpiOf(Me))
 
         ' Example: at 144 DPI a logical 11 becomes 16.5. CInt rounds half to even, giving 16. At
         ' 96 DPI values are unchanged.
