@@ -455,8 +455,8 @@ Partial Class FormOMRDesigner
         OMRHints_InstallReadableBadge(OMRHintsShiftPicture, "shift.png", "Shift")
 
         OMRHintsToolTip = New ToolTip() With {
-            .InitialDelay = OMREMPTY_FrameSelectedObjectRelativePercent,
-            .ReshowDelay = BlenderSidePanelMinimumHeightLogical,
+            .InitialDelay = 300,
+            .ReshowDelay = 120,
             .AutoPopDelay = 9000,
             .ShowAlways = True
         }
