@@ -224,7 +224,7 @@ Partial Public Class FormOMRDesigner
             }
             ListViewCharacterOverrides.Columns.Add("Position", 75)
             ListViewCharacterOverrides.Columns.Add("Character", 190)
-            ListViewCharacterOverrides.Columns.Add("Color", FormOMRDesigner.BlenderSidePanelMinimumHeightLogical)
+            ListViewCharacterOverrides.Columns.Add("Color", 120)
             mainLayout.Controls.Add(ListViewCharacterOverrides, 0, 5)
 
             Dim bottomRow As New TableLayoutPanel() With {
