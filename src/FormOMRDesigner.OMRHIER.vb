@@ -408,8 +408,8 @@ Partial Public Class FormOMRDesigner
 
     Private Sub OMRHIER_DrawPageNameCell(graphics As Graphics, item As ListViewItem, bounds As Rectangle)
         ' The icon is capped at 20 pixels. Below that it follows row height minus 5, but never
-        ' below FloatingImageButtonMargin. A 30-pixel row gives 20.
-        Dim iconSize As Integer = Math.Min(20, Math.Max(FloatingImageButtonMargin, bounds.Height - 5))
+        ' below 14. A 30-pixel row gives 20.
+        Dim iconSize As Integer = Math.Min(20, Math.Max(14, bounds.Height - 5))
         Dim pageIconBounds As New Rectangle(bounds.Left + 8, bounds.Top + Math.Max(1, (bounds.Height - iconSize) \ 2), iconSize, iconSize)
         If OMRHIER_ImagePage IsNot Nothing Then
             graphics.DrawImage(OMRHIER_ImagePage, pageIconBounds)
@@ -456,8 +456,8 @@ Partial Public Class FormOMRDesigner
         End If
         If folderItem IsNot Nothing AndAlso folderItem.IsDefaultFolder Then
             ' The default badge overlaps the bottom-right corner of the folder icon by 2 pixels.
-            ' Its diameter is at least 10 but capped at FloatingImageButtonMargin.
-            Dim defaultBadgeDiameter As Integer = Math.Min(FloatingImageButtonMargin, Math.Max(10, folderIconBounds.Height - 6))
+            ' Its diameter is at least 10 but capped at 14.
+            Dim defaultBadgeDiameter As Integer = Math.Min(14, Math.Max(10, folderIconBounds.Height - 6))
             Dim defaultBadgeBounds As New Rectangle(folderIconBounds.Right - defaultBadgeDiameter + 2, folderIconBounds.Bottom - defaultBadgeDiameter + 2, defaultBadgeDiameter, defaultBadgeDiameter)
             If OMRHIER_ImageDefaultFolder IsNot Nothing Then
                 graphics.DrawImage(OMRHIER_ImageDefaultFolder, defaultBadgeBounds)
