@@ -161,12 +161,12 @@ Partial Public Class FormOMRDesigner
         Dim visibleWidth As Integer = 36
         Dim lockedWidth As Integer = 36
         Dim typeWidth As Integer = 54
-        If targetClientWidth < BlenderSidePanelLogicalWidth Then
+        If targetClientWidth < 170 Then
             visibleWidth = 30
             lockedWidth = 30
             typeWidth = 50
         End If
-        ' This check comes after the BlenderSidePanelLogicalWidth one, so below 170 its widths
+        ' This check comes after the one above, so below 170 its widths
         ' always win.
         If targetClientWidth < 170 Then
             visibleWidth = 26
