@@ -75,9 +75,8 @@ Partial Public Class FormOMRDesigner
 
         Dim kindLiteral As String = JsonSerializer.Serialize(If(targetKind, String.Empty))
         Dim idLiteral As String = JsonSerializer.Serialize(If(targetId, String.Empty))
-        ' The margin is clamped to between 0 and RightPanelMaximumWidthRatio and applied to both
-        ' sides, so at 0.5 or more the usable area falls to the 1px floor in the script.
-        Dim clampedMargin As Double = Math.Max(0.0R, Math.Min(RightPanelMaximumWidthRatio, marginRatio))
+        ' The margin is clamped to between 0 and 0.25 and applied to both sides.
+        Dim clampedMargin As Double = Math.Max(0.0R, Math.Min(0.25R, marginRatio))
         Dim marginLiteral As String = clampedMargin.ToString(CultureInfo.InvariantCulture)
         ' Example: a 1000x800 view with margin 0.1 leaves 800x640; a 400x200 element gives min(2,
         ' 3.2) = 2, so zoom 100 becomes 200. Sizes under 24px count as 24 to cap the zoom on tiny
