@@ -495,7 +495,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
         End If
 
         If TryGetSelectedPrinterGeometry(geometry, geometryFailureReason) Then
-            Dim scalePercent As Double = geometry.ScaleFactor * HundredthsOfInchPerInch
+            Dim scalePercent As Double = geometry.ScaleFactor * 100.0R
             LabelStatus.Text = FormatPrintText(
             "StatusLegacy",
             "Legacy OMR Safe • {0} • centered scale {1}% • printer edges L/R/T/B {2}/{3}/{4}/{5} mm.",
@@ -659,7 +659,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
     End Sub
 
     Private Sub UpdateZoomLabel()
-        LabelZoom.Text = CInt(WebViewPrintPreview.ZoomFactor * HundredthsOfInchPerInch).ToString(Globalization.CultureInfo.InvariantCulture) & "%"
+        LabelZoom.Text = CInt(WebViewPrintPreview.ZoomFactor * 100.0R).ToString(Globalization.CultureInfo.InvariantCulture) & "%"
     End Sub
 
     Private ReadOnly ComboBoxPrinter As ComboBox
