@@ -587,7 +587,7 @@ Partial Public NotInheritable Class FormOMRPrintPreview
                 hardBottom <= borderlessToleranceInches
 
             ' For non-borderless drivers, add a small conservative edge beyond the hard margin.
-            Dim conservativeEdgeInches As Double = If(isBorderlessCapable, 0.0R, 0.6R / MillimetersPerInch)
+            Dim conservativeEdgeInches As Double = If(isBorderlessCapable, 0.0R, PrinterSafetyPaddingMillimeters / MillimetersPerInch)
             Dim horizontalInset As Double = Math.Max(hardLeft, hardRight) + conservativeEdgeInches
             Dim verticalInset As Double = Math.Max(hardTop, hardBottom) + conservativeEdgeInches
 
