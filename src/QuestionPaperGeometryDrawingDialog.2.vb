@@ -254,7 +254,7 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
         GridColorCombo.BackColor = Color.FromArgb(228, 240, 255)
         AxesColorCombo.BackColor = Color.FromArgb(232, 248, 232)
         GridWidthCombo.BackColor = Color.FromArgb(235, 245, 255)
-        AxesWidthCombo.BackColor = Color.FromArgb(238, MaximumCanvasZoomPercent, 238)
+        AxesWidthCombo.BackColor = Color.FromArgb(238, 250, 238)
         GridTypeCombo.BackColor = Color.FromArgb(255, 246, 220)
         AxesModeCombo.BackColor = Color.FromArgb(255, 238, 220)
         LineCurveCombo.BackColor = Color.FromArgb(245, 232, 255)
@@ -403,7 +403,7 @@ Partial Friend NotInheritable Class QuestionPaperGeometryDrawingDialog
             .Minimum = MinimumCanvasZoomPercent,
             .Maximum = MaximumCanvasZoomPercent,
             .Value = DefaultCanvasZoomPercent,
-            .TickFrequency = MinimumCanvasZoomPercent,
+            .TickFrequency = 50,
             .SmallChange = 10,
             .LargeChange = 25,
             .AutoSize = False,
