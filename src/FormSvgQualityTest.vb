@@ -416,10 +416,9 @@ Partial Public Class FormSvgQualityTest
 
     Private Sub ComboBoxTextWeight_SelectedIndexChanged(sender As Object, e As EventArgs)
         If ComboBoxTextWeight.SelectedIndex >= 0 Then
-            ' The multiplier is DefaultZoomPercent, which is 100, so index 0 maps to weight 100
-            ' and index 5 to 600. Changing the default zoom would also change every weight, and
-            ' the item list must stay in 100-to-900 order.
-            _sheetTextWeight = (ComboBoxTextWeight.SelectedIndex + 1) * DefaultZoomPercent
+            ' Index 0 maps to weight 100 and index 5 to 600, so the item list must stay in
+            ' 100-to-900 order.
+            _sheetTextWeight = (ComboBoxTextWeight.SelectedIndex + 1) * 100
             LoadSvgPreview()
             LabelStatus.ForeColor = Color.FromArgb(60, 60, 60)
             LabelStatus.Text = $"Text weight changed to {_sheetTextWeight.ToString()}."
