@@ -11,7 +11,7 @@ Imports ZXing.Common
 Partial Public Class FormOMRDesigner
     Inherits Form
 
-#Region "ExamList Panel Object Context Menu"
+#Region "Layers list object context menu"
 
     Private Sub OMRLIST_EnsureObjectContextMenu()
 
@@ -208,7 +208,7 @@ Partial Public Class FormOMRDesigner
 
 #End Region
 
-#Region "ExamList Panel Bulk Action Menus"
+#Region "Layers list bulk action menus"
 
     ' The bulk actions live in drop-down menus that are filled each time they open.
     Private Sub OMRLIST_LockByTypeMenu_Opening(sender As Object, e As CancelEventArgs)

@@ -10,7 +10,7 @@ Partial Public Class FormOMRDesigner
     '---------------------------------------------------------------------------------------
     '                   #OMR LAYER OBJECTS LIST - Control and Initialization of graphical objects list
     '---------------------------------------------------------------------------------------
-#Region "OMR DESIGNER TOOL LIST OF OBJECTS"
+#Region "Layers list"
 
 
     'List of graphical objects

@@ -608,7 +608,7 @@ Partial Public Class FormOMRDesigner
 
 #End Region
 
-#Region "Empty_Class"
+#Region "Empty objects"
 
     Private Shared ReadOnly OMREMPTY_ColorRandom As New Random()
 
