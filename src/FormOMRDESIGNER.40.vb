@@ -526,7 +526,7 @@ Partial Public Class FormOMRDesigner
 
 #End Region
 
-#Region "Properties Panel Page 7.4 - Hierarchy object adapters"
+#Region "Hierarchy object adapters"
 
     ''' <summary>
     ''' Property-grid view of the page. Only Name and BackgroundColor are editable, and each real
