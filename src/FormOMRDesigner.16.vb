@@ -1,4 +1,3 @@
-Imports OMRSheetDesigner.Localization
 Imports System.Runtime.InteropServices
 
 Partial Public Class FormOMRDesigner

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports OMRSheetDesigner.Drawing
 
 Partial Class FormOMRDesigner
     Inherits System.Windows.Forms.Form

@@ -1,6 +1,5 @@
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
-Imports OMRSheetDesigner.OMRSheetPalette
 Imports System.Drawing.Printing
 Imports Microsoft.Win32
 Imports Microsoft.Web.WebView2.Core

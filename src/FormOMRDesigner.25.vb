@@ -1,5 +1,3 @@
-Imports OMRSheetDesigner.OMRLayoutModel
-
 Partial Public Class FormOMRDesigner
     Inherits Form
 

@@ -1,7 +1,5 @@
 Imports System.Drawing.Drawing2D
 Imports System.IO.Compression
-Imports OMRSheetDesigner.OMRCoordinateConverter
-Imports OMRSheetDesigner.OMRDesignerModels
 Imports SkiaSharp
 Partial Public Class FormOMRDesigner
     Inherits Form

@@ -3,7 +3,6 @@ Imports System.Drawing
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 Imports Microsoft.VisualBasic.Devices
-Imports OMRSheetDesigner.Utility.AppConstants
 
 
 Partial Public Class FormOMRDesigner

@@ -1,5 +1,4 @@
 Imports System.Drawing.Drawing2D
-Imports OMRSheetDesigner.OMREngineCore.OMRModels
 Imports SkiaSharp
 Imports SkiaSharp.Views.Desktop
 Imports System.Collections.Generic
@@ -10,7 +9,6 @@ Imports System.Text.Json
 Imports System.Xml.Serialization
 Imports Microsoft.Web.WebView2.WinForms
 Imports Microsoft.Web.WebView2.Core
-Imports OMRSheetDesigner.OMREngineCore.OMRServices
 Imports System.Buffers.Text
 
 Partial Public Class FormOMRDesigner

@@ -9,7 +9,6 @@ Imports System.Runtime.CompilerServices
 Imports System.Runtime.InteropServices
 Imports SkiaSharp
 Imports SkiaSharp.Views.Desktop
-Imports SkiaSharp.Views.WindowsForms
 
 Partial Public Class FormOMRDesigner
     Inherits System.Windows.Forms.Form

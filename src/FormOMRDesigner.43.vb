@@ -7,7 +7,6 @@ Imports System.Drawing.Drawing2D
 Imports System.Globalization
 Imports System.IO.Compression
 Imports SkiaSharp
-Imports SkiaSharp.Views.WindowsForms
 Imports ZXing
 Imports ZXing.Common
 Imports ZXing.QrCode

@@ -8,7 +8,6 @@ Imports Microsoft.Web.WebView2.WinForms
 Imports Microsoft.VisualBasic.Logging
 Imports SkiaSharp.Views.Desktop
 Imports SkiaSharp
-Imports SkiaSharp.Views.WindowsForms
 Imports Microsoft.Win32
 Imports OMRSheetDesigner.UserControlomrPageDesigner
 
