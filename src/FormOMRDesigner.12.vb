@@ -3,7 +3,6 @@ Option Strict On
 Imports Microsoft.Data.Sqlite
 Imports System.Drawing
 Imports System.Windows.Forms
-Imports Webview2 = Microsoft.Web.WebView2.WinForms
 
 Partial Public Class FormOMRDesigner
     Inherits Form

@@ -1,12 +1,8 @@
 Option Strict On
 Option Explicit On
 
-Imports DrawingPoint = System.Drawing.Point
-Imports DrawingRectangle = System.Drawing.Rectangle
 Imports DrawingBitmap = System.Drawing.Bitmap
 Imports DrawingImage = System.Drawing.Image
-Imports DrawingSizeF = System.Drawing.SizeF
-Imports DrawingFont = System.Drawing.Font
 
 Partial Public Class FormOMRDesigner
     Inherits Form

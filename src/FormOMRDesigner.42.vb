@@ -7,7 +7,6 @@ Imports System.Globalization
 Imports System.Security.Cryptography
 Imports System.Web
 Imports Microsoft.Web.WebView2.Core
-Imports scr = System.Collections.Specialized
 
 Partial Public Class FormOMRDesigner
     Inherits Form

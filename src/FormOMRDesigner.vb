@@ -3,11 +3,6 @@ Imports System.ComponentModel
 Imports System.Text.Json
 Imports SkiaSharp
 
-Imports Bitmap = System.Drawing.Bitmap
-Imports DashStyle = System.Drawing.Drawing2D.DashStyle
-Imports GraphicsPath = System.Drawing.Drawing2D.GraphicsPath
-Imports SmoothingMode = System.Drawing.Drawing2D.SmoothingMode
-
 Partial Public Class FormOMRDesigner
     Inherits System.Windows.Forms.Form
 
