@@ -581,35 +581,35 @@ Partial Public Class FormOMRDesigner
         ' Unknown ids return False so the caller can pass the command on. Known ids return True
         ' after the menu states are refreshed.
         Select Case commandId
-            Case 28929
+            Case OMRNM_ID_FILE_NEW
                 OMRNM_PerformExistingButton("ButtonNewTemplate")
-            Case 28930
+            Case OMRNM_ID_FILE_OPEN
                 OMRNM_PerformExistingButton("ButtonOpenTemplate")
-            Case 28931
+            Case OMRNM_ID_FILE_SAVE
                 OMRNM_PerformExistingButton("ButtonSaveTemplate")
-            Case 28932
+            Case OMRNM_ID_FILE_SAVE_AS
                 ' Packed names are pipe-separated alternatives tried in order. Each string must
                 ' match the one used for the same command in OMRNM_UpdateNativeMenuStates.
                 OMRNM_PerformExistingButton("ButtonSaveTemplateAs|ButtonSaveAsTemplate")
-            Case 29185
+            Case OMRNM_ID_EDIT_UNDO
                 OMRNM_PerformExistingButton("ButtonUndo|ButtonDesignerUndo|ButtonHistoryUndo|BtnUndo")
-            Case 29186
+            Case OMRNM_ID_EDIT_REDO
                 OMRNM_PerformExistingButton("ButtonRedo|ButtonDesignerRedo|ButtonHistoryRedo|BtnRedo")
-            Case 29187
+            Case OMRNM_ID_EDIT_CUT
                 OMRNM_PerformExistingButton("ButtonCut")
-            Case 29188
+            Case OMRNM_ID_EDIT_COPY
                 OMRNM_PerformExistingButton("ButtonCopy")
-            Case 29189
+            Case OMRNM_ID_EDIT_PASTE
                 OMRNM_PerformExistingButton("ButtonPaste")
-            Case 29190
+            Case OMRNM_ID_EDIT_DUPLICATE
                 OMRNM_PerformExistingButton("ButtonDuplicate|ButtonDuplicateSelected")
-            Case 29191
+            Case OMRNM_ID_EDIT_DELETE
                 OMRNM_PerformExistingButton("ButtonDelete|ButtonDeleteSelected")
-            Case 29441
+            Case OMRNM_ID_ARRANGE_FRONT
                 OMRNM_PerformExistingButton("ButtonBringToFront")
-            Case 29442
+            Case OMRNM_ID_ARRANGE_BACK
                 OMRNM_PerformExistingButton("ButtonSendToBack")
-            Case 29697
+            Case OMRNM_ID_VIEW_FULL_SCREEN
                 ' The full-screen toggle also re-syncs the menu, since full screen detaches it.
                 SetWorkspaceFullScreen(Not IsWorkspaceFullScreen, True)
                 OMRNM_SynchronizeNativeMenuVisibility()
