@@ -68,8 +68,8 @@ Partial Public NotInheritable Class OMRPageSurface
             Dim inset As Double = currentOffsetMm + lineWidthMm / 2.0R
             ' 210 x 297 is A4 in millimetres. The 0.1 floor keeps the rect size positive when
             ' the insets pass the page centre.
-            Dim width As Double = Math.Max(0.1R, 210.0R - inset * 2.0R)
-            Dim height As Double = Math.Max(0.1R, 297.0R - inset * 2.0R)
+            Dim width As Double = Math.Max(0.1R, A4WidthMillimeters - inset * 2.0R)
+            Dim height As Double = Math.Max(0.1R, A4HeightMillimeters - inset * 2.0R)
 
             ' The placeholder {6} sits directly after stroke-width with no space. The dash
             ' attribute must therefore be empty or start with its own leading space.
@@ -103,8 +103,8 @@ Partial Public NotInheritable Class OMRPageSurface
         Dim leftMarginMm As Double = Math.Max(0.0R, sideInsets(3))
         ' For example, a left margin of 20 and a right margin of 15 give a guide 210 - 35 =
         ' 175 mm wide. The 0.1 floor keeps the size positive when the margins overlap.
-        Dim guideWidth As Double = Math.Max(0.1R, 210.0R - leftMarginMm - rightMarginMm)
-        Dim guideHeight As Double = Math.Max(0.1R, 297.0R - topMarginMm - bottomMarginMm)
+        Dim guideWidth As Double = Math.Max(0.1R, A4WidthMillimeters - leftMarginMm - rightMarginMm)
+        Dim guideHeight As Double = Math.Max(0.1R, A4HeightMillimeters - topMarginMm - bottomMarginMm)
 
         ' This uses a fixed grey dashed stroke that ignores the border colour and style, and
         ' it never intercepts clicks.
