@@ -643,8 +643,7 @@ Partial Public Class FormSvgQualityTest
         ' The title y of 78 and the rule y of 84 are fixed numbers, 6 and 12 mm below
         ' AnswerBlockTopMm. Moving the block top requires moving these too.
         document.AppendLine($"<text x='105' y='{FormatSvgNumber(78.0R)}' text-anchor='middle' dominant-baseline='middle' font-size='3.4' font-weight='700'>QUALITY TEST — {_bubbleRowCount.ToString()} ROWS × {_bubbleColumnCount.ToString()} COLUMNS</text>")
-        ' The 8 mm inset repeats AnswerBlockHorizontalPaddingMm as a literal.
-        document.AppendLine($"<line x1='{FormatSvgNumber(answerBlockLeftMm + 8.0R)}' y1='{FormatSvgNumber(84.0R)}' x2='{FormatSvgNumber(answerBlockLeftMm + answerBlockWidthMm - 8.0R)}' y2='{FormatSvgNumber(84.0R)}' stroke='#888' stroke-width='.25'/>")
+        document.AppendLine($"<line x1='{FormatSvgNumber(answerBlockLeftMm + AnswerBlockHorizontalPaddingMm)}' y1='{FormatSvgNumber(84.0R)}' x2='{FormatSvgNumber(answerBlockLeftMm + answerBlockWidthMm - AnswerBlockHorizontalPaddingMm)}' y2='{FormatSvgNumber(84.0R)}' stroke='#888' stroke-width='.25'/>")
 
         For rowIndex As Integer = 1 To _bubbleRowCount
             ' Rows are one pitch apart, where pitch is the diameter plus the gap; the defaults put
