@@ -126,10 +126,9 @@ Partial Public Class FormOMRDesigner
                 If originalIcon IsNot Nothing Then
                     Dim opaqueBounds = OMRHints_OpaqueBounds(originalIcon)
                     Dim availableHeight = Math.Max(1, picture.Height - 6)
-                    ' With text, the icon gets at most 42% of the width, capped at
-                    ' MaximumCustomCursorSize. For example, width 120 gives CInt(50.4) = 50 before
-                    ' the cap.
-                    Dim availableWidth = If(showText, Math.Min(MaximumCustomCursorSize, CInt(picture.Width * 0.42)), picture.Width - 6)
+                    ' With text, the icon gets at most 42% of the width, capped at 64 px. For
+                    ' example, width 120 gives CInt(50.4) = 50 before the cap.
+                    Dim availableWidth = If(showText, Math.Min(64, CInt(picture.Width * 0.42)), picture.Width - 6)
                     ' A single ratio keeps the aspect. For example, opaque bounds of 40x20 with 24
                     ' px of height and 50 px of width give min(1.2, 1.25) = 1.2, so the icon is
                     ' drawn at 48x24.
