@@ -13,9 +13,9 @@ Partial Class FormLayersNewFolderDialog
     If disposing Then
       Me.PictureObjectType.Image = Nothing
 
-      For Each Option1 As OMRLayersFolderTypeOption In _options
-        If Option1.IconImage IsNot Nothing Then
-          Option1.IconImage.Dispose()
+      For Each typeOption As OMRLayersFolderTypeOption In _options
+        If typeOption.IconImage IsNot Nothing Then
+          typeOption.IconImage.Dispose()
         End If
       Next
 

@@ -80,10 +80,10 @@ Partial Friend NotInheritable Class FormLayersNewFolderDialog
     _initialObjectTypeKey = If(initialObjectTypeKey, String.Empty).Trim()
 
     If options IsNot Nothing Then
-      For Each Option1 As OMRLayersFolderTypeOption In options
+      For Each typeOption As OMRLayersFolderTypeOption In options
         ' Nothing entries are skipped, so later code can use each option without a null check.
-        If Option1 IsNot Nothing Then
-          _options.Add(Option1)
+        If typeOption IsNot Nothing Then
+          _options.Add(typeOption)
         End If
       Next
     End If
@@ -108,11 +108,11 @@ Partial Friend NotInheritable Class FormLayersNewFolderDialog
 
   Public ReadOnly Property SelectedObjectTypeKey As String
     Get
-      Dim Option1 As OMRLayersFolderTypeOption = TryCast(Me.ComboObjectType.SelectedItem, OMRLayersFolderTypeOption)
-      If Option1 Is Nothing Then
+      Dim typeOption As OMRLayersFolderTypeOption = TryCast(Me.ComboObjectType.SelectedItem, OMRLayersFolderTypeOption)
+      If typeOption Is Nothing Then
         Return String.Empty
       Else
-        Return Option1.ObjectTypeKey
+        Return typeOption.ObjectTypeKey
       End If
     End Get
   End Property
@@ -191,8 +191,8 @@ Partial Friend NotInheritable Class FormLayersNewFolderDialog
     Me.ComboObjectType.BeginUpdate()
     Try
       Me.ComboObjectType.Items.Clear()
-      For Each Option1 As OMRLayersFolderTypeOption In _options
-        Me.ComboObjectType.Items.Add(Option1)
+      For Each typeOption As OMRLayersFolderTypeOption In _options
+        Me.ComboObjectType.Items.Add(typeOption)
       Next
     Finally
       Me.ComboObjectType.EndUpdate()
@@ -201,11 +201,11 @@ Partial Friend NotInheritable Class FormLayersNewFolderDialog
     Dim SelectedIndex As Integer = -1
 
     If _initialObjectTypeKey.Length > 0 Then
-      For Ic1 As Integer = 0 To Me.ComboObjectType.Items.Count - 1
-        Dim Option1 As OMRLayersFolderTypeOption = TryCast(Me.ComboObjectType.Items(Ic1), OMRLayersFolderTypeOption)
-        If Option1 IsNot Nothing AndAlso
-           String.Equals(Option1.ObjectTypeKey, _initialObjectTypeKey, StringComparison.OrdinalIgnoreCase) Then
-          SelectedIndex = Ic1
+      For itemIndex As Integer = 0 To Me.ComboObjectType.Items.Count - 1
+        Dim typeOption As OMRLayersFolderTypeOption = TryCast(Me.ComboObjectType.Items(itemIndex), OMRLayersFolderTypeOption)
+        If typeOption IsNot Nothing AndAlso
+           String.Equals(typeOption.ObjectTypeKey, _initialObjectTypeKey, StringComparison.OrdinalIgnoreCase) Then
+          SelectedIndex = itemIndex
           Exit For
         End If
       Next
@@ -223,14 +223,14 @@ Partial Friend NotInheritable Class FormLayersNewFolderDialog
   End Sub
 
   Private Sub ComboObjectType_SelectedIndexChanged(sender As Object, e As EventArgs)
-    Dim Option1 As OMRLayersFolderTypeOption = TryCast(Me.ComboObjectType.SelectedItem, OMRLayersFolderTypeOption)
+    Dim typeOption As OMRLayersFolderTypeOption = TryCast(Me.ComboObjectType.SelectedItem, OMRLayersFolderTypeOption)
 
-    Me.PictureObjectType.Image = If(Option1 Is Nothing, Nothing, Option1.IconImage)
+    Me.PictureObjectType.Image = If(typeOption Is Nothing, Nothing, typeOption.IconImage)
 
-    If Option1 IsNot Nothing AndAlso Not _nameEditedByUser Then
+    If typeOption IsNot Nothing AndAlso Not _nameEditedByUser Then
       _updatingSuggestedName = True
       Try
-        Me.TextFolderName.Text = Option1.SuggestedName
+        Me.TextFolderName.Text = typeOption.SuggestedName
         ' Selecting the whole suggestion lets the user's typing replace it.
         Me.TextFolderName.SelectAll()
       Finally

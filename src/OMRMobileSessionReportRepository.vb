@@ -178,14 +178,14 @@ Public NotInheritable Class OMRMobileSessionReportRepository
             Next
             For Each pair In stats
                 order += 1
-                Dim values2 = pair.Value
+                Dim counts = pair.Value
                 ' The order counter runs across all models, so QuestionId stays unique within the
                 ' report. The per-model number appears only in the text. CorrectRate example: 3
                 ' correct of 4 responses gives 75.
                 result.Add(New QuestionReportRow With {.QuestionId = order, .QuestionNumber = order,
                     .QuestionText = modelNames(modelGroup.Key) & " · Question " & pair.Key.ToString(System.Globalization.CultureInfo.InvariantCulture),
-                    .ResponseCount = values2(0), .CorrectCount = values2(1), .IncorrectCount = values2(2), .BlankCount = values2(3),
-                    .MultipleMarkCount = values2(4), .ReviewCount = values2(5), .CorrectRate = If(values2(0) > 0, values2(1) * 100 / values2(0), 0), .MaximumScore = 1})
+                    .ResponseCount = counts(0), .CorrectCount = counts(1), .IncorrectCount = counts(2), .BlankCount = counts(3),
+                    .MultipleMarkCount = counts(4), .ReviewCount = counts(5), .CorrectRate = If(counts(0) > 0, counts(1) * 100 / counts(0), 0), .MaximumScore = 1})
             Next
         Next
         Return result

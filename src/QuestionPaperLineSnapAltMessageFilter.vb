@@ -47,8 +47,8 @@ Friend NotInheritable Class QuestionPaperLineSnapAltMessageFilter
         ' Alt is handled only when the designer's own form is active and snapping is enabled.
         ' Returning True then hides the Alt keys from the focused control.
         If key <> VK_MENU AndAlso key <> VK_LMENU AndAlso key <> VK_RMENU Then Return False
-        Dim ownerForm2 As Form = Owner.FindForm()
-        If ownerForm2 Is Nothing OrElse Form.ActiveForm IsNot ownerForm2 Then Return False
+        Dim designerForm As Form = Owner.FindForm()
+        If designerForm Is Nothing OrElse Form.ActiveForm IsNot designerForm Then Return False
         If Not Owner.IsQuestionPaperLineSnapEnabledForFilter Then Return False
 
         If isKeyDown Then
