@@ -280,7 +280,7 @@ Partial Public Class FormQuestionBankManager
         If typeItem Is Nothing Then
             Throw New InvalidOperationException(QbText("ErrorSelectQuestionType", "Select a question type first."))
         End If
-        Dim flag1 = typeItem.Flag1
+        Dim supportsOptions = typeItem.SupportsOptions
 
         Dim question As New QuestionBankRepository.QuestionEditData With {
             .QuestionId = _currentQuestionId,
@@ -298,9 +298,9 @@ Partial Public Class FormQuestionBankManager
             .Notes = TextBoxNotes.Text.Trim()
         }
 
-        ' Options are collected only when the type's Flag1 is set. The same flag later requires at
+        ' Options are collected only when the type supports options. The same flag later requires at
         ' least two options and a correct option for every part.
-        If flag1 Then
+        If supportsOptions Then
             If question.QuestionTypeCode = "TrueFalse" Then
                 Dim activeOptionRows = DataGridViewOptions.Rows.Cast(Of DataGridViewRow)().
                     Where(Function(row) Not row.IsNewRow).
@@ -439,7 +439,7 @@ Partial Public Class FormQuestionBankManager
             End If
         End If
 
-        Dim typeFlag1 = typeItem.Flag1
+        Dim typeFlag1 = typeItem.SupportsOptions
 
         ' A True/False question passes this check because both options were added above.
         If typeFlag1 AndAlso question.Options.Count < 2 Then

@@ -203,7 +203,7 @@ Partial Public Class FormQuestionBankManager
         If selected Is Nothing Then
             Return
         End If
-        Dim hasOptions As Boolean = selected.Flag1
+        Dim hasOptions As Boolean = selected.SupportsOptions
         Dim trueFalse As Boolean = selected.Value = "TrueFalse"
 
         ' True/False options are fixed rows. They can't be edited, added by typing or deleted in

@@ -270,8 +270,8 @@ Partial Public Class FormQuestionBankManager
         ComboBoxSearchType.Items.Add(New QuestionBankRepository.LookupItem With {.Value = "", .Display = QbText("All", "All")})
         For Each item In questionTypes
             If IsVisibleQuestionBankType(item.Value) Then
-                ComboBoxQuestionType.Items.Add(New QuestionBankRepository.LookupItem With {.Value = item.Value, .Display = TranslateQuestionTypeName(item.Value, item.Display), .Flag1 = item.Flag1, .Flag2 = item.Flag2, .Flag3 = item.Flag3})
-                ComboBoxSearchType.Items.Add(New QuestionBankRepository.LookupItem With {.Value = item.Value, .Display = TranslateQuestionTypeName(item.Value, item.Display), .Flag1 = item.Flag1, .Flag2 = item.Flag2, .Flag3 = item.Flag3})
+                ComboBoxQuestionType.Items.Add(New QuestionBankRepository.LookupItem With {.Value = item.Value, .Display = TranslateQuestionTypeName(item.Value, item.Display), .SupportsOptions = item.SupportsOptions, .SupportsMultipleCorrect = item.SupportsMultipleCorrect, .SupportsTextAnswer = item.SupportsTextAnswer})
+                ComboBoxSearchType.Items.Add(New QuestionBankRepository.LookupItem With {.Value = item.Value, .Display = TranslateQuestionTypeName(item.Value, item.Display), .SupportsOptions = item.SupportsOptions, .SupportsMultipleCorrect = item.SupportsMultipleCorrect, .SupportsTextAnswer = item.SupportsTextAnswer})
             End If
         Next
         If ComboBoxSearchType.Items.Count > 0 Then ComboBoxSearchType.SelectedIndex = 0

@@ -195,15 +195,15 @@ Public NotInheritable Class QuestionBankRepository
     End Sub
 
     ''' <summary>
-    ''' In GetQuestionTypes, Flag1 to Flag3 hold Supports_Options, Supports_Multiple_Correct and
-    ''' Supports_Text_Answer. ToString returns Display for list controls.
+    ''' GetQuestionTypes fills the three Supports properties from the matching columns of
+    ''' QuestionTypes. ToString returns Display for list controls.
     ''' </summary>
     Public NotInheritable Class LookupItem
         Public Property Value As String = String.Empty
         Public Property Display As String = String.Empty
-        Public Property Flag1 As Boolean
-        Public Property Flag2 As Boolean
-        Public Property Flag3 As Boolean
+        Public Property SupportsOptions As Boolean
+        Public Property SupportsMultipleCorrect As Boolean
+        Public Property SupportsTextAnswer As Boolean
         Public Overrides Function ToString() As String
             Return Display
         End Function
@@ -308,9 +308,9 @@ Public NotInheritable Class QuestionBankRepository
                     list.Add(New LookupItem With {
                         .Value = reader.GetString(0),
                         .Display = reader.GetString(1),
-                        .Flag1 = reader.GetInt32(2) = 1,
-                        .Flag2 = reader.GetInt32(3) = 1,
-                        .Flag3 = reader.GetInt32(4) = 1
+                        .SupportsOptions = reader.GetInt32(2) = 1,
+                        .SupportsMultipleCorrect = reader.GetInt32(3) = 1,
+                        .SupportsTextAnswer = reader.GetInt32(4) = 1
                     })
                 End While
             End Using
