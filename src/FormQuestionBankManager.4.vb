@@ -439,14 +439,12 @@ Partial Public Class FormQuestionBankManager
             End If
         End If
 
-        Dim typeFlag1 = typeItem.SupportsOptions
-
         ' A True/False question passes this check because both options were added above.
-        If typeFlag1 AndAlso question.Options.Count < 2 Then
+        If supportsOptions AndAlso question.Options.Count < 2 Then
             Throw New InvalidOperationException(QbText("ErrorAtLeastTwoOptions", "This question type requires at least two options."))
         End If
 
-        If typeFlag1 Then
+        If supportsOptions Then
             For Each partItem In question.Parts
                 If partItem.CorrectOptionNumbers.Count = 0 Then
                     Throw New InvalidOperationException(String.Format(QbText("ErrorSelectCorrectAnswer", "Select the correct answer for part {0}."), partItem.PartNumber))
