@@ -2,7 +2,6 @@ Imports System.Data
 Imports System.Data.Common
 Imports System.IO.Compression
 Imports System.Text
-Imports System.Net.Http.Json
 Imports System.Net.Sockets
 Imports Microsoft.Web.WebView2.Core
 Imports System.Text.Encodings.Web
