@@ -11,8 +11,8 @@ Imports System.ComponentModel
 
 Imports System.Security.Cryptography
 Imports System.IO
-Imports zxing
-Imports zxing.common
+Imports ZXing
+Imports ZXing.Common
 Imports Microsoft.Data.Sqlite
 Imports System.Globalization
 Imports System.Net.Http
