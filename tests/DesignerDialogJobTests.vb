@@ -41,7 +41,7 @@ Public Class DesignerDialogJobTests
         Return DirectCast(owner.Controls.Find(name, True).Single(), T)
     End Function
 
-    ' J26: symbols clicked in the picker become a text block placed where the page reports the click.
+    ' Symbols clicked in the picker become a text block placed where the page reports the click.
     <Fact>
     Public Sub SymbolPicker_ClickedSymbolsArePlacedAsTextBlock()
         WhenDialogOpens(Of FormOMRSymbolPicker)(
@@ -60,7 +60,7 @@ Public Class DesignerDialogJobTests
         Assert.Contains(">&#177;&#8730;</tspan>", _designer.PageSurface.BuildHtmlDocument())
     End Sub
 
-    ' J27: a picture chosen from Icons/picturetag is placed as the page's one TagPicture and saved with the layout.
+    ' A picture chosen from Icons/picturetag is placed as the page's one TagPicture and saved with the layout.
     <Fact>
     Public Sub TagPicture_ChosenFromLibraryIsPlacedAndSaved()
         Dim library As String = OMRTagPictureService.LibraryDirectory()
@@ -92,7 +92,7 @@ Public Class DesignerDialogJobTests
         End Try
     End Sub
 
-    ' J28: a right-click sample sets the secondary colour and a swatch; clicking the swatch applies it as primary; both are stored.
+    ' A right-click sample sets the secondary colour and a swatch; clicking the swatch applies it as primary; both are stored.
     <Fact>
     Public Sub Eyedropper_PickedColourIsStoredAndAppliedFromItsSwatch()
         Dim picked As Color = Color.FromArgb(255, 12, 140, 77)
@@ -116,7 +116,7 @@ Public Class DesignerDialogJobTests
         Assert.Equal(picked.ToArgb(), stored.SecondaryColorArgb)
     End Sub
 
-    ' J32: settings changed in the window are saved, read back from the file and shown again when it reopens.
+    ' Settings changed in the window are saved, read back from the file and shown again when it reopens.
     <Fact>
     Public Sub SelectionAppearance_SettingsAreSavedAndReadBack()
         ClickTool("ButtonSelectionAppearance")
@@ -140,7 +140,7 @@ Public Class DesignerDialogJobTests
         OMRSelectionAppearanceStore.ResetToDefaults()
     End Sub
 
-    ' J34: a word added in the Smart Fields manager is saved to SmartFields.json and becomes the text the page creates.
+    ' A word added in the Smart Fields manager is saved to SmartFields.json and becomes the text the page creates.
     <Fact>
     Public Sub SmartFields_AddedWordIsSavedAndDrawnOnThePage()
         Dim word As String = "Student code " & Guid.NewGuid().ToString("N").Substring(0, 6)

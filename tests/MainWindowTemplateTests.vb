@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Text.Json
 
 ''' <summary>
-''' Main window template and correction-map jobs. New, Save and export sit behind the licence gate,
+''' Main window template and correction-map tasks. New, Save and export sit behind the licence gate,
 ''' so these tests call the code that runs after the check.
 ''' </summary>
 Public Class MainWindowTemplateTests

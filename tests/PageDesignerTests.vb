@@ -54,7 +54,7 @@ Public Class PageDesignerTests
         Return Layout.Tables.Single()
     End Function
 
-    ' J23: a preset from the preset designer, placed through the page's create message.
+    ' A preset from the preset designer, placed through the page's create message.
     <Fact>
     Public Sub BubbleGridPresetFromDesignerIsPlacedAndRenderedWithItsBubbles()
         Dim preset As OMRBubbleGridPreset
@@ -74,7 +74,7 @@ Public Class PageDesignerTests
         Assert.True(_designer.CanUndo)
     End Sub
 
-    ' J24: a table from the table designer, placed through the page's create message.
+    ' A table from the table designer, placed through the page's create message.
     <Fact>
     Public Sub TableFromDesignerIsPlacedAndRenderedWithItsGridLines()
         Dim table As OMRTableLayoutItem = PlaceTableFromDesigner()
@@ -103,7 +103,7 @@ Public Class PageDesignerTests
         End Try
     End Sub
 
-    ' J25: a rich text block from the editor, placed where the page reports the click.
+    ' A rich text block from the editor, placed where the page reports the click.
     <Fact>
     Public Sub TextBlockFromEditorIsPlacedAndRendered()
         Dim item As OMRTextLayoutItem
@@ -120,7 +120,7 @@ Public Class PageDesignerTests
         Assert.Contains("Name of the student", PageHtml())
     End Sub
 
-    ' J21: a QR code placed by the page, then switched to Code 128; both render as SVG paths.
+    ' A QR code placed by the page, then switched to Code 128; both render as SVG paths.
     <Fact>
     Public Sub MachineCodeRendersQrAndCode128AsSvgPaths()
         Post("{""type"":""runtimeDesignerMachineCode"",""eventName"":""create"",""x"":50,""y"":50}")
@@ -175,7 +175,7 @@ Public Class PageDesignerTests
         Assert.Equal(json, reloaded.ExportLayoutToJson())
     End Sub
 
-    ' J06 on the answer sheet: undo removes a placed object, redo brings it back.
+    ' On the answer sheet: undo removes a placed object, redo brings it back.
     <Fact>
     Public Sub UndoAndRedoRestoreAPlacedObject()
         Post("{""type"":""runtimeDesignerRegistrationMark"",""eventName"":""create"",""x"":10,""y"":10}")
@@ -189,7 +189,7 @@ Public Class PageDesignerTests
         Assert.False(_designer.Redo())
     End Sub
 
-    ' J33: a double page border draws two lines; undo takes it away again.
+    ' A double page border draws two lines; undo takes it away again.
     <Fact>
     Public Sub AnswerSheetPageBorderDrawsItsLinesAndUndoes()
         Dim settings As QuestionPaperPageBorderSettings = _designer.GetAnswerSheetPageBorderSettings()
@@ -229,7 +229,7 @@ Public Class PageDesignerTests
         Assert.Single(requested)
     End Sub
 
-    ' J23 edit: the layers list asks for the grid's preset, the preset designer changes it, the grid follows.
+    ' Editing a preset: the layers list asks for the grid's preset, the preset designer changes it, the grid follows.
     <Fact>
     Public Sub BubbleGridEditedThroughThePresetDesignerChangesTheGrid()
         Post("{""type"":""runtimeDesignerBubbleGrid"",""eventName"":""create"",""x"":60,""y"":200}")
@@ -252,7 +252,7 @@ Public Class PageDesignerTests
         Assert.Equal(after.RowCount * after.ColumnCount, CountOf(PageHtml(), "data-runtime-object=""bubble"" "))
     End Sub
 
-    ' J07: a duplicate the page edge would cut off is refused, and the layout can still be saved.
+    ' A duplicate the page edge would cut off is refused, and the layout can still be saved.
     <Fact>
     Public Sub DuplicateOfAMarkAtThePageEdgeLeavesTheLayoutSavable()
         Post("{""type"":""runtimeDesignerRegistrationMark"",""eventName"":""create"",""x"":208,""y"":20}")
@@ -261,7 +261,7 @@ Public Class PageDesignerTests
         _designer.PageSurface.ExportLayoutToJson()
     End Sub
 
-    ' J25: a new size in the text block editor leaves the text a font that can still be drawn.
+    ' A new size in the text block editor leaves the text a font that can still be drawn.
     <Fact>
     Public Sub TextBlockEditorSizeChangeLeavesALiveFont()
         Using form As New FormOMRTextBlockEditor(Nothing)
@@ -274,7 +274,7 @@ Public Class PageDesignerTests
         End Using
     End Sub
 
-    ' J31: the page grid switched on is drawn with an opacity that shows it.
+    ' The page grid switched on is drawn with an opacity that shows it.
     <Fact>
     Public Sub PageGridSwitchedOnIsVisible()
         _designer.ToggleViewportPageGrid()

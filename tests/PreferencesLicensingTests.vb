@@ -286,7 +286,7 @@ Public Class PreferencesLicensingTests
         End Using
     End Sub
 
-    ' J58: a bubble clicked on the test sheet stays marked when the grid is changed, and the sheet is drawn with the new grid.
+    ' A bubble clicked on the test sheet stays marked when the grid is changed, and the sheet is drawn with the new grid.
     <Fact>
     Public Sub SvgQualityTest_ClickedBubbleStaysMarkedOnTheChangedGrid()
         Using form As New FormProgramPreferences()
