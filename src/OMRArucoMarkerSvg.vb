@@ -80,7 +80,7 @@ Public NotInheritable Class OMRArucoMarkerSvg
                                          dictionary As OMRArucoDictionary) As Boolean
         ' Out-of-range input is clamped instead of rejected. For example, id 60 reads pattern 49
         ' and id -3 reads pattern 0.
-        Dim clampedMarkerId As Integer = Math.Max(0, Math.Min(MaximumMarkerId, markerId))
+        Dim clampedMarkerId As Integer = Math.Max(MinimumMarkerId, Math.Min(MaximumMarkerId, markerId))
         Dim clampedRow As Integer = Math.Max(0, Math.Min(5, rowIndex))
         Dim clampedColumn As Integer = Math.Max(0, Math.Min(5, columnIndex))
 
@@ -106,7 +106,7 @@ Public NotInheritable Class OMRArucoMarkerSvg
 
         ' Sizes below 1 mm are raised to 1 mm.
         Dim markerSizeMm As Double = Math.Max(1.0R, sizeMm)
-        Dim clampedMarkerId As Integer = Math.Max(0, Math.Min(MaximumMarkerId, markerId))
+        Dim clampedMarkerId As Integer = Math.Max(MinimumMarkerId, Math.Min(MaximumMarkerId, markerId))
 
         Dim dictionaryRows As String
         Select Case dictionary
