@@ -45,7 +45,7 @@ Public Class OMRBubbleGridLayoutItem
     Public Const StandardBubbleDiameterMm As Double = 4.0R
     Public Const MinimumBubbleDiameterMm As Double = 4.0R
     Public Const MaximumBubbleDiameterMm As Double = 15.0R
-    Private _bubbleDiameterMm As Double = 4.0R
+    Private _bubbleDiameterMm As Double = StandardBubbleDiameterMm
     Public Property BubbleDiameterMm As Double
         Get
             Return _bubbleDiameterMm
@@ -157,7 +157,7 @@ Public NotInheritable Class OMRBubbleTextSizing
         Using sizingBitmap = New Bitmap(4, 4)
             ' The resolution must match MeasurementDpi so that measured pixels compare directly
             ' with safeBubbleDiameterPx.
-            sizingBitmap.SetResolution(96, 96)
+            sizingBitmap.SetResolution(MeasurementDpi, MeasurementDpi)
 
             Using sizingGraphics = Graphics.FromImage(sizingBitmap)
                 sizingGraphics.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
