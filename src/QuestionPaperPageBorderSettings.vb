@@ -20,10 +20,10 @@ Public NotInheritable Class QuestionPaperPageBorderSettings
     Public Property DistanceFromPageEdgeMm As Double = 15.0R
     Public Property ContentPaddingMm As Double = 4.0R
     ' Writable margins for the safe writing area. The border always stays inside this area.
-    Public Property TopMarginMm As Double = 15.0R
-    Public Property RightMarginMm As Double = 15.0R
-    Public Property BottomMarginMm As Double = 15.0R
-    Public Property LeftMarginMm As Double = 15.0R
+    Public Property TopMarginMm As Double = DefaultEditorInsetMm
+    Public Property RightMarginMm As Double = DefaultEditorInsetMm
+    Public Property BottomMarginMm As Double = DefaultBottomEditorInsetMm
+    Public Property LeftMarginMm As Double = DefaultEditorInsetMm
 
     Public ReadOnly Property BorderColor As Color
         Get
