@@ -288,7 +288,7 @@ Public Class UC_OMRLeftToolbox
 
                 ' The 2 px minimum gap applies only when the leftover height covers it; otherwise
                 ' gaps may be 0 or 1 px.
-                If AvailableExtraHeight >= 2 * (ButtonCount - 1) Then
+                If AvailableExtraHeight >= UC_OMRLeftToolbox.MinimumToolButtonVerticalGap * (ButtonCount - 1) Then
                     VerticalGap = Math.Max(UC_OMRLeftToolbox.MinimumToolButtonVerticalGap, VerticalGap)
                 End If
             End If
