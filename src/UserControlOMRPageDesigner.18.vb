@@ -540,7 +540,7 @@ Partial Public Class UserControlOMRPageDesigner
             layout.Images = New List(Of OMRImageLayoutItem)()
         End If
 
-        Dim widthMm As Double = RuntimeMeasurementRulerMaximumThicknessMillimeters
+        Dim widthMm As Double = 40.0R
         Dim heightMm As Double = 25.0R
 
         If _pendingImagePixelWidth > 0 AndAlso _pendingImagePixelHeight > 0 Then
@@ -550,7 +550,7 @@ Partial Public Class UserControlOMRPageDesigner
             ' 10 px still gets 40 × 5 mm. Without known pixel sizes the box stays 40 × 25 mm.
             Dim aspectRatio = _pendingImagePixelWidth / CDbl(_pendingImagePixelHeight)
             If aspectRatio >= 1.0R Then
-                widthMm = RuntimeMeasurementRulerMaximumThicknessMillimeters
+                widthMm = 40.0R
                 heightMm = Math.Max(5.0R, widthMm / aspectRatio)
             Else
                 heightMm = 30.0R

@@ -555,8 +555,7 @@ Partial Public Class UserControlOMRPageDesigner
         bubbleGrid.HorizontalCenterSpacingMm = 7.0R
         bubbleGrid.VerticalCenterSpacingMm = 6.5R
         bubbleGrid.BorderColorArgb = Color.Black.ToArgb()
-        ' The border width reuses the 0.8 mm constant.
-        bubbleGrid.BorderWidthMm = BubbleHighlightMinimumDiameterMm
+        bubbleGrid.BorderWidthMm = 0.8R
         bubbleGrid.FillColorArgb = Color.White.ToArgb()
         bubbleGrid.ShowLabels = False
         bubbleGrid.LabelFontFamily = "Segoe UI"

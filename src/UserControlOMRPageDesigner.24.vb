@@ -38,7 +38,7 @@ Partial Public Class UserControlOMRPageDesigner
 
     Private Async Sub OMREYE_WebView_NavigationCompleted(sender As Object, e As CoreWebView2NavigationCompletedEventArgs)
         If e IsNot Nothing AndAlso e.IsSuccess Then
-            Await Task.Delay(MinimumZoomPercent)
+            Await Task.Delay(20)
             ' The flag is read after the wait, so a mode switched off in the meantime is not
             ' applied.
             If _omrEyedropperModeEnabled Then

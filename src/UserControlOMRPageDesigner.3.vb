@@ -144,8 +144,6 @@ Partial Public Class UserControlOMRPageDesigner
     ''' <summary>
     ''' This is a rough pixel height built from character counts, not a measured layout. Question
     ''' text wraps every 88 characters, part text every 72, and option text every 28.
-    ''' MinimumZoomPercent (20) and MeasurementRulerThickness (24) are used here as pixel amounts,
-    ''' so changing either constant changes these estimates.
     ''' </summary>
     Private Shared Function EstimateQuestionBankAnswerSheetSnapshotHeightPixels(
         questionData As QuestionBankRepository.QuestionEditData) As Integer
@@ -208,7 +206,7 @@ Partial Public Class UserControlOMRPageDesigner
                     Return Math.Max(
                         76,
                         16 +
-                        (questionLineCount * MinimumZoomPercent) +
+                        (questionLineCount * 20) +
                         partsHeight
                     )
                 End If
@@ -266,9 +264,9 @@ Partial Public Class UserControlOMRPageDesigner
                         Next optionData
 
                         totalHeight +=
-                            MeasurementRulerThickness +
+                            24 +
                             (itemLineCount * 19) +
-                            (maxChoiceLines * MinimumZoomPercent)
+                            (maxChoiceLines * 20)
                     Next partData
 
                     Return Math.Max(62, totalHeight)
@@ -321,7 +319,7 @@ Partial Public Class UserControlOMRPageDesigner
                     92,
                     48 +
                     (questionLineCount * 18) +
-                    (blankCount * MeasurementRulerThickness)
+                    (blankCount * 24)
                 )
 
             Case "wordbank"
@@ -331,7 +329,7 @@ Partial Public Class UserControlOMRPageDesigner
                     108,
                     66 +
                     (questionLineCount * 18) +
-                    (blankCount * MeasurementRulerThickness)
+                    (blankCount * 24)
                 )
 
             ' Essay and short-answer heights are fixed and do not depend on the text.
@@ -342,7 +340,7 @@ Partial Public Class UserControlOMRPageDesigner
                 Return 92
 
             Case Else
-                Return Math.Max(68, 32 + (questionLineCount * MinimumZoomPercent))
+                Return Math.Max(68, 32 + (questionLineCount * 20))
         End Select
     End Function
 

@@ -271,7 +271,7 @@ Partial Public Class UserControlOMRPageDesigner
             Dim validatedBlockFontSizePt = Math.Max(
                 8,
                 Math.Min(
-                    MinimumZoomPercent,
+                    20,
                     fontSizePt))
 
             htmlSnapshotContent = htmlSnapshotContent.Replace(

@@ -40,7 +40,7 @@ Partial Public Class UserControlOMRPageDesigner
             .HorizontalCenterSpacingMm = 7.0,
             .VerticalCenterSpacingMm = 6.5,
             .BorderColorArgb = Color.Black.ToArgb(),
-            .BorderWidthMm = BubbleHighlightMinimumDiameterMm,
+            .BorderWidthMm = 0.8,
             .FillColorArgb = Color.White.ToArgb(),
             .ShowLabels = True,
             .LabelFontFamily = "Segoe UI",
