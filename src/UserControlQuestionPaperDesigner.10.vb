@@ -345,8 +345,8 @@ Partial Public Class UserControlQuestionPaperDesigner
         ' Forces layout so PreferredSize reflects the current strip contents before the width is
         ' taken.
         TextFrameInspector.PerformLayout()
-        Dim inspectorWidth As Integer = Math.Min(Math.Max(1, PanelWorkspace.ClientSize.Width - TextToolboxButtonSize), Math.Max(1, TextFrameInspector.PreferredSize.Width))
-        Dim inspectorHeight As Integer = TextToolboxGripThickness
+        Dim inspectorWidth As Integer = Math.Min(Math.Max(1, PanelWorkspace.ClientSize.Width - 16), Math.Max(1, TextFrameInspector.PreferredSize.Width))
+        Dim inspectorHeight As Integer = 20
         TextFrameInspectorHost.ClientSize = New Size(inspectorWidth, inspectorHeight)
 
         Dim frameRectangle As Rectangle = TextFrameInspectorFrameRectangle

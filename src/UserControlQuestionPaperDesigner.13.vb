@@ -591,8 +591,8 @@ Partial Public Class UserControlQuestionPaperDesigner
                 contentFill = AdjustColor(contentFill, -12)
                 cardFill = AdjustColor(cardFill, -12)
             ElseIf IsHoveredValue Then
-                contentFill = AdjustColor(contentFill, TextToolboxOuterMargin)
-                cardFill = AdjustColor(cardFill, TextToolboxOuterMargin)
+                contentFill = AdjustColor(contentFill, 8)
+                cardFill = AdjustColor(cardFill, 8)
             End If
 
             Using cardBrush As New SolidBrush(cardFill)
@@ -614,9 +614,9 @@ Partial Public Class UserControlQuestionPaperDesigner
 
             ' The type caption is inset 6 px on each side and 3 px top and bottom inside the grip.
             Dim textRect As Rectangle = New Rectangle(gripBounds.Left + 6, gripBounds.Top + 3, Math.Max(1, gripBounds.Width - 12), Math.Max(1, gripBounds.Height - 6))
-            Dim contentTextRect As Rectangle = New Rectangle(contentBounds.Left + TextToolboxOuterMargin,
+            Dim contentTextRect As Rectangle = New Rectangle(contentBounds.Left + 8,
                                                              contentBounds.Top + 3,
-                                                             Math.Max(1, contentBounds.Width - TextToolboxGripThickness),
+                                                             Math.Max(1, contentBounds.Width - 20),
                                                              Math.Max(1, contentBounds.Height - 6))
             Dim typeFlags As TextFormatFlags =
                 TextFormatFlags.HorizontalCenter Or

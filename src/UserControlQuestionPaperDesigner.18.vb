@@ -76,7 +76,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             End Try
 
             If shouldRetry Then
-                Await Task.Delay(MinimumViewportZoomPercent)
+                Await Task.Delay(25)
             End If
         Next
 
@@ -105,7 +105,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         ' more.
         If String.Equals(DecodeQuestionPaperScriptString(pasteResult), "no-range", StringComparison.Ordinal) Then
             RestoreQuestionPaperEditorKeyboardFocus()
-            Await Task.Delay(TextToolboxGripThickness)
+            Await Task.Delay(20)
             Dim retryPasteResult As String = Await ExecuteQuestionPaperScriptForResultAsync(pasteScript)
             DecodeQuestionPaperScriptString(retryPasteResult)
         End If

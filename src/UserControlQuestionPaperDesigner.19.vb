@@ -80,9 +80,9 @@ Partial Public Class UserControlQuestionPaperDesigner
 
         Dim pageDesigner As UserControlOMRPageDesigner = ResolveAnswerSheetPageDesigner()
         ' Stops once the page designer holds any true/false or multiple-choice bubbles, or
-        ' once the retry count reaches TextToolboxButtonSize, so the timer cannot tick
+        ' once the retry count reaches 16, so the timer cannot tick
         ' forever.
-        If (pageDesigner IsNot Nothing AndAlso (pageDesigner.GetTrueFalseBubbleObjects().Count > 0 OrElse pageDesigner.GetMultipleChoiceBubbleObjects().Count > 0)) OrElse TrueFalseBubblePickerRetryCount >= TextToolboxButtonSize Then
+        If (pageDesigner IsNot Nothing AndAlso (pageDesigner.GetTrueFalseBubbleObjects().Count > 0 OrElse pageDesigner.GetMultipleChoiceBubbleObjects().Count > 0)) OrElse TrueFalseBubblePickerRetryCount >= 16 Then
             TrueFalseBubblePickerRetryTimer.Stop()
         End If
     End Sub

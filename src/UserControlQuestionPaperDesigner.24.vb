@@ -18,7 +18,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         Try
             ' Measure at 100% so the script's ratio is relative to the unscaled page.
             WebViewDocument.ZoomFactor = 1.0R
-            Await Task.Delay(DefaultViewportGridOpacityPercent)
+            Await Task.Delay(35)
             ' Ratio of the viewport, less a 56px margin, to the first page box, or 1 when no page
             ' exists. For a 1000x800 window and a 794x1123 page: min(944/794, 744/1123) = 0.66.
             Dim paperPageSizePx = Await WebViewDocument.CoreWebView2.ExecuteScriptAsync("(function(){const page=document.querySelector('.question-page');if(!page){return 1;}const r=page.getBoundingClientRect();const aw=Math.max(1,window.innerWidth-56);const ah=Math.max(1,window.innerHeight-56);return Math.min(aw/r.width,ah/r.height);})();")
@@ -34,7 +34,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             HasAppliedInitialAnswerSheetViewportFit = True
             ApplyCurrentZoom()
             ' OMRBridge:key=تثبيت أول عرض لـ رقة الأسئلة عند أول فتح أو إعادة فتح على حجم الصفحة الكامل داخل نافذة العرض
-            Await Task.Delay(DefaultViewportGridOpacityPercent)
+            Await Task.Delay(35)
             Await EnsureCurrentPageVisibleAsync(True)
             Await RevealPositionedQuestionPaperAsync()
         Catch ex As ObjectDisposedException

@@ -151,7 +151,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Font = New Font("Segoe UI", 8.0!, FontStyle.Bold),
             .ForeColor = Color.FromArgb(238, 238, 238),
             .BackColor = Color.FromArgb(64, 64, 64),
-            .Padding = New Padding(4, 0, TextToolboxOuterMargin, 0),
+            .Padding = New Padding(4, 0, 8, 0),
             .RightToLeft = Windows.Forms.RightToLeft.Yes
         }
 
@@ -206,7 +206,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         LabelQuestionBankTitle = New Label With {
             .Name = "LabelQuestionPaperQuestionBankTitle",
             .Dock = DockStyle.Top,
-            .Height = MinimumViewportZoomPercent,
+            .Height = 25,
             .Text = OMRLanguageBridge.T("QuestionPaper.LabelQuestionPaperQuestionBankTitle", "Question Bank"),
             .TextAlign = ContentAlignment.MiddleRight,
             .Font = New Font("Segoe UI", 8.0!, FontStyle.Bold),
@@ -276,7 +276,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         LabelQuestionBankStatus = New Label With {
             .Name = "LabelQuestionPaperQuestionBankStatus",
             .Dock = DockStyle.Bottom,
-            .Height = MinimumViewportZoomPercent,
+            .Height = 25,
             .TextAlign = ContentAlignment.MiddleRight,
             .Font = New Font("Segoe UI", 7.5!, FontStyle.Regular),
             .ForeColor = Color.FromArgb(90, 90, 90),
@@ -475,7 +475,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Increment = 0.1D,
             .Value = 0.4D,
             .Width = 31,
-            .Height = TextToolboxButtonSize,
+            .Height = 16,
             .TextAlign = HorizontalAlignment.Center,
             .BorderStyle = BorderStyle.FixedSingle,
             .Font = New Font("Segoe UI", 6.0!, FontStyle.Regular)
@@ -532,7 +532,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Increment = 0.5D,
             .Value = 3.0D,
             .Width = 31,
-            .Height = TextToolboxButtonSize,
+            .Height = 16,
             .TextAlign = HorizontalAlignment.Center,
             .BorderStyle = BorderStyle.FixedSingle,
             .Font = New Font("Segoe UI", 6.0!, FontStyle.Regular)
@@ -553,7 +553,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Increment = 0.5D,
             .Value = 2.0D,
             .Width = 31,
-            .Height = TextToolboxButtonSize,
+            .Height = 16,
             .TextAlign = HorizontalAlignment.Center,
             .BorderStyle = BorderStyle.FixedSingle,
             .Font = New Font("Segoe UI", 6.0!, FontStyle.Regular)
@@ -662,9 +662,9 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Minimum = 0.01D,
             .Maximum = 10.0D,
             .Increment = 0.05D,
-            .Value = DefaultViewportGridOpacityPercent / 100D,
-            .Width = DefaultViewportGridOpacityPercent,
-            .Height = TextToolboxButtonSize,
+            .Value = 0.35D,
+            .Width = 35,
+            .Height = 16,
             .TextAlign = HorizontalAlignment.Center,
             .BorderStyle = BorderStyle.FixedSingle,
             .Font = New Font("Segoe UI", 6.0!, FontStyle.Regular)
@@ -681,7 +681,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Name = "ComboQuestionPaperLineStyle",
             .DropDownStyle = ComboBoxStyle.DropDownList,
             .AutoSize = False,
-            .Width = PageGap,
+            .Width = 48,
             .DropDownWidth = 82,
             .Font = New Font("Segoe UI", 6.0!, FontStyle.Regular),
             .ToolTipText = OMRLanguageBridge.T("ToolTips.ComboQuestionPaperLineStyle", "Line style")
@@ -697,7 +697,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Name = "ComboQuestionPaperLineType",
             .DropDownStyle = ComboBoxStyle.DropDownList,
             .AutoSize = False,
-            .Width = PageGap,
+            .Width = 48,
             .DropDownWidth = 82,
             .Font = New Font("Segoe UI", 6.0!, FontStyle.Regular),
             .ToolTipText = OMRLanguageBridge.T("ToolTips.ComboQuestionPaperLineType", "Line type")
@@ -716,7 +716,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Increment = 0.1D,
             .Value = 1.0D,
             .Width = 31,
-            .Height = TextToolboxButtonSize,
+            .Height = 16,
             .TextAlign = HorizontalAlignment.Center,
             .BorderStyle = BorderStyle.FixedSingle,
             .Font = New Font("Segoe UI", 6.0!, FontStyle.Regular)
@@ -772,7 +772,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Increment = 5.0D,
             .Value = 100.0D,
             .Width = 31,
-            .Height = TextToolboxButtonSize,
+            .Height = 16,
             .TextAlign = HorizontalAlignment.Center,
             .BorderStyle = BorderStyle.FixedSingle,
             .Font = New Font("Segoe UI", 6.0!, FontStyle.Regular)
@@ -965,7 +965,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Name = "ButtonQuestionPaperSelectedTextColor",
             .DisplayStyle = ToolStripItemDisplayStyle.Text,
             .AutoSize = False,
-            .Width = MinimumViewportZoomPercent,
+            .Width = 25,
             .Font = New Font("Segoe UI", 8.0!, FontStyle.Bold),
             .ForeColor = Color.Black,
             .ToolTipText = OMRLanguageBridge.T("ToolTips.ButtonQuestionPaperSelectedTextColor", "Text color - selection or upcoming typing")
@@ -1415,7 +1415,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         }
         AddHandler InitialViewportFitTimer.Tick, AddressOf InitialViewportFitTimer_Tick
         QuestionBankDragTimer = New System.Windows.Forms.Timer With {
-            .Interval = VerticalRulerThickness
+            .Interval = 30
         }
         AddHandler QuestionBankDragTimer.Tick, AddressOf QuestionBankDragTimer_Tick
         TableViewportLayout.Controls.Add(RulerCorner, 0, 0)
@@ -1547,7 +1547,7 @@ Partial Public Class UserControlQuestionPaperDesigner
 
     Private Property HideFirstQuestionPaperFrameValue As Boolean = True
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
-    Private ViewportZoomPercentValue As Integer = MaximumQuestionPaperUndoRedoHistorySteps
+    Private ViewportZoomPercentValue As Integer = 100
 
     <SuppressMessage("Performance", "CA1805", Justification:="Do not modify initialized value")>
     Private ViewportPageGridVisibleValue As Boolean = False

@@ -552,7 +552,7 @@ Partial Public Class UserControlQuestionPaperDesigner
             .PreviewCaption = previewCaption,
             .AutoSize = False,
             .Width = itemWidth,
-            .Height = VerticalRulerThickness,
+            .Height = 30,
             .FlatStyle = FlatStyle.Flat,
             .BackColor = Color.FromArgb(191, 191, 191),
             .TypeFillColor = GetQuestionBankTypeColor(question.QuestionTypeCode, question.QuestionId),

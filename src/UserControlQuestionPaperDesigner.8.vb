@@ -303,7 +303,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         If PanelWorkspace Is Nothing OrElse PanelWorkspace.IsDisposed Then Return
 
         TextFormatInspector.PerformLayout()
-        Dim desiredWidth = Math.Min(Math.Max(1, PanelWorkspace.ClientSize.Width - TextToolboxButtonSize), Math.Max(1, TextFormatInspector.PreferredSize.Width))
+        Dim desiredWidth = Math.Min(Math.Max(1, PanelWorkspace.ClientSize.Width - 16), Math.Max(1, TextFormatInspector.PreferredSize.Width))
         Dim desiredHeight = 24
         TextFormatInspectorHost.ClientSize = New Size(desiredWidth, desiredHeight)
         Dim selectionRect = TextFormatInspectorSelectionRectangle

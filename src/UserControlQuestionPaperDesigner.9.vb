@@ -102,8 +102,8 @@ Partial Public Class UserControlQuestionPaperDesigner
 
         ' Layout runs first so that PreferredSize reflects the current toolbar items.
         LineInspector.PerformLayout()
-        Dim width As Integer = Math.Min(Math.Max(1, PanelWorkspace.ClientSize.Width - TextToolboxButtonSize), Math.Max(1, LineInspector.PreferredSize.Width))
-        Dim height As Integer = TextToolboxGripThickness
+        Dim width As Integer = Math.Min(Math.Max(1, PanelWorkspace.ClientSize.Width - 16), Math.Max(1, LineInspector.PreferredSize.Width))
+        Dim height As Integer = 20
         LineInspectorHost.ClientSize = New Size(width, height)
 
         Dim target As Rectangle = LineInspectorLineRectangle

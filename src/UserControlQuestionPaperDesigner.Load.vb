@@ -288,7 +288,7 @@ Partial Public Class UserControlQuestionPaperDesigner
     Public Sub SetViewportPageGridOpacityPercent(value As Integer)
         ' Opacity is clamped to 0 through 100 inclusive. For example, -5 becomes 0 and 150 becomes
         ' 100. An unchanged result returns early.
-        Dim clamped As Integer = Math.Max(0, Math.Min(MaximumQuestionPaperUndoRedoHistorySteps, value))
+        Dim clamped As Integer = Math.Max(0, Math.Min(100, value))
         If ViewportPageGridOpacityPercentValue = clamped Then
             Return
         End If
@@ -365,8 +365,8 @@ Partial Public Class UserControlQuestionPaperDesigner
             .Text = String.Empty,
             .AccessibleName = accessibleName,
             .AccessibleDescription = accessibleName,
-            .Width = TextToolboxGripThickness,
-            .Height = TextToolboxGripThickness,
+            .Width = 20,
+            .Height = 20,
             .Margin = New Padding(2, 1, 2, 1),
             .Padding = New Padding(0),
             .FlatStyle = FlatStyle.Flat,
@@ -435,7 +435,7 @@ Partial Public Class UserControlQuestionPaperDesigner
         Dim itemText As String = Convert.ToString(ListBoxPages.Items(e.Index), CultureInfo.InvariantCulture)
         ' Text starts 8 pixels in and is right-aligned within a width reduced by 16. Max keeps the
         ' width from going negative on narrow items.
-        Dim textBounds As New Rectangle(e.Bounds.Left + 8, e.Bounds.Top, Math.Max(0, e.Bounds.Width - TextToolboxButtonSize), e.Bounds.Height)
+        Dim textBounds As New Rectangle(e.Bounds.Left + 8, e.Bounds.Top, Math.Max(0, e.Bounds.Width - 16), e.Bounds.Height)
         TextRenderer.DrawText(e.Graphics, itemText, ListBoxPages.Font, textBounds, foregroundColor, TextFormatFlags.VerticalCenter Or TextFormatFlags.Right Or TextFormatFlags.NoPrefix Or TextFormatFlags.EndEllipsis)
 
         If isSelected Then
