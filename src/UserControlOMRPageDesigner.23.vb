@@ -14,13 +14,7 @@ Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms
 Imports SkiaSharp
 Imports SkiaSharp.Views.Desktop
-Imports SkiaSharp.Views.WindowsForms
 Imports ZXing
-Imports BasePage = OMRSheetDesigner.OMRDesignerBasePage
-Imports BaseProperty = OMRSheetDesigner.OMRDesignerBaseProperty
-Imports ToolBoxProperty = OMRSheetDesigner.OMRDesignerToolBoxProperty
-Imports MTOObj = OMRSheetDesigner.OMRDesignerMultipleTypeObj
-Imports SCChoice = OMRSheetDesigner.OMRDesignerSingleClickChoiceProperty
 
 Partial Public Class UserControlOMRPageDesigner
     Inherits UserControl

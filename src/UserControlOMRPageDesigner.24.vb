@@ -3,12 +3,10 @@ Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms
 Imports SkiaSharp
 Imports SkiaSharp.Views.Desktop
-Imports SkiaSharp.Views.WindowsForms
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement.ToolBar
 Imports System.Threading.Tasks
-Imports qrcode
 Imports System.Text
 Imports System.Text.Json
 Partial Public Class UserControlOMRPageDesigner

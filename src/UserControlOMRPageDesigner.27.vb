@@ -1,10 +1,8 @@
 Imports System.IO
 Imports System.Reflection
-Imports System.Runtime.InteropServices.JavaScript.JSType
 Imports System.Text
 Imports System.Windows.Forms.PropertyGridInternal.PropertyGridCommands
 Imports Microsoft.Web.WebView2.Core
-Imports OMRSheetDesigner.StaticClass.FormStateData
 
 Partial Public Class UserControlOMRPageDesigner
     Inherits UserControl

@@ -7,7 +7,6 @@ Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms
-Imports SkiaSharp.Views.WindowsForms
 
 Partial Public Class UserControlOMRPageDesigner
     Inherits System.Windows.Forms.UserControl

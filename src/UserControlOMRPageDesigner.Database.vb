@@ -10,8 +10,6 @@ Imports System.Globalization
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
 Imports System.Text.RegularExpressions
-Imports OMRSheetDesigner.PaperSizeManager
-Imports OMRSheetDesigner.TemplateManager
 Imports System.ComponentModel
 Imports System.Windows.Forms
 Imports Font = System.Drawing.Font

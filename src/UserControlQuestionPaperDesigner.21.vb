@@ -4,7 +4,6 @@ Imports System.Drawing.Printing
 Imports System.Text.Json
 Imports System.Windows.Forms.Design
 Imports Microsoft.Web.WebView2.Core
-Imports OMRSheetDesigner.ObjectivePaperModels
 
 Partial Public Class UserControlQuestionPaperDesigner
     Inherits UserControl
