@@ -4,8 +4,6 @@ Imports System.Net.Sockets
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
 Imports Microsoft.Web.WebView2.Core
-Imports WinForms = System.Windows.Forms
-Imports WinFormsDesigner = System.ComponentModel.Design
 
 Partial Public Class UserControlOMRPageDesigner
     Inherits System.Windows.Forms.UserControl

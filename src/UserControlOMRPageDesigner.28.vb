@@ -25,7 +25,6 @@ Imports ZXing.Common
 Imports ZXing.QrCode
 Imports ZXing.QrCode.Internal
 Imports ZXing.Rendering
-Imports DrawingPoint = System.Drawing.Point
 
 Partial Public Class UserControlOMRPageDesigner
     Inherits UserControl

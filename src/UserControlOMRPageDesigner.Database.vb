@@ -12,9 +12,6 @@ Imports System.Text.Json.Serialization
 Imports System.Text.RegularExpressions
 Imports System.ComponentModel
 Imports System.Windows.Forms
-Imports Font = System.Drawing.Font
-Imports Point = System.Drawing.Point
-Imports Size = System.Drawing.Size
 
 Partial Public Class UserControlOMRPageDesigner
     Inherits System.Windows.Forms.UserControl

@@ -12,7 +12,6 @@ Imports SkiaSharp
 Imports SkiaSharp.Views.Desktop
 Imports ZXing
 Imports ZXing.Rendering
-Imports BarcodeGenerationOptions = ZXing.Common.EncodingOptions
 
 Partial Public Class UserControlQuestionPaperDesigner
     Inherits UserControl
