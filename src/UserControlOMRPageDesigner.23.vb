@@ -354,7 +354,7 @@ Partial Public Class UserControlOMRPageDesigner
         sb.Append("})()")
         Return sb.ToString()
     End Function
-    Private NotInheritable Class OMRTN_CaptureGeometry ' start capture seam
+    Private NotInheritable Class OMRTN_CaptureGeometry
         Public Property Left As Double
         Public Property Top As Double
         Public Property Width As Double
@@ -371,7 +371,7 @@ Partial Public Class UserControlOMRPageDesigner
                 Return Width > 1 AndAlso Height > 1 AndAlso ViewportWidth > 1 AndAlso ViewportHeight > 1
             End Get
         End Property
-    End Class ' stop capture seam
+    End Class
     ' ==================================================================================
     ' -- region history runtime state and snapshot model
     ' ==================================================================================
