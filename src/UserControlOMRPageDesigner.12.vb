@@ -142,7 +142,7 @@ Partial Public Class UserControlOMRPageDesigner
 
         ' Keeps at most 100 undo steps. The oldest is dropped first, so the 101st edit removes the
         ' first one.
-        If _undoHistory.Count > 100 Then
+        If _undoHistory.Count > MaximumUndoRedoHistorySteps Then
             _undoHistory.RemoveAt(0)
         End If
 

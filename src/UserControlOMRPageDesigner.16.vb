@@ -523,7 +523,7 @@ Partial Public Class UserControlOMRPageDesigner
         ' mm, and paste 7 returns to 3 mm. The sequence is Shared, so all designer instances
         ' advance the same cascade.
         Dim cycleStep As Integer = (_runtimeDesignerClipboardPasteSequence - 1) Mod 6 + 1
-        Return 3.0 * cycleStep
+        Return RuntimeDesignerPasteOffsetMm * cycleStep
     End Function
 
     ''' <summary>

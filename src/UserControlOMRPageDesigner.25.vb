@@ -61,7 +61,7 @@ Partial Public Class UserControlOMRPageDesigner
 		Dim currentZoom As Integer = ZoomPercent
 		' Steps are 5 percent, clamped to the maximum. With a maximum of 200, 198 goes to 200, and
 		' the next step returns without adding history.
-		Dim nextZoom As Integer = Math.Min(MaximumZoomPercent, currentZoom + 5)
+		Dim nextZoom As Integer = Math.Min(MaximumZoomPercent, currentZoom + ZoomStepPercent)
 		If nextZoom = currentZoom Then Return
 
 		' The anchor is captured only on the first zoom-in of a sequence. Later steps keep

@@ -116,8 +116,8 @@ Partial Public Class UserControlOMRPageDesigner
                 "if(!page){return 1;}" &
                 "const rect=page.getBoundingClientRect();" &
                 "const style=getComputedStyle(document.body);" &
-                "const px=(parseFloat(style.paddingLeft)||0)+(parseFloat(style.paddingRight)||0)+" & CInt(8).ToString(CultureInfo.InvariantCulture) & ";" &
-                "const py=(parseFloat(style.paddingTop)||0)+(parseFloat(style.paddingBottom)||0)+" & CInt(8).ToString(CultureInfo.InvariantCulture) & ";" &
+                "const px=(parseFloat(style.paddingLeft)||0)+(parseFloat(style.paddingRight)||0)+" & FitPageSafetyPixels.ToString(CultureInfo.InvariantCulture) & ";" &
+                "const py=(parseFloat(style.paddingTop)||0)+(parseFloat(style.paddingBottom)||0)+" & FitPageSafetyPixels.ToString(CultureInfo.InvariantCulture) & ";" &
                 "const aw=Math.max(1,window.innerWidth-px);" &
                 "const ah=Math.max(1,window.innerHeight-py);" &
                 "return Math.min(aw/rect.width,ah/rect.height);})()"
@@ -135,8 +135,8 @@ Partial Public Class UserControlOMRPageDesigner
             ' The ratio is turned into a percentage, clamped to 20..300 and floored. A ratio of
             ' 0.874 gives 87; a ratio of 5 gives 300.
             Dim zoomValue =
-                CInt(Math.Floor(Math.Max(20.0,
-                                         Math.Min(300.0,
+                CInt(Math.Floor(Math.Max(MinimumZoomPercent,
+                                         Math.Min(MaximumZoomPercent,
                                                    fitRatio * 100.0))))
 
             ' The flag is true only while Value is assigned here. Finally clears it even if the

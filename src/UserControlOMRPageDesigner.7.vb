@@ -576,8 +576,8 @@ Partial Public Class UserControlOMRPageDesigner
             ' Values are clamped to the A4 page. Length is kept between 30 and 297 mm (500 becomes
             ' 297), thickness between 6 and 40 mm, x between 0 and 210 mm and y between 0 and 297
             ' mm.
-            _runtimeMeasurementRulerLengthMillimeters = Math.Max(30R, Math.Min(297R, lengthMm))
-            _runtimeMeasurementRulerThicknessMillimeters = Math.Max(6R, Math.Min(RuntimeMeasurementRulerMaximumThicknessMillimeters, thicknessMm))
+            _runtimeMeasurementRulerLengthMillimeters = Math.Max(RuntimeMeasurementRulerMinimumLengthMillimeters, Math.Min(297R, lengthMm))
+            _runtimeMeasurementRulerThicknessMillimeters = Math.Max(RuntimeMeasurementRulerMinimumThicknessMillimeters, Math.Min(RuntimeMeasurementRulerMaximumThicknessMillimeters, thicknessMm))
             _runtimeMeasurementRulerTicksFlipped = ticksFlipped <> 0
             _runtimeMeasurementRulerXMillimeters = Math.Max(0R, Math.Min(210R, xMm))
             _runtimeMeasurementRulerYMillimeters = Math.Max(0R, Math.Min(297R, yMm))

@@ -278,7 +278,7 @@ Partial Public Class UserControlOMRPageDesigner
     Private Function OMRTN_CreateScaledThumbnail(ByVal source As Bitmap) As Bitmap
         ' Fits the bitmap inside 420 x 420 and never enlarges it. For example, 826 x 1168 scales
         ' by 420 / 1168 to 297 x 420.
-        Dim scaleFactor As Double = Math.Min(420.0R / source.Width, 420.0R / source.Height)
+        Dim scaleFactor As Double = Math.Min(OMRTN_MaxThumbnailWidth / source.Width, OMRTN_MaxThumbnailHeight / source.Height)
         scaleFactor = Math.Min(1.0R, scaleFactor)
         Dim thumbWidth As Integer = Math.Max(1, CInt(Math.Round(source.Width * scaleFactor)))
         Dim thumbHeight As Integer = Math.Max(1, CInt(Math.Round(source.Height * scaleFactor)))
