@@ -28,7 +28,7 @@ Partial Public Class UserControlQuestionPaperDesigner
                 parsedPageFitZoom = 1.0R
             End If
             ' Clamped to 25–400% and floored. With a display scale of 1, 0.6625 gives 66.
-            Dim nextZoomPercent = CInt(Math.Floor(Math.Max(25.0R, Math.Min(400.0R, parsedPageFitZoom * QuestionPaperStartupDisplayScale * 100.0R))))
+            Dim nextZoomPercent = CInt(Math.Floor(Math.Max(MinimumViewportZoomPercent, Math.Min(MaximumViewportZoomPercent, parsedPageFitZoom * QuestionPaperStartupDisplayScale * 100.0R))))
             ViewportZoomPercentValue = nextZoomPercent
             ' Set before the later awaits, so a re-entrant call stops at the guard above.
             HasAppliedInitialAnswerSheetViewportFit = True
