@@ -15,7 +15,7 @@ Friend NotInheritable Class OMRAnswerSheetQuestionDropEventArgs
         _CreateAnswerAutomation = createAnswerAutomation
         ' 0 means no font size and is kept as 0. Any other value is clamped to 8..20, so 5
         ' becomes 8, 30 becomes 20 and -3 becomes 8.
-        _FontSizePt = If(fontSizePt = 0, CInt(0), Math.Max(8, Math.Min(20, fontSizePt)))
+        _FontSizePt = If(fontSizePt = 0, 0, Math.Max(8, Math.Min(20, fontSizePt)))
     End Sub
 
     Public ReadOnly Property QuestionId As Integer

@@ -176,8 +176,8 @@ Partial Public Class UserControlQuestionPaperDesigner
             Return
         End If
 
-        Dim viewportWidth = Math.Max(CDbl(1), viewportWidthElement.GetDouble())
-        Dim viewportHeight = Math.Max(CDbl(1), viewportHeightElement.GetDouble())
+        Dim viewportWidth = Math.Max(1.0R, viewportWidthElement.GetDouble())
+        Dim viewportHeight = Math.Max(1.0R, viewportHeightElement.GetDouble())
         Dim scaleX = Math.Max(1, WebViewDocument.ClientSize.Width) / viewportWidth
         Dim scaleY = Math.Max(1, WebViewDocument.ClientSize.Height) / viewportHeight
         Dim point As New Point(
@@ -231,7 +231,7 @@ Partial Public Class UserControlQuestionPaperDesigner
                 SetTextFormatInspectorComboText(TextFormatInspectorFontFamily, If(textStyleElement.GetString(), "Arial"))
             End If
             If root.TryGetProperty("fontSize", value) Then
-                Dim size = Math.Round(Math.Max(CDbl(1), value.GetDouble()), 1)
+                Dim size = Math.Round(Math.Max(1.0R, value.GetDouble()), 1)
                 SetTextFormatInspectorComboText(TextFormatInspectorFontSize, size.ToString("0.#", CultureInfo.InvariantCulture))
             End If
             If root.TryGetProperty("bold", value) Then TextFormatInspectorBoldButton.Checked = value.GetBoolean()
