@@ -35,16 +35,25 @@ Public Class MainWindowPanelsTests
     End Sub
 
     <Fact>
-    Public Sub LayersHideAllButton_OnPageWithoutObjects_OffersToHide()
+    Public Sub LayersList_CtrlUpAfterTheListShrank_AndHideAllOnAPageWithoutObjects()
         Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
         Using form As New FormOMRDesigner()
             form.Show()
             PumpUntil(Function() CBool(GetField(form, "OMRHIER_Installed")), 8000)
+            Dim list = DirectCast(GetField(form, "OMRLIST_ListViewDesignerObjects"), ListView)
+            SetField(form, "OMRLIST_MultiSelectionPrimaryObjectId", CStr(CallMember(form, "OMRLIST_GetLayerItemObjectId", list.Items(0))))
+            ' Cursor and anchor still point at rows of a longer list: Ctrl+Up moves to the first row.
+            SetField(form, "OMRLIST_MultiSelectionAnchorIndex", list.Items.Count + 2)
+            SetField(form, "OMRLIST_MultiSelectionCursorIndex", list.Items.Count + 2)
+            Dim keyArgs As New KeyEventArgs(Keys.Control Or Keys.Up)
+            CallMember(form, "OMRLIST_ListView_MultiSelectionKeyDown", list, keyArgs)
+            Assert.True(keyArgs.Handled)
+            Assert.Equal(0, CInt(GetField(form, "OMRLIST_MultiSelectionCursorIndex")))
+
             form.UserControlomrPageDesigner1.PageSurface.LoadLayout(OMRPageSurface.CreateBlankLayoutDefinition())
             CallMember(form, "OMRLIST_RefreshLayers")
             CallMember(form, "OMRLIST_UpdateBulkActionButtonsVisual")
-
-            ' Only the page and folder rows are listed.
+            ' Only the page and folder rows are listed: the button offers to hide.
             Dim hideAll = DirectCast(GetField(form, "OMRLIST_ButtonHideAll"), Button)
             Assert.Equal("Hide all objects", DirectCast(GetField(form, "OMRLIST_LayersHeaderToolTip"), ToolTip).GetToolTip(hideAll))
             form.Close()
@@ -150,7 +159,8 @@ Public Class MainWindowPanelsTests
         Using form As New FormOMRDesigner()
             form.Show()
             PumpUntil(Function() GetField(form, "RuntimeBlenderSidePanel") IsNot Nothing AndAlso GetField(form, "OMRHintsTimer") IsNot Nothing AndAlso
-                                 GetField(form, "RuntimeMeasurementGuidesControl") IsNot Nothing AndAlso GetField(form, "_omrObjectSnapButton") IsNot Nothing, 8000)
+                                 GetField(form, "RuntimeMeasurementGuidesControl") IsNot Nothing AndAlso GetField(form, "_omrObjectSnapButton") IsNot Nothing AndAlso
+                                 CBool(GetField(form, "OMRHIER_Installed")), 8000)
 
             ' Blender side panel and its tab, opened and closed from the tab.
             Assert.NotNull(GetField(form, "RuntimeBlenderSideTab"))
@@ -166,43 +176,13 @@ Public Class MainWindowPanelsTests
             Assert.NotEmpty(form.Controls.Find("ButtonLayersNewFolder", True))
             Assert.Same(form.Button3, GetField(form, "BubbleHighlighterButtonControl"))
             Assert.NotEmpty(form.Controls.Find("ButtonObjectMultiSelect", True))
+            Dim list = DirectCast(GetField(form, "OMRLIST_ListViewDesignerObjects"), ListView)
+            Dim header As Control = list.Parent.Controls.Find("PanelLayersHeaderListView", False).Single()
+            Assert.True(list.Top >= header.Bottom, $"list top {list.Top}, header bottom {header.Bottom}")
             ' Measurement guides sit in the side panel; the object snap button in the dockable toolbar.
             Dim guides = DirectCast(GetField(form, "RuntimeMeasurementGuidesControl"), Control)
             Assert.Same(GetField(form, "RuntimeBlenderSidePanel"), guides.Parent)
             Assert.NotNull(DirectCast(GetField(form, "_omrObjectSnapButton"), Control).Parent)
-            form.Close()
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub LayersPanel_ListSitsBelowItsHeader()
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
-        Using form As New FormOMRDesigner()
-            form.Show()
-            PumpUntil(Function() CBool(GetField(form, "OMRHIER_Installed")), 8000)
-            Dim list = DirectCast(GetField(form, "OMRLIST_ListViewDesignerObjects"), ListView)
-            Dim header As Control = list.Parent.Controls.Find("PanelLayersHeaderListView", False).Single()
-            Assert.True(list.Top >= header.Bottom, $"list top {list.Top}, header bottom {header.Bottom}")
-            form.Close()
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub LayersList_CtrlUpAfterTheListShrank_MovesTheCursorToTheFirstRow()
-        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData))
-        Using form As New FormOMRDesigner()
-            form.Show()
-            PumpUntil(Function() CBool(GetField(form, "OMRHIER_Installed")), 8000)
-            Dim list = DirectCast(GetField(form, "OMRLIST_ListViewDesignerObjects"), ListView)
-            SetField(form, "OMRLIST_MultiSelectionPrimaryObjectId", CStr(CallMember(form, "OMRLIST_GetLayerItemObjectId", list.Items(0))))
-            ' Cursor and anchor still point at rows of a longer list.
-            SetField(form, "OMRLIST_MultiSelectionAnchorIndex", list.Items.Count + 2)
-            SetField(form, "OMRLIST_MultiSelectionCursorIndex", list.Items.Count + 2)
-
-            Dim keyArgs As New KeyEventArgs(Keys.Control Or Keys.Up)
-            CallMember(form, "OMRLIST_ListView_MultiSelectionKeyDown", list, keyArgs)
-            Assert.True(keyArgs.Handled)
-            Assert.Equal(0, CInt(GetField(form, "OMRLIST_MultiSelectionCursorIndex")))
             form.Close()
         End Using
     End Sub
