@@ -275,6 +275,8 @@ Public Class GradingServerTests
             Assert.Equal(403, Curl("POST", baseUrl & "/api/grading-results", "{}", token).Item1)
 
             Assert.Equal(200, Curl("POST", baseUrl & "/api/disconnect", "{}", token).Item1)
+            ' The server answers first and revokes the token right after.
+            Threading.SpinWait.SpinUntil(Function() Not server.HasAuthenticatedDevice, 2000)
             Assert.False(server.HasAuthenticatedDevice)
             Assert.Equal(401, Curl("GET", baseUrl & "/api/ping", token:=token).Item1)
 
