@@ -454,9 +454,10 @@ Partial Public Class UserControlQuestionPaperDesigner
         QuestionBankInsertionFontSizePt = 0
         Dim parsedFontSize As Integer
         ' Text such as "12 pt" parses to 12 once the suffix is removed. "Default" or any
-        ' unparsable text leaves the size at 0. A parsed value is raised to at least 8.
+        ' unparsable text leaves the size at 0. A parsed value is kept between 8 and 20, the
+        ' largest size the list offers.
         If Integer.TryParse(fontSizeText.Replace(" pt", String.Empty), parsedFontSize) Then
-            QuestionBankInsertionFontSizePt = Math.Max(8, parsedFontSize)
+            QuestionBankInsertionFontSizePt = Math.Max(8, Math.Min(20, parsedFontSize))
         End If
     End Sub
 
