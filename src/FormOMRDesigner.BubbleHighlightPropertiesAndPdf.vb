@@ -9,7 +9,7 @@ Partial Public Class FormOMRDesigner
     Private BubbleHighlightLayerIconImage As Image
     Private CorrectionMapPdfButtonBound As Boolean
     Private CorrectionMapPdfToolTip As ToolTip
-    Private components As System.ComponentModel.IContainer
+    Private components As System.ComponentModel.IContainer = New System.ComponentModel.Container()
     Private Const OMRLIST_TypePinkCorrection As String = "pink-correction"
     Private OMRLIST_LabelNoObjectSelected As Label
     Private OMRLIST_PropertyGrid As PropertyGrid
@@ -265,9 +265,6 @@ Partial Public Class FormOMRDesigner
         captureButton.AccessibleDescription = "Save a true A4 vector PDF containing only registration marks and pink correction marks."
 
         If CorrectionMapPdfToolTip Is Nothing Then
-            If components Is Nothing Then
-                components = New System.ComponentModel.Container()
-            End If
             CorrectionMapPdfToolTip = New ToolTip(components)
         End If
         CorrectionMapPdfToolTip.SetToolTip(captureButton, OMRLanguageBridge.T("ToolTips.ButtonSaveCorrectionMapPdf", "Save Correction Map PDF"))

@@ -76,7 +76,6 @@ Partial Public Class FormOMRDesigner
         candidate.AccessibleName = "Bubble Highlighter"
         candidate.AccessibleDescription = "Place a pink highlight inside an existing OMR Bubble Grid bubble."
 
-        If components Is Nothing Then components = New System.ComponentModel.Container()
         If BubbleHighlighterToolTip Is Nothing Then BubbleHighlighterToolTip = New ToolTip(components)
         BubbleHighlighterToolTip.SetToolTip(candidate, OMRLanguageBridge.T("ToolTips.BubbleHighlighter", "Bubble Highlighter"))
 

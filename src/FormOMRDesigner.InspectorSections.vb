@@ -110,7 +110,6 @@ Partial Public Class FormOMRDesigner
         OMRLIST_ButtonHideAll.FlatAppearance.MouseOverBackColor = Color.FromArgb(80, 80, 80)
         OMRLIST_ButtonHideAll.FlatAppearance.MouseDownBackColor = Color.FromArgb(96, 96, 96)
         ' One ToolTip instance serves both header buttons.
-        If components Is Nothing Then components = New System.ComponentModel.Container()
         OMRLIST_LayersHeaderToolTip = New ToolTip(components)
         OMRLIST_LayersHeaderToolTip.SetToolTip(OMRLIST_ButtonLockAll, "Lock all objects")
         OMRLIST_LayersHeaderToolTip.SetToolTip(OMRLIST_ButtonHideAll, "Hide all objects")

@@ -422,7 +422,6 @@ Partial Public Class FormOMRDesigner
         ' One tooltip instance is created and reused. Later calls only reset the text for the
         ' button found.
         If OMRGS_ServerButtonToolTip Is Nothing Then
-            If components Is Nothing Then components = New System.ComponentModel.Container()
             OMRGS_ServerButtonToolTip = New ToolTip(components) With {
                 .AutomaticDelay = 350,
                 .AutoPopDelay = 5000,

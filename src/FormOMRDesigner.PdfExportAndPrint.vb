@@ -147,7 +147,6 @@ Partial Public Class FormOMRDesigner
         pdfControl.AccessibleDescription = "Export the current OMR sheet to an exact A4 PDF."
 
         If PdfExportToolTip Is Nothing Then
-            If components Is Nothing Then components = New System.ComponentModel.Container()
             PdfExportToolTip = New ToolTip(components)
         End If
 
