@@ -875,7 +875,8 @@ Public NotInheritable Class LocalGradingServerService
         Dim pinRequired As Boolean = False
 
         SyncLock _stateLock
-            If _requirePinForAutomaticPairing Then
+            ' A browser always sends Origin: a web page must pair by PIN; the phone app sends none.
+            If _requirePinForAutomaticPairing OrElse request.Headers.ContainsKey("Origin") Then
                 pinRequired = True
             ElseIf Not String.IsNullOrEmpty(_activeSessionToken) Then
                 If String.Equals(_connectedDeviceId, deviceId, StringComparison.Ordinal) OrElse

@@ -222,10 +222,11 @@ Public Class GradingServerTests
 
     Private Shared ReadOnly PhoneNamespace As String = Environment.GetEnvironmentVariable("OMR_PHONE_NETNS")
 
-    Private Shared Function Curl(method As String, url As String, Optional body As String = Nothing, Optional token As String = Nothing, Optional source As String = Nothing) As Tuple(Of Integer, String)
+    Private Shared Function Curl(method As String, url As String, Optional body As String = Nothing, Optional token As String = Nothing, Optional source As String = Nothing, Optional origin As String = Nothing) As Tuple(Of Integer, String)
         Dim arguments As String = "netns exec " & PhoneNamespace & " curl -s -m 10 -X " & method & " -w ""\n%{http_code}"""
         If token IsNot Nothing Then arguments &= " -H ""Authorization: Bearer " & token & """"
         If source IsNot Nothing Then arguments &= " --interface " & source
+        If origin IsNot Nothing Then arguments &= " -H ""Origin: " & origin & """"
         If body IsNot Nothing Then
             Dim bodyPath As String = Path.GetTempFileName()
             File.WriteAllText(bodyPath, body)
@@ -279,6 +280,10 @@ Public Class GradingServerTests
             Threading.SpinWait.SpinUntil(Function() Not server.HasAuthenticatedDevice, 2000)
             Assert.False(server.HasAuthenticatedDevice)
             Assert.Equal(401, Curl("GET", baseUrl & "/api/ping", token:=token).Item1)
+
+            ' A web page's request carries an Origin header and gets no token by automatic pairing.
+            Assert.Equal(403, Curl("POST", baseUrl & "/api/auto-pair", "{""deviceId"":""p1"",""deviceName"":""Phone""}", origin:="http://example.test").Item1)
+            Assert.False(server.HasAuthenticatedDevice)
 
             ' Without the PIN rule a known device pairs by itself.
             Dim autoPair = Curl("POST", baseUrl & "/api/auto-pair", "{""deviceId"":""p1"",""deviceName"":""Phone""}")
