@@ -145,8 +145,8 @@ Public NotInheritable Class OMRMobileSessionReportRepository
         ' Models are visited in ordinal id order. Rows without a model id share the "unknown-map"
         ' group.
         For Each modelGroup In modelGroups
-            ' Slots per question are: 0 responses, 1 correct, 2 incorrect, 3 blank, 4 multiple or
-            ' review statuses, 5 any other or missing status.
+            ' Slots per question are: 0 responses, 1 correct, 2 incorrect, 3 blank, 4 multiple
+            ' marks, 5 review statuses and any other or missing status.
             Dim stats As New SortedDictionary(Of Integer, Long())()
             For Each row In modelGroup.Value
                 Try
@@ -168,7 +168,7 @@ Public NotInheritable Class OMRMobileSessionReportRepository
                                 Case "correct", "right" : item(1) += 1
                                 Case "wrong", "incorrect", "error" : item(2) += 1
                                 Case "blank", "empty" : item(3) += 1
-                                Case "multiple", "multiplemark", "multiplemarks", "ambiguous", "review", "needsreview" : item(4) += 1
+                                Case "multiple", "multiplemark", "multiplemarks", "ambiguous" : item(4) += 1
                                 Case Else : item(5) += 1
                             End Select
                         Next

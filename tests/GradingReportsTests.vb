@@ -24,7 +24,7 @@ Public Class GradingReportsTests
             .resultUid = resultUid, .sessionId = sessionId, .sessionName = "Session " & sessionId, .modelId = "m1", .modelName = "Model A",
             .student = New With {.id = studentId, .name = studentName},
             .summary = New With {.total = 20, .correct = CInt(Math.Floor(score)), .wrong = 20 - CInt(Math.Floor(score)), .blank = 0, .maximumScore = 20.0, .obtainedScore = score},
-            .answers = {New With {.status = "correct"}, New With {.status = "wrong"}}}))
+            .answers = {New With {.status = "correct"}, New With {.status = "wrong"}, New With {.status = "NeedsReview"}}}))
     End Sub
 
     <Fact>
@@ -114,8 +114,10 @@ Public Class GradingReportsTests
         Assert.Equal(2, summary.ResultCount)
         Assert.Equal(100.0, summary.PassRate)
         Dim questions = reports.GetQuestionAnalysis(session.ExamId)
-        Assert.Equal({2L, 2L}, questions.Select(Function(q) q.ResponseCount).ToArray())
+        Assert.Equal({2L, 2L, 2L}, questions.Select(Function(q) q.ResponseCount).ToArray())
         Assert.Equal(2L, questions(0).CorrectCount)
+        ' A review answer shows in the Review column, not among multiple marks.
+        Assert.Equal({0L, 0L, 2L}, questions.Select(Function(q) q.ReviewCount).ToArray())
 
         Using inbox As New FormMobileGradingResults()
             inbox.Show()
