@@ -84,8 +84,7 @@ Public NotInheritable Class AiJsonParser
             If item.ValueKind <> JsonValueKind.Object Then Throw New FormatException("A question must be a JSON object.")
             Dim row As New AiStructuredQuestionRow()
             row.QuestionText = ReadOptionalString(item, "text")
-            ' FillBlank rows never read correctAnswer, so its presence and type are not checked.
-            If expectedKind <> AiImportKind.FillBlank Then row.CorrectAnswer = ReadOptionalString(item, "correctAnswer")
+            row.CorrectAnswer = ReadOptionalString(item, "correctAnswer")
             ' Every other structured kind, FillBlank included, must carry a "pairs" array, which
             ' may be empty.
             If expectedKind = AiImportKind.MultipleChoice OrElse expectedKind = AiImportKind.WordBank Then

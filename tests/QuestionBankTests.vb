@@ -302,6 +302,8 @@ Public Class QuestionBankTests
         Dim wrongKind = Assert.Throws(Of FormatException)(Function() AiJsonParser.Parse("{""schemaVersion"":1,""dataType"":""true_false"",""questions"":[]}", AiImportKind.MultipleChoice))
         Assert.Equal("JSON dataType is 'true_false'. The selected type requires 'multiple_choice'.", wrongKind.Message)
         Assert.Equal(AiImportKind.Students, AiJsonParser.Parse("{""schemaVersion"":1,""dataType"":""students"",""school"":"""",""grade"":"""",""classSection"":"""",""students"":[{""name"":""Ali""}]}", AiImportKind.Students).Kind)
+        Dim blank = AiJsonParser.Parse("{""schemaVersion"":1,""dataType"":""fill_blank"",""school"":"""",""grade"":"""",""classSection"":"""",""questions"":[{""text"":""The capital was _____."",""correctAnswer"":""Diriyah"",""pairs"":[]}]}", AiImportKind.FillBlank)
+        Assert.Equal("Diriyah", blank.StructuredQuestions.Single().CorrectAnswer)
     End Sub
 
     <Fact>
