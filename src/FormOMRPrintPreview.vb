@@ -330,8 +330,8 @@ Partial Public NotInheritable Class FormOMRPrintPreview
     ''' page. For example, 4 question pages and 30 students give 30 × 5 = 150 pages in one document.
     ''' </summary>
     Private Function BuildCompleteExamBatchPrintHtml(students As IList(Of StudentRecord)) As String
-        ' A blank question paper gives the plain bubble sheet rather than an error.
-        If String.IsNullOrWhiteSpace(_questionPaperHtml) Then Return _printHtml
+        ' A blank question paper gives the plain bubble sheets, one per student, rather than an error.
+        If String.IsNullOrWhiteSpace(_questionPaperHtml) Then Return BuildBatchPrintHtml(students)
 
         Dim questionPages As List(Of String) = ExtractQuestionPaperPageMarkups(_questionPaperHtml)
         If questionPages.Count = 0 Then Throw New InvalidOperationException("The question paper does not contain printable pages.")
